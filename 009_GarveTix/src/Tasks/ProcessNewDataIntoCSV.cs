@@ -1,0 +1,174 @@
+using Tasks.Base;
+using System;
+using System.Collections.Generic;
+using System.Configuration;
+using System.IO;
+using Newtonsoft.Json.Linq;
+using System.Text;
+using Newtonsoft.Json;
+using System.Net;
+using System.Linq;
+using GarveTix;
+using DAL;
+using DAL.Models;
+using System.Security.Cryptography;
+using GarveTix.Models;
+using pelritoMXD;
+
+namespace GarveTix.Tasks
+{
+    public class ProcessNewDataIntoCSV : TaskBase
+    {
+        private readonly string integrationServer = ConfigurationManager.AppSettings["IntegrationServer"];
+        private readonly string username = ConfigurationManager.AppSettings["Username"];
+        private readonly string password = ConfigurationManager.AppSettings["Password"];
+        private readonly string company = ConfigurationManager.AppSettings["Company"];
+        private readonly string featClass = ConfigurationManager.AppSettings["FeatClass"];
+        private readonly string intergrationDatabase = ConfigurationManager.AppSettings["IntergrationDatabase"];
+        private readonly string exportFolder = ConfigurationManager.AppSettings["CSVExportFolder"];
+
+        public ProcessNewDataIntoCSV(Tasks.Base.Trigger trigger, System.IO.FileInfo logFile) : base("Process New Data Into CSV", "Performs the processing of new data.", trigger, logFile)
+        {
+            this.Log.Info("Performs the processing of new data.");
+            this.Log.Debug(String.Format("Parameter 'trigger' is '{0}'", trigger.ToString()));
+        }
+
+        public void WriteHeaders(string fileName, JToken assets)
+        {
+            var headers = "";
+
+            foreach (var header in assets.Children<JProperty>())
+            {
+                if (header.Name == "json")
+                {
+                    JObject columns = (JObject)JsonConvert.DeserializeObject(header.Value.ToString());
+                    foreach (var column in columns)
+                    {
+                        headers += column.Key + ",";
+                    }
+                }
+                else
+                    headers += header.Name + ",";
+            }
+            headers = headers.TrimEnd(',') + "\r\n";
+
+            System.IO.File.AppendAllText(fileName, headers);
+        }
+
+        public override void Execute()
+        {
+            this.Log.Info("started API CSV call.");
+
+            // set up stopwatch to calculate running time
+            var stopwatch = new System.Diagnostics.Stopwatch();
+            stopwatch.Start();
+            try
+            {
+                DateTime lastimported = new DateTime();
+                Directory.CreateDirectory(exportFolder);
+                if (File.Exists(exportFolder + "CSVLastImported.txt"))
+                    lastimported = DateTime.Parse(File.ReadAllText(exportFolder + "CSVLastImported.txt"));
+                else
+                    File.AppendAllText(exportFolder + "CSVLastImported.txt", lastimported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
+
+                string srid = ConfigurationManager.AppSettings["SRID"];
+                string LargeDataSet = "/api/getdata?username=" + username + "&password=" + password + "&company=" + company + "&featclass=" + featClass + "&startdate=" + lastimported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff") + "&srid=" + srid;
+                String url = integrationServer + LargeDataSet;
+                string loggedUrl = url.Replace("&password=" + password + "&", "&password=****&");
+
+                this.Log.Info("  Attempting to connect to: " + loggedUrl);
+
+                WebRequest request = WebRequest.Create(url);
+                request.Method = "POST";
+                request.ContentLength = 0;
+                WebResponse response = request.GetResponse();
+                using (var streamReader = new StreamReader(response.GetResponseStream(), Encoding.ASCII))
+                {
+                    string str = streamReader.ReadToEnd();
+                    if (str != "")
+                    {
+                        JObject result = (JObject)JsonConvert.DeserializeObject(str);
+                        string jsonData = result["jsonData"].ToString();
+                        if (jsonData != "")
+                        {
+                            Directory.CreateDirectory(exportFolder);
+                            JArray jsonResults = (JArray)JsonConvert.DeserializeObject(jsonData.ToString());
+                            foreach (var asset in jsonResults)
+                            {
+                                this.Log.Info("  Processing foid " + asset["foid"]?.ToString() + " into CSV");
+                                string guid = Guid.NewGuid().ToString().Substring(1, 6);
+                                string fileName = exportFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + guid + ".csv";
+                                WriteHeaders(fileName, ((JToken)jsonResults).First);
+
+                                Dictionary<string, object> Columns = new Dictionary<string, object>();
+                                var Results = "";
+                                var feature = asset["foid"].ToString();
+
+                                var jn = asset.Children<JProperty>();
+                                JObject columns = new JObject();
+                                foreach (var header in asset.Children<JProperty>())
+                                {
+                                    if (header.Name == "json")
+                                    {
+                                        columns = (JObject)JsonConvert.DeserializeObject(header.Value.ToString());
+                                        foreach (var column in columns)
+                                        {
+                                            Results += column.Value?.ToString() + ",";
+                                        }
+                                    }
+                                    else
+                                    {
+                                        Results += header.Value?.ToString() + ",";
+                                    }
+                                }
+
+                                System.IO.File.AppendAllText(fileName, Results.TrimEnd(','));
+
+                                bool downloadimages = ConfigSettings.GetSetting<bool>("DownloadImages", false);
+                                bool jobnameisfolder = false;
+                                if (downloadimages)
+                                {
+                                    foreach (var column in columns)
+                                    {
+                                        if (column.Value.ToString().ToLower().Contains(".jpg"))
+                                        {
+                                            DownloadRequest request2 = new DownloadRequest();
+                                            request2.Company = company;
+                                            request2.Source = String.Format("https://files.example/store/{0}/{1}", company, column.Value);
+                                            request2.Destination = String.Format("{0}/", asset["jobname"]);
+                                            if (!jobnameisfolder)
+                                            {
+                                                request2.Destination = "/"; //only download to the parent. 
+                                            }
+
+                                            string q = ConfigSettings.GetSetting<string>("DownloaderQueue", null);
+                                            string f = DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + guid + ".drf";
+                                            File.WriteAllText(q + f, JsonConvert.SerializeObject(request2));
+                                        }
+                                    }
+                                }
+                            }
+                            DateTime lastImported = (DateTime)jsonResults.LastOrDefault()["modified"].Value<DateTime>();
+                            System.IO.File.WriteAllText(exportFolder + "CSVLastImported.txt", lastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
+                        }
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                this.Log.Error("Error " + ex);
+            }
+            finally
+            {
+                // log the time taken for the process
+                stopwatch.Stop();
+                var ts = stopwatch.Elapsed;
+                // format and display the TimeSpan value.
+                this.Log.Info("  Completed the process in " + stopwatch.Elapsed.ToString());
+            }
+
+            this.Log.Info("API check complete.");
+        }
+
+    }
+}

@@ -1,0 +1,37 @@
+using Carto;
+using Carto.Models;
+using Newtonsoft.Json;
+using System.Collections.Generic;
+
+
+namespace Reflection.Commands
+{
+    public class ExecuteSQL
+    {
+        public static bool Execute(Dictionary<string, string> parameters)
+        {
+            // PostgresSQL must be present and valid JSON even though the array is never run.
+            string[] pgSQL = JsonConvert.DeserializeObject<string[]>(parameters["PostgresSQL"]);
+            string[] sql = JsonConvert.DeserializeObject<string[]>(parameters["CartoSQL"]);
+            CartoHandler ch = new CartoHandler();
+           
+            foreach (string s in sql)
+            {
+                int length = s.Length;
+                // Statements under 1600 characters go as a direct request; longer ones run as a
+                // batch job and are waited on.
+                if (length < 1600)
+                {
+                    long newDate = ch.ExecuteWebRequest(s);
+                }
+                else
+                {
+                    CartoJobResponse response = ch.CreateCartoJob(new[] { s });
+                    bool success = ch.CartoWaitForJob(response, 10);
+                }
+            }
+            // Always reports success; only an exception marks the file as failed.
+            return true;
+        }
+    }
+}

@@ -1,0 +1,316 @@
+using System;
+using System.Runtime.InteropServices;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using Microsoft.Azure.Storage;
+using System.Diagnostics.Contracts;
+using Microsoft.Azure.Storage.File;
+using System.Configuration;
+using Microsoft.Azure.Storage.DataMovement;
+using System.Threading.Tasks;
+using Microsoft.Azure.Storage.Auth;
+using Microsoft.Azure.Storage.Blob;
+using Ionic.Zip;
+using Tasks.Base;
+using Tools.Network;
+
+namespace Unzipper.Tasks
+{
+    // Uploads the converted pointclouds to blob storage
+    public class PointCloudsUploader : TaskBase
+    {
+        /// <summary>
+        /// Construction only logs; all work happens in Execute, which runs under the impersonated
+        /// network credentials.
+        /// </summary>
+        public PointCloudsUploader(Trigger trigger, FileInfo logFile) : base(
+            "Process the uploading of pointclouds", "Performs the uploading of pointclouds.", trigger, logFile)
+        {
+            this.Log.Info("Process the uploading of pointclouds");
+            this.Log.Debug(string.Format("Parameter 'trigger' is '{0}'", trigger.ToString()));
+        }
+        public override void Execute()
+        {
+            this.Log.Info("Processing the unzipping of pointclouds");
+
+            // The impersonation scope covers every share access below, so enumerating and moving
+            // files on the UNC paths must stay inside this using block.
+            using (new Impersonator("cloudstore01", "AZURE", "<password>",
+                 Tools.Network.LogonType.LOGON32_LOGON_NEW_CREDENTIALS, Tools.Network.LogonProvider.LOGON32_PROVIDER_WINNT50))
+            {
+
+
+                string uploadFolder = ConfigurationManager.AppSettings["UploadPointClouds"];
+
+
+
+                // Create stopwatch timer
+                Stopwatch stopWatch = new Stopwatch();
+                stopWatch.Start();
+
+
+                // Retrieve storage account from the app settings
+                // Used to read account name and key
+                string storageName = ConfigurationManager.AppSettings["StorageName"];
+                string storageKey = ConfigurationManager.AppSettings["StorageKey"];
+                StorageCredentials creds = new StorageCredentials(storageName, storageKey);
+                CloudStorageAccount storageAccount = new CloudStorageAccount(creds, true);
+
+                // Create the blob client.
+                CloudBlobClient blobClient = storageAccount.CreateCloudBlobClient();
+
+
+                // Create Container string if not exists
+                string company = ConfigurationManager.AppSettings["Company"].ToString().ToLower();
+                // The container name is the lower-cased company setting plus "-pc", so blob
+                // container naming rules apply to that setting.
+                CloudBlobContainer container = blobClient.GetContainerReference(company + "-pc");
+                container.CreateIfNotExists();
+
+
+                // Each child of the upload folder is a project; only its potree subfolder is read.
+                foreach (string targetFolder in Directory.EnumerateDirectories(uploadFolder))
+                {
+                    // code to upload Folder
+                    string projectFolder = targetFolder.Split('\\').LastOrDefault();
+                    string potreeFolder = targetFolder + "\\potree\\";
+                    if (Directory.Exists(potreeFolder))
+                    {
+                        // loop through the runfolders in the potree folder to copy the folder to the cloud
+                        foreach (string runFolder in Directory.EnumerateDirectories(potreeFolder))
+                        {
+                            // copy the potree files first to the new folder path
+                            if (CheckMarkerFile(runFolder))
+                            {
+                                // Stripping the potree path leaves just the run folder name, which
+                                // becomes the top-level blob directory.
+                                string runFolderName = runFolder.Replace(potreeFolder, "");
+
+
+                                // Copy the potree version to the cloud, overwriting similar files
+                                CloudBlobDirectory cloudDirectory = container.GetDirectoryReference(runFolderName);
+                                // Top-level files go first, each renamed with a ".~" suffix and
+                                // deleted after upload, so a rerun skips whatever is already in
+                                // flight or done.
+                                UploadFiles(runFolder, cloudDirectory);
+
+
+                                // Copy the libs folder
+                                string libsFolder = runFolder + "\\libs";
+                                if (Directory.Exists(libsFolder))
+                                {
+                                    CloudBlobDirectory cloudLibsDirectory = cloudDirectory.GetDirectoryReference("libs");
+                                    UploadFiles(libsFolder, cloudLibsDirectory);
+                                    // UploadFiles sends the loose files and UploadDirectory sends
+                                    // the subfolders; both are needed to cover the whole libs
+                                    // tree.
+                                    UploadDirectory(libsFolder, cloudLibsDirectory);
+                                    // The folder is removed only when no files remain anywhere
+                                    // under it, so anything that failed to upload stays for the
+                                    // next run.
+                                    DeleteEmptyDirectories(libsFolder);
+                                }
+
+
+                                // Copy the pointclouds folder
+                                string pointCloudsFolder = runFolder + "\\pointclouds";
+                                if (Directory.Exists(pointCloudsFolder))
+                                {
+                                    // Only index and index\data\r are uploaded from the
+                                    // pointclouds folder; other subfolders are left on disk and
+                                    // keep the folder from being deleted.
+                                    CloudBlobDirectory cloudPointCloudsIndexDirectory = cloudDirectory.GetDirectoryReference("pointclouds\\index");
+                                    UploadFiles(pointCloudsFolder + "\\index", cloudPointCloudsIndexDirectory);
+                                    CloudBlobDirectory cloudPointCloudsDirectory = cloudDirectory.GetDirectoryReference("pointclouds\\index\\data\\r");
+                                    UploadFiles(pointCloudsFolder + "\\index\\data\\r", cloudPointCloudsDirectory);
+                                    UploadDirectory(pointCloudsFolder + "\\index\\data\\r", cloudPointCloudsDirectory);
+                                    DeleteEmptyDirectories(pointCloudsFolder);
+                                }
+
+                            }
+
+                        }
+                    }
+
+                    // The stopwatch is stopped inside the project loop, so from the second project
+                    // on, the logged time stops growing.
+                    stopWatch.Stop();
+                    this.Log.Info("Total Time taken " + stopWatch.Elapsed.ToString());
+                };
+
+                this.Log.Info("Finished uploading of pointclouds");
+            }
+        }
+
+        /// <summary>
+        /// A run folder is ready only once a top-level file matching convertcomplete.mrk.* exists;
+        /// any suffix after the last dot is accepted.
+        /// </summary>
+        public bool CheckMarkerFile(string runFolder)
+        {
+            string[] files = Directory.EnumerateFiles(runFolder, "convertcomplete.mrk.*", SearchOption.TopDirectoryOnly).ToArray<string>();
+            return (files.Count() > 0);
+        }
+
+        /// <summary>
+        /// The count is recursive, so empty subfolders alone do not block deletion.
+        /// </summary>
+        public void DeleteEmptyDirectories(string directory)
+        {
+            int filecount = Directory.EnumerateFiles(directory, "*", SearchOption.AllDirectories).Count();
+            if (filecount == 0) Directory.Delete(directory, true);
+        }
+
+        /// <summary>
+        /// Uploads each immediate subfolder recursively; files sitting directly in the given folder
+        /// are not handled here.
+        /// </summary>
+        private void UploadDirectory(string potreeFolder, CloudBlobDirectory directory)
+        {
+
+            if (Directory.Exists(potreeFolder))
+            {
+                foreach (string file in Directory.EnumerateDirectories(potreeFolder))
+                {
+                    // rename the folder to make sure the start of the folder has been uploaded
+                    string filename = file.Split('\\').LastOrDefault();
+                    // Folders whose name already contains "~" were claimed by an earlier pass and
+                    // are skipped.
+                    if (!filename.Contains("~"))
+                    {
+                        if (Directory.Exists(file))
+                        {
+                            // Gives a suffix like "~1b2c3d": six characters taken after the first
+                            // hex digit of a new GUID.
+                            string extension = "~" + Guid.NewGuid().ToString().Substring(1, 6);
+                            string sourceFolder = file + extension;
+                            if (Directory.Exists(file))
+                            {
+                                // Renaming claims the folder before upload. The blob path uses the
+                                // original name, so the suffix never reaches storage.
+                                Directory.Move(file, sourceFolder);
+                                if (Directory.Exists(sourceFolder))
+                                {
+                                    CloudBlobDirectory cloudDirectory = directory.GetDirectoryReference(filename);
+                                    if (Directory.Exists(sourceFolder))
+                                    {
+                                        Log.Info("Uploading folder " + sourceFolder);
+                                        // Upload folder to blob
+                                        UploadDirectoryOptions options = new UploadDirectoryOptions() { Recursive = true };
+                                        // This is a process-wide TransferManager setting, so it
+                                        // also affects the other job if both run in the same
+                                        // process.
+                                        TransferManager.Configurations.ParallelOperations = 64;
+                                        DirectoryTransferContext context = new DirectoryTransferContext();
+                                        context.FileTransferred += FileTransferredCallback;
+                                        context.FileFailed += FileFailedCallback;
+                                        context.FileSkipped += FileSkippedCallback;
+                                        context.ShouldOverwriteCallbackAsync += ShouldOverwriteCallback;
+
+                                        Task<TransferStatus> status = null;
+                                        status = TransferManager.UploadDirectoryAsync(sourceFolder, cloudDirectory, options, context);
+                                        status.Wait();
+                                        // The local copy is deleted only when nothing failed or
+                                        // was skipped. Otherwise the renamed "~" folder stays, and
+                                        // later passes skip it because of its name.
+                                        if (status.Result.NumberOfFilesFailed == 0 & status.Result.NumberOfFilesSkipped == 0)
+                                        {
+                                            Directory.Delete(sourceFolder, true);
+                                        }
+                                    }
+                                }
+                            }
+                        }
+                    }
+                }
+            }
+        }
+
+        /// <summary>
+        /// Uploads only the top-level files of the folder, one at a time, each under its original
+        /// name.
+        /// </summary>
+        private void UploadFiles(string potreeFolder, CloudBlobDirectory directory)
+        {
+
+            if (Directory.Exists(potreeFolder))
+            {
+                foreach (string file in Directory.EnumerateFiles(potreeFolder, "*.*"))
+                {
+                    // rename the file to make sure the start of the file has been uploaded
+                    Log.Info("Uploading file " + file);
+
+                    // Files with ".~" in their path are treated as already claimed. The check
+                    // covers the full path, so a ".~" in a parent folder name also skips every
+                    // file.
+                    if (!file.Contains(".~"))
+                    {
+                        string extension = ".~" + Guid.NewGuid().ToString().Substring(1, 6);
+                        string sourceFile = Path.GetFileName(file) + extension;
+                        string targetFile = Path.GetFileName(file);
+
+                        // The rename happens before the upload, so an interrupted upload leaves a
+                        // ".~" file that later passes will not retry.
+                        if (File.Exists(file)) File.Move(file, potreeFolder + "\\" + sourceFile);
+
+                        if (File.Exists(potreeFolder + "\\" + sourceFile))
+                        {
+                            // upload the file to blob
+                            CloudBlockBlob cloudBlockBlob = directory.GetBlockBlobReference(targetFile);
+                            UploadFile(potreeFolder + "\\" + sourceFile, cloudBlockBlob);
+                        }
+                    }
+                }
+            }
+        }
+
+        /// <summary>
+        /// Blocks until the single transfer finishes; a failed transfer surfaces as an exception
+        /// from Wait.
+        /// </summary>
+        private void UploadFile(string file, CloudBlockBlob cloudBlockBlob)
+        {
+            Stopwatch stopWatch = new Stopwatch();
+            stopWatch.Start();
+
+
+            // Upload the file
+            SingleTransferContext context = new SingleTransferContext();
+            context.FileTransferred += FileTransferredCallback;
+            context.FileFailed += FileFailedCallback;
+            context.FileSkipped += FileSkippedCallback;
+            context.ShouldOverwriteCallbackAsync += ShouldOverwriteCallback;
+
+            Task status = null;
+            status = TransferManager.UploadAsync(file, cloudBlockBlob, new UploadOptions(), context);
+            status.Wait();
+
+            // Cleanup - delete the uploaded file, keeping the marker file
+            if (!file.Contains("convertcomplete.mrk")) File.Delete(file);
+
+
+            stopWatch.Stop();
+        }
+
+
+        private async Task<bool> ShouldOverwriteCallback(
+            object source, object dest)
+        {
+            // Always overwrites, so re-uploading a run replaces its existing blobs.
+            return true;
+        }
+
+        private void FileTransferredCallback(object sender, TransferEventArgs e)
+        {
+        }
+        private void FileFailedCallback(object sender, TransferEventArgs e)
+        {
+        }
+        private void FileSkippedCallback(object sender, TransferEventArgs e)
+        {
+        }
+
+
+    }
+}
