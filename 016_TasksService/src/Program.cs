@@ -7,7 +7,7 @@ using System.Reflection;
 using Tasks.Base;
 using Tasks.Configuration;
 using Topshelf;
-using TaskService = Tasks.Service.TaskService;
+using TaskService = Tasks.TaskService;
 
 namespace Tasks.Service
 {

@@ -9,7 +9,7 @@ namespace Tasks.Base.Examples
     /// </summary>
     public class Log4NetTask:TaskBase
     {
-        public Log4NetTask(Trigger trigger, FileInfo logFile, string logConversionPattern):base("Log4NetTask", "Shows the different log4net implementations.", trigger, logFile, logConversionPattern)
+        public Log4NetTask(Trigger trigger, FileInfo logFile):base("Log4NetTask", "Shows the different log4net implementations.", trigger, logFile)
         {
         }
 

@@ -8,7 +8,7 @@ namespace Tasks.Base.Examples
     /// </summary>
     public class SayGoodMorningTask:TaskBase
     {
-        public SayGoodMorningTask(Trigger trigger, FileInfo logFile, string logConversionPattern):base("SayGoodMorningService", "Says hello every morning at 6:00.", trigger, logFile, logConversionPattern)
+        public SayGoodMorningTask(Trigger trigger, FileInfo logFile):base("SayGoodMorningService", "Says hello every morning at 6:00.", trigger, logFile)
         {
         }
 
