@@ -1,4 +1,6 @@
+using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Reflection;
@@ -34,12 +36,14 @@ namespace Tasks.Tests
             Assert.Equal(new[] { "RecordingTask" }, tasks.Select(t => t.Name));
             Assert.Equal(Start.WhenServiceStarts, tasks[0].StartTrigger.Start);
 
-            using (var service = new TaskService(tasks))
-            {
-                service.Start();
-                Assert.True(RecordingTask.Ran.Wait(10000));
-                service.Stop();
-            }
+            var service = new TaskService(tasks);
+            service.Start();
+            Assert.True(RecordingTask.Ran.Wait(10000));
+            // The host stops the service on one thread and disposes it on another; that must not wait on the run lock.
+            System.Threading.Tasks.Task.Run(() => service.Stop()).Wait();
+            var disposing = Stopwatch.StartNew();
+            service.Dispose();
+            Assert.True(disposing.Elapsed < TimeSpan.FromSeconds(10));
         }
     }
 }

@@ -40,8 +40,9 @@ namespace Tasks.Base
             _serviceBase._shouldStop = true;
             _clock.Dispose();
             // Waits up to STOP_TIMEOUT_SECONDS for a running Execute, and carries on whether or
-            // not the lock was taken.
-            Monitor.TryEnter(_lockObject, (int)TimeSpan.FromSeconds(STOP_TIMEOUT_SECONDS).TotalMilliseconds);
+            // not the lock was taken; a lock taken here is let go, so Dispose does not wait on it.
+            if (Monitor.TryEnter(_lockObject, (int)TimeSpan.FromSeconds(STOP_TIMEOUT_SECONDS).TotalMilliseconds))
+                Monitor.Exit(_lockObject);
             _serviceBase._shouldStop = true;
             TaskLog.TaskStatusLogsQueue.Enqueue(new TaskStatusLogs()
             {
