@@ -1,12 +1,13 @@
 using DAL.Extensions;
 using DAL.Models;
+using Newtonsoft.Json;
 using System;
 using System.Data;
 using System.Data.SqlClient;
 
 namespace DAL
 {
-    public class SQLServerHander
+    public class SQLServerHandler
     {
         public string ConnectionString { get; set; }
 
@@ -187,7 +188,7 @@ namespace DAL
             return returnVal;
         }
 
-        public bool ExecuteSQLReturnhBool(string sql)
+        public bool ExecuteSQLReturnBool(string sql)
         {
             SqlConnection cn = new SqlConnection(this.ConnectionString);
             bool returnValue = false;
@@ -243,6 +244,41 @@ namespace DAL
                         // a missing row and non-integer values all return 0.
                         int.TryParse(result.ToString(), out returnValue);
                     }
+                }
+            }
+            catch (SqlException)
+            {
+            }
+            finally
+            {
+                if (cn.State != System.Data.ConnectionState.Closed)
+                {
+                    cn.Close();
+                }
+            }
+
+            return returnValue;
+        }
+
+        public string ExecuteSQLReturnJson(string sql)
+        {
+            SqlConnection cn = new SqlConnection(this.ConnectionString);
+            string returnValue = null;
+
+            try
+            {
+                cn.Open();
+                using (SqlCommand cm = new SqlCommand()
+                {
+                    Connection = cn,
+                    CommandText = sql
+                })
+                using (var rd = cm.ExecuteReader())
+                {
+                    // The rows come back as a JSON array of objects, one property per column; no rows give "".
+                    DataTable rows = new DataTable();
+                    rows.Load(rd);
+                    returnValue = rows.Rows.Count > 0 ? JsonConvert.SerializeObject(rows) : "";
                 }
             }
             catch (SqlException)

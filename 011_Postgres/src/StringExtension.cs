@@ -1,7 +1,7 @@
 using Newtonsoft.Json;
 using System;
 
-public static class StringExtension
+public static partial class StringExtension
 {
     public static string AsPostgresString(this string value)
     {

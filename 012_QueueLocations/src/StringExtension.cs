@@ -1,4 +1,4 @@
-public static class StringExtension
+public static partial class StringExtension
 {
 	/// <summary>
 	/// Appends at most one backslash, so "C:\Work" becomes "C:\Work\" and "C:\Work\" stays

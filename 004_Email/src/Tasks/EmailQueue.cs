@@ -38,7 +38,7 @@ namespace Email.Tasks
 
             Directory.CreateDirectory(digitiserFolder);
             Directory.CreateDirectory(emailFolder);
-            Directory.CreateDirectory(emailFolder + "Attachments");
+            Directory.CreateDirectory(emailFolder + "attachments");
 
             Directory.EnumerateFiles(emailFolder, "*.err").ToList()
                 .ForEach(x => { File.Delete(x); });

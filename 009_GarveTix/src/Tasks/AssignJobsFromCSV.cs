@@ -37,7 +37,7 @@ namespace GarveTix.Tasks
         {
             try
             {
-                string url = "https://portal.example/development-mvclocation/tracker/SaveUploadedFile";
+                string url = ConfigurationManager.AppSettings["PortalServer"] + "/development-mvclocation/tracker/SaveUploadedFile";
                 this.Log.Info("  Uploading:" + file);
                 WebClient wc = new WebClient();
                 wc.UploadFile(url, file);
@@ -161,7 +161,7 @@ namespace GarveTix.Tasks
         private void UpdateAnySHPswithJFLauditUpdates(string assignFolder)
         {
             string sJFLExportFolder = ConfigurationManager.AppSettings["JFLExportFolder"];
-            string[] jflFiles = System.IO.Directory.GetFiles(sJFLExportFolder, "*.JFL", System.IO.SearchOption.TopDirectoryOnly);
+            string[] jflFiles = System.IO.Directory.GetFiles(sJFLExportFolder, "*.jfl", System.IO.SearchOption.TopDirectoryOnly);
 
             if (jflFiles.Length == 0) return;
 
@@ -175,7 +175,7 @@ namespace GarveTix.Tasks
                 string sAssetType = assetInfo[2];
 
                 DesktopExternalDataSource aExternalDataSouce = new DesktopExternalDataSource();
-                aExternalDataSouce.GenericConversion(sJFLExportFolder + "\\*.JFL", targetFile);
+                aExternalDataSouce.GenericConversion(Path.Combine(sJFLExportFolder, "*.jfl"), targetFile);
                 this.Log.Info("  Sync updated applied");
             }
         }
@@ -196,21 +196,21 @@ namespace GarveTix.Tasks
                 ProcessAnySHPstoJFLs(this.assignJobsFolder);
                 UpdateAnySHPswithJFLauditUpdates(this.assignJobsFolder);
                 
-                var files = Directory.EnumerateFiles(this.assignJobsFolder, "*.csv", SearchOption.AllDirectories).Where(s => !s.ToLower().Contains(@"\processed")).ToList();
-                if (files.Count == 0) files = Directory.EnumerateFiles(this.assignJobsFolder, "*.JFL", SearchOption.AllDirectories).Where(s => !s.ToLower().Contains(@"\processed")).ToList();
+                var files = Directory.EnumerateFiles(this.assignJobsFolder, "*.csv", SearchOption.AllDirectories).Where(s => !s.ToLower().Contains(Path.DirectorySeparatorChar + "processed")).ToList();
+                if (files.Count == 0) files = Directory.EnumerateFiles(this.assignJobsFolder, "*.JFL", SearchOption.AllDirectories).Where(s => !s.ToLower().Contains(Path.DirectorySeparatorChar + "processed")).ToList();
                 if (files.Count > 0)
                 {
                     foreach (string file in files)
                     {
                         string fileName = Path.GetFileName(file);
                         string folder = Path.GetDirectoryName(file);
-                        string fieldUser = Path.GetDirectoryName(file).Split(new char[] { '\\' }).Last();
+                        string fieldUser = Path.GetDirectoryName(file).Split(new char[] { Path.DirectorySeparatorChar }).Last();
                         var task = UploadJobs(file);
                         task.Wait();
                         using (WebClient client = new WebClient())
                         {
                             string requestContent = $"/Tracker/ixvetorSchedAssignTaskTordavel?msgId={Guid.NewGuid()}&sTaskType=Generic&sTaskName={Path.GetFileNameWithoutExtension(file) + "-" + uniqueId}&sFieldUser={fieldUser}&sQuery=tblasset&sFilter=LL%7CLat:Lng&sExtra=%20,,&sfiles={Path.GetFileName(file)},&sSpecifiedCompany={sCompany}";
-                            string requestUrl = "https://portal.example/development-mvclocation" + requestContent;
+                            string requestUrl = ConfigurationManager.AppSettings["PortalServer"] + "/development-mvclocation" + requestContent;
                             this.Log.Info($"  Sending Assignment Instruction: {requestUrl}");
                             string responseString = client.DownloadString(requestUrl);
 

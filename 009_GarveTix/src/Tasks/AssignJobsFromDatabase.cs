@@ -32,7 +32,7 @@ namespace GarveTix.Tasks
             FileUploader aUploader = new FileUploader();
             aUploader.Company = this.company;
             aUploader.File = file;
-            aUploader.Host = "https://portal.example/tracker/uploadfile";
+            aUploader.Host = ConfigurationManager.AppSettings["PortalServer"] + "/tracker/uploadfile";
             return await aUploader.SendFile();
         }
 
@@ -45,7 +45,7 @@ namespace GarveTix.Tasks
             try
             {
                 string uniqueId = Guid.NewGuid().ToString().Substring(1, 6);// Used for info and file naming purposes
-                string path = ConfigurationManager.AppSettings["MasterConsolePath"] + "Tordavel Daldarix\\Assignments\\" + (DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + uniqueId)+ ".csv";
+                string path = Path.Combine(ConfigurationManager.AppSettings["MasterConsolePath"], "Tordavel Daldarix", "Assignments", (DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + uniqueId)+ ".csv");
 
                 SQLServerHandler aSQLHandler = new SQLServerHandler();
                 aSQLHandler.ConnectionString = this.intergrationDatabase;

@@ -15,7 +15,7 @@ namespace GarveTix.Tasks
         private readonly string queue = ConfigurationManager.AppSettings["DownloaderQueue"];
         private readonly string downloaderLocation = ConfigurationManager.AppSettings["DownloaderLocation"];
 
-        public Downloader(Tasks.Base.Trigger trigger, System.IO.FileInfo logFile) : base("Downloader", "Performs downloading.", trigger, logFile)
+        public Downloader(Trigger trigger, System.IO.FileInfo logFile) : base("Downloader", "Performs downloading.", trigger, logFile)
         {
             this.Log.Info("Performs downloading.");
             this.Log.Debug(String.Format("Parameter 'trigger' is '{0}'", trigger.ToString()));

@@ -27,7 +27,7 @@ namespace GarveTix.Tasks
         private readonly string intergrationDatabase = ConfigurationManager.AppSettings["IntergrationDatabase"];
         private readonly string exportFolder = ConfigurationManager.AppSettings["CSVExportFolder"];
 
-        public ProcessNewDataIntoCSV(Tasks.Base.Trigger trigger, System.IO.FileInfo logFile) : base("Process New Data Into CSV", "Performs the processing of new data.", trigger, logFile)
+        public ProcessNewDataIntoCSV(Trigger trigger, System.IO.FileInfo logFile) : base("Process New Data Into CSV", "Performs the processing of new data.", trigger, logFile)
         {
             this.Log.Info("Performs the processing of new data.");
             this.Log.Debug(String.Format("Parameter 'trigger' is '{0}'", trigger.ToString()));
@@ -134,7 +134,7 @@ namespace GarveTix.Tasks
                                         {
                                             DownloadRequest request2 = new DownloadRequest();
                                             request2.Company = company;
-                                            request2.Source = String.Format("https://files.example/store/{0}/{1}", company, column.Value);
+                                            request2.Source = String.Format(ConfigurationManager.AppSettings["FileServer"] + "/store/{0}/{1}", company, column.Value);
                                             request2.Destination = String.Format("{0}/", asset["jobname"]);
                                             if (!jobnameisfolder)
                                             {

@@ -11,6 +11,7 @@ using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using System.Runtime.InteropServices;
 using pelrito;
+using pelritoMXD;
 
 namespace GarveTix.Tasks
 {

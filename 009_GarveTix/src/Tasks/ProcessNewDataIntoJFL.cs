@@ -27,7 +27,7 @@ namespace GarveTix.Tasks
         private readonly string intergrationDatabase = ConfigurationManager.AppSettings["IntergrationDatabase"];
         private readonly string exportFolder = ConfigurationManager.AppSettings["JFLExportFolder"];
 
-        public ProcessNewDataIntoJFL(Tasks.Base.Trigger trigger, System.IO.FileInfo logFile) : base("Process New Data Into JFL", "Performs the processing of new data.", trigger, logFile)
+        public ProcessNewDataIntoJFL(Trigger trigger, System.IO.FileInfo logFile) : base("Process New Data Into JFL", "Performs the processing of new data.", trigger, logFile)
         {
             this.Log.Info("Performs the processing of new data.");
             this.Log.Debug(String.Format("Parameter 'trigger' is '{0}'", trigger.ToString()));

@@ -1182,6 +1182,68 @@ namespace Postgres
             }
         }
 
+        public bool DeleteLayerByJobName(string Company, string JobName, string LayerId)
+        {
+            using (NpgsqlConnection conn = new NpgsqlConnection(connectionString))
+            {
+                try
+                {
+                    conn.Open();
+                    string[] DeleteFromTables = new string[] { "tblasset", "tblasset_line", "tblasset_area" };
+
+                    foreach (string DeleteFromTable in DeleteFromTables)
+                    {
+                        string sql = $@"delete from kglobal.{DeleteFromTable} Where company = @company and featclass like @featclass and jobname = @jobname";
+                        NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
+                        cmd.Parameters.AddWithValue("company", Company);
+                        cmd.Parameters.AddWithValue("featclass", $"{LayerId}%");
+                        cmd.Parameters.AddWithValue("jobname", JobName);
+                        cmd.ExecuteNonQuery();
+                    }
+
+                    return true;
+                }
+                catch (Exception)
+                {
+                    return false;
+                }
+                finally { if (conn.State == ConnectionState.Open) conn.Close(); }
+            }
+        }
+
+        public bool DuplicateLayerByJobName(string Company, string JobName, string LayerId, string NewLayerId)
+        {
+            using (NpgsqlConnection conn = new NpgsqlConnection(connectionString))
+            {
+                try
+                {
+                    conn.Open();
+                    string[] DuplicateTables = new string[] { "tblasset", "tblasset_line", "tblasset_area" };
+
+                    foreach (string DuplicateTable in DuplicateTables)
+                    {
+                        string sql = $@"insert into kglobal.{DuplicateTable} (foid, featclass, geom, fielduser, lastedit, json, company, jobName, inspectjson, syncstatus, allowdeletion, kcapdate, created, modified, project, editable, deletable, isdeleted, lastinspectionid)
+                                            Select @newlayerid || replace(foid, @layerid,'') as foid, replace(featclass, @layerid, @newlayerid) as featclass, geom, fielduser, lastedit, json, company, replace(jobname, @layerid, @newlayerid) as jobname, inspectjson, syncstatus, true, kcapdate, created, modified, 
+                                            project, true, true, isdeleted, lastinspectionid From kglobal.{DuplicateTable} Where company = @company and featclass like @featclass and jobname = @jobname";
+                        NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
+                        cmd.Parameters.AddWithValue("company", Company);
+                        cmd.Parameters.AddWithValue("featclass", $"{LayerId}%");
+                        cmd.Parameters.AddWithValue("jobname", JobName);
+                        cmd.Parameters.AddWithValue("layerid", LayerId);
+                        cmd.Parameters.AddWithValue("newlayerid", NewLayerId);
+                        cmd.ExecuteNonQuery();
+                    }
+
+                    return true;
+                }
+                catch (Exception e)
+                {
+                    throw e;
+                }
+                finally { if (conn.State == ConnectionState.Open) conn.Close(); }
+            }
+        }
+
         public bool SetIsDeletedByJobName(string schema, string table, string company, string jobname)
         {
             using (NpgsqlConnection conn = new NpgsqlConnection(connectionString))

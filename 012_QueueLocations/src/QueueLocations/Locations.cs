@@ -27,5 +27,8 @@ namespace QueueLocations
         public static readonly string DataChangesQueue = ConfigurationManager.AppSettings["DataChangesQueue"].AppendBackSlash();
         public static readonly string PortalFolder = ConfigurationManager.AppSettings["PortalFolder"].AppendBackSlash();
         public static readonly string MessageQueue = ConfigurationManager.AppSettings["MessageQueue"].AppendBackSlash();
+        public static readonly string EmailQueue = ConfigurationManager.AppSettings["EmailQueue"].AppendBackSlash();
+        public static readonly string EmailFailed = ConfigurationManager.AppSettings["EmailFailed"].AppendBackSlash();
+        public static readonly string KMaticFolder = ConfigurationManager.AppSettings["KMaticFolder"].AppendBackSlash();
     }
 }

@@ -102,9 +102,36 @@ namespace Tasks.Base
             ((log4net.Repository.Hierarchy.Logger)_textfileLog.Logger).AddAppender(rollingFileAppender);
         }
 
+        /// <summary>
+        /// Adds an appender writing each entry to the table Log of the TasksDatabase connection
+        /// string; without that connection string nothing is added.
+        /// </summary>
         public void AdoNetAppender(ILoggerRepository thisLoggerRepository)
         {
-            
+            var connectionString = System.Configuration.ConfigurationManager.ConnectionStrings["TasksDatabase"];
+            if (connectionString == null)
+            {
+                return;
+            }
+            var hierarchy = (log4net.Repository.Hierarchy.Hierarchy)thisLoggerRepository;
+            hierarchy.Root.Level = log4net.Core.Level.All;
+            hierarchy.Configured = true;
+            AdoNetAppender adoNetAppender = new AdoNetAppender();
+            adoNetAppender.Name = logName + "AdoNetAppender";
+            // One entry per write, so entries reach the table as they are logged.
+            adoNetAppender.BufferSize = 1;
+            adoNetAppender.ConnectionType = typeof(System.Data.SqlClient.SqlConnection).AssemblyQualifiedName;
+            adoNetAppender.ConnectionString = connectionString.ConnectionString;
+            adoNetAppender.CommandText = "INSERT INTO [dbo].[Log] ([Date],[Thread],[Level],[Logger],[Message],[Exception]) VALUES (@log_date, @thread, @log_level, @logger, @message, @exception)";
+            AddDateTimeParameterToAppender(adoNetAppender, "@log_date");
+            AddStringParameterToAppender(adoNetAppender, "@thread", 255, "%thread");
+            AddStringParameterToAppender(adoNetAppender, "@log_level", 50, "%level");
+            AddStringParameterToAppender(adoNetAppender, "@logger", 255, "%logger");
+            AddStringParameterToAppender(adoNetAppender, "@message", 4000, "%message");
+            AddErrorParameterToAppender(adoNetAppender, "@exception", 2000);
+            adoNetAppender.ActivateOptions();
+
+            ((log4net.Repository.Hierarchy.Logger)_textfileLog.Logger).AddAppender(adoNetAppender);
         }
         /// <summary>
         /// Adds a string column filled from the given pattern layout, cut to size characters.

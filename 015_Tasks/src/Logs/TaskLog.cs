@@ -1,8 +1,10 @@
 using System;
 using System.Collections.Concurrent;
+using System.Configuration;
 using System.Data;
 using System.Data.SqlClient;
 using System.Diagnostics;
+using System.Net;
 using System.Net.Mail;
 using System.Threading;
 
@@ -42,6 +44,17 @@ namespace Tasks.Logs
             {
                 try
                 {
+                    using (SqlConnection sqlConnection = new SqlConnection(ConfigurationManager.ConnectionStrings["TasksDatabase"].ConnectionString))
+                    {
+                        sqlConnection.Open();
+                        TaskStatusLogs taskStatusLog;
+                        // Written in the order queued; an entry that fails is left out and the
+                        // drain goes on with the next.
+                        while (TaskStatusLogsQueue.TryDequeue(out taskStatusLog))
+                        {
+                            _SaveTaskLogToDb(sqlConnection, taskStatusLog);
+                        }
+                    }
                 }
                 catch (Exception ex)
                 {
@@ -119,6 +132,23 @@ namespace Tasks.Logs
 
         private void EmailLog(string taskName, SqlConnection sqlConnection)
         {
+            // A failed e-mail is only written to debug output, so the status row is still updated.
+            try
+            {
+                using (SmtpClient smtpClient = new SmtpClient(ConfigurationManager.AppSettings["SMTPHost"], int.Parse(ConfigurationManager.AppSettings["SMTPPort"])))
+                using (MailMessage mailMessage = new MailMessage(ConfigurationManager.AppSettings["TaskLogEmailFrom"], ConfigurationManager.AppSettings["TaskLogEmailTo"]))
+                {
+                    smtpClient.EnableSsl = true;
+                    smtpClient.Credentials = new NetworkCredential(ConfigurationManager.AppSettings["SMTPUsername"], ConfigurationManager.AppSettings["SMTPPassword"]);
+                    mailMessage.Subject = "BackGroundTask " + taskName + " failed";
+                    mailMessage.Body = "BackGroundTask " + taskName + " stopped on an unhandled exception at " + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + ". Its log file holds the exception.";
+                    smtpClient.Send(mailMessage);
+                }
+            }
+            catch (Exception ex)
+            {
+                Debug.WriteLine("BackGroundTask failed to EmailLog for task " + taskName + ex.ToString());
+            }
         }
 
         public void Dispose()
@@ -128,6 +158,7 @@ namespace Tasks.Logs
             if (Monitor.TryEnter(_DequeueToDbLockObject, (int) (new TimeSpan(0, 0, 120).TotalMilliseconds)))
             {
                 _DequeueToDb(new object());
+                Monitor.Exit(_DequeueToDbLockObject);
             }
         }
     }

@@ -555,7 +555,7 @@ namespace Digitiser.Models
             Dictionary<string, object> data = (Dictionary<string, object>)assetData["data"];
             string Company = data["company"].ToString();
             Periods Periods = new Periods();
-            Periods = Periods.GetFrequencies(Company);
+            Periods = GetFrequencies(Company);
             PeriodDetails pf = Periods.FindPeriod(Periods, "12 Months");
 
             data.Add("period", pf.Period);

@@ -4,7 +4,6 @@ using System.Configuration;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
-using Carto.Geometry;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using Reflection.Models;

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Data;
+using System.IO;
 using Reflection.Models;
 
 using Newtonsoft.Json;
@@ -26,6 +27,7 @@ namespace Reflection.Commands
                 string company = parameters["Company"];
 
                 PostgresHandler GDC = new PostgresHandler();
+                CartoHandler hCarto = new CartoHandler();
                 DataTable DayShiftPolys = GDC.GetDayShifts(company);
                 if (DayShiftPolys != null && DayShiftPolys.Rows.Count > 0)
                 {
@@ -36,15 +38,26 @@ namespace Reflection.Commands
 
                         foreach (string Table in Tables)
                         {
+                            // As AssignWorkPackages: stamped here in PostgreSQL, and the CARTO twin
+                            // of the SQL goes as an ExecuteSQL command to the SQL executer queue.
+                            bool Assigned = GDC.AddAttributeInsidePolygon(Table, company, polygon, "shiftnum", shiftnum);
+                            List<string> SQLCarto = new List<string> { hCarto.AddAttributeInsidePolygon(Table, company, polygon, "shiftnum", shiftnum) };
+                            if (Table == "tblasset_line")
+                            {
+                                bool AssignedMiddles = GDC.AddAttributeMiddleInsidePolygon(Table, company, polygon, "shiftnum", shiftnum);
+                                SQLCarto.Add(hCarto.AddAttributeMiddleInsidePolygon(Table, company, polygon, "shiftnum", shiftnum));
+                            }
+
+                            string path = SQLExecuter.Models.QueueLocations.SQLExecuterQueue;
+                            Directory.CreateDirectory(path);
+                            ReflectionCommand CommandFile = new ReflectionCommand();
+                            CommandFile.Command = "ExecuteSQL";
+                            CommandFile.Parameters = new JArray(new JObject(new JProperty("PostgresSQL", ""), new JProperty("CartoSQL", SQLCarto)));
+                            File.AppendAllText(StringExtension.GetUniqueFilename(path, "AssignDayShifts-" + shiftnum, "sql"), JsonConvert.SerializeObject(CommandFile));
                         }
                     }
                 }
-                else
-                {
-                    // Returns true only when no day-shift rows come back. When rows exist, the
-                    // result stays false.
-                    retval = true;
-                }
+                retval = true;
             }
             catch (Exception ex)
             {

@@ -67,7 +67,7 @@ namespace Reflection.Commands
                             }
 
                             //  WRITE TO FILE
-                            string path = @"C:\daldarix\Digitiser\SQLExecuter\";
+                            string path = SQLExecuter.Models.QueueLocations.SQLExecuterQueue;
 
                             Directory.CreateDirectory(path);
 

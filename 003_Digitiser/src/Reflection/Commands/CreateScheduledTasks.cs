@@ -40,7 +40,7 @@ namespace Reflection.Commands
                         // "Civils,J1-7,J1,jobname|PM-J1/PM-%,WorksID:7".
                         string newEntry = string.Format("Civils,{0}-{1},{0},jobname|PM-{0}/PM-%,WorksID:{1}", jobname, workspackageid);
                         
-                        string ScheduledTasksForAssetCollectionPath = String.Format(@"C:\daldarix\Docs\WebData\{0}\K-ScheduledTasks.csv", company);
+                        string ScheduledTasksForAssetCollectionPath = String.Format(System.Configuration.ConfigurationManager.AppSettings["KPortalDataPath"] + @"\{0}\K-ScheduledTasks.csv", company);
                         // The file is read again on every row, so entries added earlier in this
                         // loop are also caught as duplicates. A missing file throws.
                         string ScheduledTasksForAssetCollection = File.ReadAllText(ScheduledTasksForAssetCollectionPath);

@@ -73,10 +73,7 @@ namespace BRIRERA.Tasks
         private long CountFTPImages()
         {
             FTPHandler ftp = new FTPHandler(ftpServer, ftpUsername, ftpPassword);
-            // The result of FileCount is discarded and 0 is returned, so the comparison uses 0 for
-            // the FTP side.
-            ftp.FileCount(ftpPath);
-            return 0;
+            return ftp.FileCount(ftpPath);
         }
 
     }

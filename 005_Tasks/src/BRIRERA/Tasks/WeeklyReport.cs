@@ -48,7 +48,7 @@ namespace BRIRERA.Tasks
             /////////////////////////////////
 
             //Get the export file name and path
-            string sExportFileName = pelritoUtils.GetMyKmaticFolder() + @"\Temp\FullDump.JFL";
+            string sExportFileName = pelritoUtils.GetMyKmaticFolder() + @"\temp\FullDump.JFL";
 
             //Get the data to be extracted
             DateTime dfrom = new DateTime(2016, 1, 1);

@@ -1,5 +1,8 @@
+using System.Configuration;
 using System.Linq;
 using Twilio;
+using Twilio.Clients;
+using Twilio.Http;
 using Twilio.Rest.Api.V2010.Account;
 using Twilio.Types;
 
@@ -7,13 +10,14 @@ namespace Messaging.Models
 {
     public class TwilioWhatsappHandler
     {
-        // Find your Account Sid and Token at: https://twilio.com/console
-        const string accountSid = "YOUR_TWILIO_ACCOUNT_SID";
-        const string authToken = "YOUR_TWILIO_AUTH_TOKEN";
+        // The Account Sid, Token and API address come from the settings.
+        static readonly string accountSid = ConfigurationManager.AppSettings["TwilioAccountSid"];
+        static readonly string authToken = ConfigurationManager.AppSettings["TwilioAuthToken"];
 
         public bool SendMessage(string recipient, string message)
         {
             TwilioClient.Init(accountSid, authToken);
+            TwilioClient.SetRestClient(new TwilioRestClient(accountSid, authToken, httpClient: new SystemNetHttpClient(new System.Net.Http.HttpClient(new TwilioAddressHandler()))));
             var messageResource = Twilio.Rest.Api.V2010.Account.MessageResource.Create(
                 to: new PhoneNumber("whatsapp:" + recipient),
                 from: new PhoneNumber("WhatsApp:+15555550100"),

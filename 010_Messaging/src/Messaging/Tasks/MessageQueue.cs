@@ -4,7 +4,6 @@ using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Runtime.CompilerServices;
-using Digitiser.Services;
 using Messaging.Models;
 using Microsoft.Win32;
 using Newtonsoft.Json;
@@ -29,7 +28,7 @@ namespace Messaging.Tasks
             string MessageQueue = Locations.MessageQueue;
             Directory.CreateDirectory(Repository);
             Directory.CreateDirectory(MessageQueue);
-            Directory.CreateDirectory(MessageQueue + "Attachments");
+            Directory.CreateDirectory(MessageQueue + "attachments");
 
             //Remove the err files
             Directory.EnumerateFiles(MessageQueue, "*.err").ToList().ForEach(x => File.Delete(x));

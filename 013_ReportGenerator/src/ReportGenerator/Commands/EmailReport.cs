@@ -81,7 +81,7 @@ namespace ReportGenerator.Commands
                                     email.Sender = "report.alert@reports.example";
                                     email.Recipients = parameters["Recipients"];
                                     email.Subject = parameters["Subject"];
-                                    string templatefile = AppContext.BaseDirectory + @"templates\SENDEMAIL-LoneWorkerAlert.html";
+                                    string templatefile = Path.Combine(AppContext.BaseDirectory, @"templates\SENDEMAIL-LoneWorkerAlert.html");
                                     string emailBody = File.ReadAllText(templatefile);
                                     email.Body = parameters["Body"];
                                     email.Attachments = parameters["FileName"];

@@ -43,8 +43,8 @@ namespace Unzipper.Tasks
                 var accountName = ConfigurationManager.AppSettings["StorageName"];
                 var accountKey = ConfigurationManager.AppSettings["StorageKey"];
                 var storageCredentials = new StorageCredentials(accountName, accountKey);
-                // The true argument makes the account use HTTPS endpoints.
-                var cloudStorageAccount = new CloudStorageAccount(storageCredentials, true);
+                // The BlobEndpoint and FileEndpoint settings give the account's endpoints.
+                var cloudStorageAccount = new CloudStorageAccount(storageCredentials, new Uri(ConfigurationManager.AppSettings["BlobEndpoint"]), null, null, new Uri(ConfigurationManager.AppSettings["FileEndpoint"]));
                 var fileClient = cloudStorageAccount.CreateCloudFileClient();
                 var fileShareName = ConfigurationManager.AppSettings["BelroNiaShare"].ToLower();
                 var pointCloudFolder = ConfigurationManager.AppSettings["BelroNiaFolder"].ToString();
@@ -65,7 +65,7 @@ namespace Unzipper.Tasks
                     {
                         // The folder name relative to sourceFolder, used as the cloud directory
                         // name; this relies on sourceFolder having no trailing backslash.
-                        var pc = directory.Replace(sourceFolder + "\\", "");
+                        var pc = directory.Replace(sourceFolder + Path.DirectorySeparatorChar, "");
 
                         var ztestpc = rootDir.GetDirectoryReference(pointCloudFolder + "\\ztest-pc\\" + pc);
                         ztestpc.CreateIfNotExists();
@@ -114,7 +114,7 @@ namespace Unzipper.Tasks
             var fileNames = Directory.EnumerateDirectories(potreeFolder);
             foreach (var item in fileNames)
             {
-                var destDir = item.Split('\\').LastOrDefault();
+                var destDir = item.Split('\\', '/').LastOrDefault();
 
                 // Skips folders that already carry a ~ suffix from an earlier rename.
                 if (destDir.Contains("~"))

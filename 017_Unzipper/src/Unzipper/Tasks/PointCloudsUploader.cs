@@ -55,7 +55,7 @@ namespace Unzipper.Tasks
                 string storageName = ConfigurationManager.AppSettings["StorageName"];
                 string storageKey = ConfigurationManager.AppSettings["StorageKey"];
                 StorageCredentials creds = new StorageCredentials(storageName, storageKey);
-                CloudStorageAccount storageAccount = new CloudStorageAccount(creds, true);
+                CloudStorageAccount storageAccount = new CloudStorageAccount(creds, new Uri(ConfigurationManager.AppSettings["BlobEndpoint"]), null, null, new Uri(ConfigurationManager.AppSettings["FileEndpoint"]));
 
                 // Create the blob client.
                 CloudBlobClient blobClient = storageAccount.CreateCloudBlobClient();
@@ -85,7 +85,7 @@ namespace Unzipper.Tasks
                             {
                                 // Stripping the potree path leaves just the run folder name, which
                                 // becomes the top-level blob directory.
-                                string runFolderName = runFolder.Replace(potreeFolder, "");
+                                string runFolderName = runFolder.Replace(potreeFolder, "").TrimStart('/');
 
 
                                 // Copy the potree version to the cloud, overwriting similar files
@@ -174,7 +174,7 @@ namespace Unzipper.Tasks
                 foreach (string file in Directory.EnumerateDirectories(potreeFolder))
                 {
                     // rename the folder to make sure the start of the folder has been uploaded
-                    string filename = file.Split('\\').LastOrDefault();
+                    string filename = file.Split('\\', '/').LastOrDefault();
                     // Folders whose name already contains "~" were claimed by an earlier pass and
                     // are skipped.
                     if (!filename.Contains("~"))

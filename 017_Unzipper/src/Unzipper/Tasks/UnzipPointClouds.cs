@@ -92,7 +92,7 @@ namespace Unzipper.Tasks
                                         // The trailing backslash makes the prefix check below
                                         // match whole folder names only, so "acme2" does not pass
                                         // as being inside "acme".
-                                        string extractFolder = Path.GetFullPath(unzipFolder + company).TrimEnd('\\') + "\\";
+                                        string extractFolder = Path.GetFullPath(unzipFolder + company).TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar;
                                         foreach (ZipEntry entry in zip)
                                         {
                                             string entryPath = Path.GetFullPath(Path.Combine(extractFolder, entry.FileName));
@@ -116,14 +116,14 @@ namespace Unzipper.Tasks
                                     string storageName = ConfigurationManager.AppSettings["StorageName"];
                                     string storageKey = ConfigurationManager.AppSettings["StorageKey"];
                                     StorageCredentials creds = new StorageCredentials(storageName, storageKey);
-                                    CloudStorageAccount storageAccount = new CloudStorageAccount(creds, true);
+                                    CloudStorageAccount storageAccount = new CloudStorageAccount(creds, new Uri(ConfigurationManager.AppSettings["BlobEndpoint"]), null, null, new Uri(ConfigurationManager.AppSettings["FileEndpoint"]));
 
                                     // Create the file client.
                                     CloudFileClient fileClient = storageAccount.CreateCloudFileClient();
 
                                     // Remove the filepath from the folder to calculate the sharename etcc - target the cloud first
                                     // assumes the root and the store name are the same
-                                    string shareFolder = folder.ToLower().Replace("\\\\cloudstore01.file.core.example\\","");
+                                    string shareFolder = folder.ToLower().Replace(ConfigurationManager.AppSettings["FileShareRoot"], "").Replace('/', '\\');
                                     string shareName = shareFolder.Split('\\').FirstOrDefault().ToString();
                                     // For example, "share1\proj-pc" gives the share "share1" and
                                     // the path "proj-pc\", and the upload goes to

@@ -1,0 +1,16 @@
+namespace Carto.Models
+{
+    /// <summary>
+    /// A CARTO Batch API job as the API reports it on creation and on each status read.
+    /// </summary>
+    public class CartoJobResponse
+    {
+        public string job_id { get; set; }
+        public string user { get; set; }
+        public string status { get; set; }
+        public object query { get; set; }
+        public string created_at { get; set; }
+        public string updated_at { get; set; }
+        public string failed_reason { get; set; }
+    }
+}
