@@ -97,7 +97,7 @@ def open_database(catalog):
 
 
 def run_batch(db, sql, params):
-    """Runs each statement; returns a list of (columns, rows, rowcount) per statement."""
+    """Runs each statement; returns (columns, rows, row count, TDS command) per statement."""
     if PROC.match(sql):
         store_procedure(db, sql)
         return [(None, None, -1, 0)]
@@ -106,7 +106,7 @@ def run_batch(db, sql, params):
         if re.match(r"(?i)^SET\s+\w+", statement) and not re.match(r"(?i)^SET\s+\w+\s*=", statement):
             continue  # session options (SET NOCOUNT ON, ...) change nothing here
         try:
-            cursor = db.execute(statement, {k: v for k, v in params.items() if re.search("@" + k + r"\b", statement)})
+            cursor = db.execute(statement, {k: v for k, v in params.items() if re.search("@" + re.escape(k) + r"\b", statement)})
             if cursor.description:
                 rows = cursor.fetchall()
                 results.append((columns(db, statement, cursor.description, rows), rows, len(rows), 0xC1))
@@ -115,8 +115,27 @@ def run_batch(db, sql, params):
                 command = {"INSERT": 0xC3, "DELETE": 0xC4, "UPDATE": 0xC5}.get(verb, 0)
                 results.append((None, None, cursor.rowcount if command else -1, command))
         except sqlite3.Error as e:
+            if "non-constant default" in str(e):
+                add_column_with_default(db, statement)
+                results.append((None, None, -1, 0))
+                continue
             raise SqlError(str(e), next((n for text, n in ERRORS if text in str(e)), 50000))
     return results
+
+
+def add_column_with_default(db, statement):
+    """ALTER TABLE ... ADD col type NOT NULL DEFAULT (GETDATE()): SQLite takes no such default on an added
+    column, so the column is added, filled, and a trigger fills it on each insert that leaves it empty."""
+    m = re.match(r"(?is)^ALTER\s+TABLE\s+(.+?)\s+ADD\s+(?:COLUMN\s+)?(\S+)\s+(.*?)\s*(?:NOT\s+NULL\s+)?DEFAULT\s*(\(.*\))\s*;?$",
+                 statement)
+    if m is None:
+        raise SqlError("The stand-in cannot add this column: " + statement, 50000)
+    table, column, kind, default = m.groups()
+    trigger = '"%s_%s_default"' % (table.strip('" '), column.strip('" '))
+    db.execute("ALTER TABLE %s ADD COLUMN %s %s" % (table, column, kind))
+    db.execute("UPDATE %s SET %s = %s" % (table, column, default))
+    db.execute("CREATE TRIGGER %s AFTER INSERT ON %s FOR EACH ROW WHEN NEW.%s IS NULL BEGIN UPDATE %s SET %s = %s "
+               "WHERE rowid = NEW.rowid; END" % (trigger, table, column, table, column, default))
 
 
 def columns(db, statement, description, rows):
@@ -417,7 +436,6 @@ class Handler(socketserver.BaseRequestHandler):
         return bytes(head + b"\xff" + body)
 
     def login(self, payload):
-        r = Reader(payload)
         self.packet_size = min(max(struct.unpack_from("<I", payload, 8)[0], 512), 32767)
         offset, length = struct.unpack_from("<HH", payload, 68)
         catalog = payload[offset:offset + length * 2].decode("utf-16-le") or "master"

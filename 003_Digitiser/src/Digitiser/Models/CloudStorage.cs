@@ -16,7 +16,7 @@ namespace Digitiser.Models
     /// The Azure file share named by Share, in the storage account of the StorageName and StorageKey
     /// settings at the FileEndpoint setting's address (as 017's uploads reach it). Remote
     /// paths are folders and file names joined with backslashes or slashes. Each CopyFile sets
-    /// Success, LogMessage, Error (the failed transfer) and Elapsed.
+    /// Success, LogMessage, Error (its InnerException the cause of a failed transfer) and Elapsed.
     /// </summary>
     public class CloudStorage
     {
@@ -33,6 +33,7 @@ namespace Digitiser.Models
             try
             {
                 CloudFileDirectory directory = Root();
+                directory.Share.CreateIfNotExists();
                 foreach (string part in Parts(folder))
                 {
                     directory = directory.GetDirectoryReference(part);
@@ -49,8 +50,8 @@ namespace Digitiser.Models
             catch (Exception error)
             {
                 Success = false;
-                Error = error;
                 LogMessage = string.Format("Transfer Failed {0} -> {1}.", file, folder);
+                Error = new Exception(LogMessage, error);
             }
             Elapsed = stopwatch.Elapsed;
         }
