@@ -528,6 +528,8 @@ namespace Postgres
                     cmd.Parameters.AddWithValue("company", company);
                     cmd.Parameters.AddWithValue("featclass", "JM-WorksPackage");
                     cmd.Parameters.AddWithValue("project", project);
+                    // Npgsql 4 reads no PostGIS type: the columns come back as text (geom as its hex form).
+                    cmd.AllResultTypesAreUnknown = true;
                     NpgsqlDataAdapter da = new NpgsqlDataAdapter(cmd);
 
                     DataTable dt = new DataTable();
@@ -584,6 +586,8 @@ namespace Postgres
                     NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
                     cmd.Parameters.AddWithValue("company", company);
                     cmd.Parameters.AddWithValue("featclass", "JM-WorksPackage");
+                    // Npgsql 4 reads no PostGIS type: the columns come back as text (geom as its hex form).
+                    cmd.AllResultTypesAreUnknown = true;
                     NpgsqlDataAdapter da = new NpgsqlDataAdapter(cmd);
 
                     DataTable dt = new DataTable();
@@ -612,6 +616,8 @@ namespace Postgres
                     NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
                     cmd.Parameters.AddWithValue("company", company);
                     cmd.Parameters.AddWithValue("featclass", "JM-DayShift");
+                    // Npgsql 4 reads no PostGIS type: the columns come back as text (geom as its hex form).
+                    cmd.AllResultTypesAreUnknown = true;
                     NpgsqlDataAdapter da = new NpgsqlDataAdapter(cmd);
 
                     DataTable dt = new DataTable();

@@ -41,9 +41,7 @@ namespace Digitiser.Models
                 }
                 CloudFile cloudFile = directory.GetFileReference(Path.GetFileName(file));
                 SingleTransferContext context = new SingleTransferContext { ShouldOverwriteCallbackAsync = (source, dest) => Task.FromResult(true) };
-                // From a stream: the path form opens the file through Windows' own calls.
-                using (FileStream stream = File.OpenRead(file))
-                    TransferManager.UploadAsync(stream, cloudFile, new UploadOptions(), context).Wait();
+                TransferManager.UploadAsync(file, cloudFile, new UploadOptions(), context).Wait();
                 Success = true;
                 LogMessage = string.Format("Transfer Succeeded {0} -> {1}.", file, cloudFile.Uri.AbsolutePath);
             }
