@@ -161,7 +161,7 @@ namespace Unzipper.Tests
         [Fact]
         public void FixFileNamesPutsAHyphenBeforeTheLast28Characters()
         {
-            var folder = NewFolder("scan-pc");
+            var folder = NewFolder("scan-PC");
             Write(folder, "SITE0001_scan_20240101_120000_abcdefgh.lep");
 
             Fix.Value.Execute();

@@ -30,8 +30,9 @@ namespace Unzipper.Tasks
             {
                 var potreeFolder = ConfigurationManager.AppSettings["UnzipPointClouds"];
 
-                // Folder paths containing "-pc" in any case are matched, as in UnzipPointClouds.
-                var directories = Directory.EnumerateDirectories(potreeFolder).Where(x => x.ToLower().Contains("-pc")).ToList();
+                // The match is case sensitive, so only folder paths containing "-PC" in upper case
+                // are renamed here, unlike the other tasks which look for "-pc".
+                var directories = Directory.EnumerateDirectories(potreeFolder).Where(x => x.Contains("-PC")).ToList();
                 foreach (var itemDir in directories)
                 {
                     // A ~pause.txt file in a folder makes every task skip that folder for this
