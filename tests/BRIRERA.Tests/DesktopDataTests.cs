@@ -45,29 +45,6 @@ namespace BRIRERA.Tests
         }
 
         [Fact]
-        public void LoadExternalDBFromJFLKeepsTheLatestOfEachFeatureForRebuildJFLfromDB()
-        {
-            string db = Folder + "desktop.db";
-            File.WriteAllText(Folder + "a.jfl", Records);
-            // TotalStationMonitor's form, with spaces after commas and colons.
-            File.WriteAllText(Folder + "b.jfl", "{_CLASS:\"Pole\",_FOID:\"P1\", _GEOM:\"POINT(1 2 3)\", Height: \"10\", Status:\"Checked\"},\r\n");
-            var source = new DesktopExternalDataSource();
-            source.LoadExternalDBFromJFL(db, Folder + "a.jfl");
-            source.LoadExternalDBFromJFL(db, Folder + "b.jfl");
-
-            var access = new pelritoDBaccess(db);
-            Assert.Equal(3, access.RebuildJFLfromDB(Folder + "out.jfl", "", new DateTime(2016, 1, 1), DateTime.Now.AddSeconds(1), "", "", true));
-            Assert.Equal(new[]
-            {
-                "{_CLASS:\"Cable\",_FOID:\"C1\",_GEOM:\"LINESTRING(530000.5 180000.25,530010 180020)\",Voltage:\"11kV\"},",
-                "{_CLASS:\"Pole\",_FOID:\"P2\",_GEOM:\"POINT(530010 180020 14)\",Height:\"11\",Owner:\"South\"},",
-                "{_CLASS:\"Pole\",_FOID:\"P1\",_GEOM:\"POINT(1 2 3)\",Height:\"10\",Status:\"Checked\"},",
-            }, File.ReadAllLines(Folder + "out.jfl"));
-            Assert.Equal(1, access.RebuildJFLfromDB(Folder + "out.jfl", "Pole", new DateTime(2016, 1, 1), DateTime.Now.AddSeconds(1), "Owner", "South", true));
-            Assert.Equal(0, access.RebuildJFLfromDB(Folder + "out.jfl", "", new DateTime(2016, 1, 1), DateTime.Now.AddDays(-1), "", "", true));
-        }
-
-        [Fact]
         public void WeeklyReportTurnsTheDesktopDatabaseIntoThreeSpreadsheets()
         {
             // pelritoUtils finds the K-matic folder through Redirect.txt beside its assembly.

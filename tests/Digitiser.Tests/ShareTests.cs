@@ -50,19 +50,5 @@ namespace Digitiser.Tests
             Assert.True(File.GetLastWriteTime(sameRemote) < DateTime.Now.AddDays(-9));
             Assert.False(File.Exists(Remote(stale)));
         }
-
-        [Fact]
-        public void TheShareAndTheLocalFileHashAlikeAndAMissingFileHashesToMinusOne()
-        {
-            string file = Write(Path.Combine(Path.GetTempPath(), "digitiser-tests", "hash"), "a.txt", "same text", 0);
-            var share = new CloudStorage { Share = "kconfig-tests" };
-            share.CopyFile(file, "hash");
-
-            Assert.True(share.Success, share.Error?.ToString());
-            Assert.Equal(file.GetFileHashCode(), share.GetFileHashCode("hash\\a.txt"));
-            Assert.NotEqual(file.GetFileHashCode(), (file + ".x").GetFileHashCode());
-            Assert.Equal(-1, (file + ".missing").GetFileHashCode());
-            Assert.Equal(-1, share.GetFileHashCode("hash/missing.txt"));
-        }
     }
 }

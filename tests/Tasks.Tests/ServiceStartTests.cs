@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
-using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Threading;
@@ -10,14 +9,17 @@ using Xunit;
 
 namespace Tasks.Tests
 {
-    /// <summary>A task of the test assembly that only records that it ran.</summary>
-    public class RecordingTask : TaskBase
+    /// <summary>Catches SayGoodMorningTask's trace line.</summary>
+    public class MorningListener : TraceListener
     {
-        public static readonly ManualResetEventSlim Ran = new ManualResetEventSlim();
+        public readonly ManualResetEventSlim Heard = new ManualResetEventSlim();
 
-        public RecordingTask(Trigger trigger, FileInfo logFile) : base("RecordingTask", "Records its run.", trigger, logFile) { }
+        public override void Write(string message) { }
 
-        public override void Execute() => Ran.Set();
+        public override void WriteLine(string message)
+        {
+            if (message == "Good morning trace!") Heard.Set();
+        }
     }
 
     public class ServiceStartTests
@@ -33,12 +35,15 @@ namespace Tasks.Tests
         {
             // The entries without a schedule flag, with an unknown type and with an empty log path are skipped.
             var tasks = LoadTasksFromApplicationConfig();
-            Assert.Equal(new[] { "RecordingTask" }, tasks.Select(t => t.Name));
+            Assert.Equal(new[] { "SayGoodMorningService" }, tasks.Select(t => t.Name));
             Assert.Equal(Start.WhenServiceStarts, tasks[0].StartTrigger.Start);
 
+            var listener = new MorningListener();
+            Trace.Listeners.Add(listener);
             var service = new TaskService(tasks);
             service.Start();
-            Assert.True(RecordingTask.Ran.Wait(10000));
+            Assert.True(listener.Heard.Wait(10000));
+            Trace.Listeners.Remove(listener);
             // The host stops the service on one thread and disposes it on another; that must not wait on the run lock.
             System.Threading.Tasks.Task.Run(() => service.Stop()).Wait();
             var disposing = Stopwatch.StartNew();

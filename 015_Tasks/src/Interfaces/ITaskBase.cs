@@ -1,5 +1,3 @@
-using System;
-
 namespace Tasks.Interfaces
 {
     /// <summary>
@@ -7,10 +5,5 @@ namespace Tasks.Interfaces
     /// </summary>
     public interface ITaskBase
     {
-        Guid Id { get; }
-        string Name { get; }
-        string Description { get; }
-        void Execute();
-        void Stop();
     }
 }

@@ -6,11 +6,6 @@ namespace Carto.Models
     public class CartoJobResponse
     {
         public string job_id { get; set; }
-        public string user { get; set; }
         public string status { get; set; }
-        public object query { get; set; }
-        public string created_at { get; set; }
-        public string updated_at { get; set; }
-        public string failed_reason { get; set; }
     }
 }
