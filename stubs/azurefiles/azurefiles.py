@@ -1,18 +1,17 @@
 #!/usr/bin/env python3
 """Azure Files stand-in: the File service REST calls that Microsoft.Azure.Storage.File 11.2.3 and
-DataMovement 2.0.4 make for the Unzipper uploads (shares, directories, file create, put range,
-properties, metadata, get, list), stored into a local folder: <root>/<share>/<path>. Path-style
+DataMovement 2.0.4 make for the Unzipper and Digitiser uploads (share, directory and file create, put
+range, properties, get), stored into a local folder: <root>/<share>/<path>. Path-style
 URLs: http://127.0.0.1:10004/<account>/<share>/<path>. Requests are not signature-checked.
 
     python3 azurefiles.py ROOT [PORT]
 """
-import email.utils, hashlib, os, shutil, sys, time, urllib.parse
+import email.utils, hashlib, os, sys, time, urllib.parse
 from http.server import BaseHTTPRequestHandler, ThreadingHTTPServer
-from xml.sax.saxutils import escape
 
 ROOT = os.path.abspath(sys.argv[1] if len(sys.argv) > 1 else "azurefiles")
 PORT = int(sys.argv[2]) if len(sys.argv) > 2 else 10004
-PROPS = {}  # local path -> {header: value} for content properties and metadata set by clients
+PROPS = {}  # local path -> {header: value} for content properties set by clients
 KEPT = ("content-type", "content-encoding", "content-language", "content-disposition", "cache-control", "content-md5")
 
 
@@ -57,16 +56,11 @@ class Handler(BaseHTTPRequestHandler):
         h.update(PROPS.get(path, {}))
         return h
 
-    def keep(self, path, kinds):
+    def keep(self, path):
         props = PROPS.setdefault(path, {})
-        if "metadata" in kinds:
-            for k in [k for k in props if k.startswith("x-ms-meta-")]:
-                del props[k]
         for k, v in self.headers.items():
             k = k.lower()
-            if k.startswith("x-ms-meta-") and "metadata" in kinds:
-                props[k] = v
-            elif k.startswith("x-ms-content-") and k[5:] in KEPT and "properties" in kinds:
+            if k.startswith("x-ms-content-") and k[5:] in KEPT:
                 props[k[5:]] = v
 
     def parent_ok(self):
@@ -87,13 +81,7 @@ class Handler(BaseHTTPRequestHandler):
             if not self.parent_ok():
                 return self.error(404, "ParentNotFound")
             os.mkdir(self.local)
-            self.keep(self.local, ("metadata",))
             return self.reply(201, self.stamp(self.local))
-        if comp == "metadata":
-            if not os.path.exists(self.local):
-                return self.error(404, "ResourceNotFound")
-            self.keep(self.local, ("metadata",))
-            return self.reply(200, self.stamp(self.local))
         if os.path.isdir(self.local) or not self.parent_ok():
             return self.error(404, "ParentNotFound") if not self.parent_ok() else self.error(409, "ResourceTypeMismatch")
         if comp == "range":
@@ -110,13 +98,13 @@ class Handler(BaseHTTPRequestHandler):
             if self.headers.get("x-ms-content-length"):
                 with open(self.local, "r+b") as f:
                     f.truncate(int(self.headers["x-ms-content-length"]))
-            self.keep(self.local, ("properties",))
+            self.keep(self.local)
             return self.reply(200, self.stamp(self.local))
         # Create File: an empty file of x-ms-content-length bytes, replacing one already there.
         with open(self.local, "wb") as f:
             f.truncate(int(self.headers.get("x-ms-content-length") or 0))
         PROPS.pop(self.local, None)
-        self.keep(self.local, ("metadata", "properties"))
+        self.keep(self.local)
         return self.reply(201, self.stamp(self.local))
 
     def do_HEAD(self):
@@ -125,20 +113,14 @@ class Handler(BaseHTTPRequestHandler):
     def do_GET(self):
         if not self.parse():
             return
-        restype, comp = self.query.get("restype"), self.query.get("comp")
+        restype = self.query.get("restype")
         if restype in ("share", "directory"):
             if not os.path.isdir(self.local):
                 return self.error(404, "ShareNotFound" if restype == "share" else "ResourceNotFound")
-            if comp == "list":
-                return self.list()
             return self.reply(200, self.stamp(self.local))
         if not os.path.isfile(self.local):
             return self.error(404, "ResourceNotFound")
         size = os.path.getsize(self.local)
-        if comp == "rangelist":
-            ranges = "<Range><Start>0</Start><End>%d</End></Range>" % (size - 1) if size else ""
-            body = ('<?xml version="1.0" encoding="utf-8"?><Ranges>%s</Ranges>' % ranges).encode()
-            return self.reply(200, dict(self.stamp(self.local), **{"x-ms-content-length": str(size)}), body)
         first, last, status = 0, size - 1, 200
         wanted = self.headers.get("x-ms-range") or self.headers.get("Range")
         if wanted and size:
@@ -153,39 +135,6 @@ class Handler(BaseHTTPRequestHandler):
             h["Content-Range"] = "bytes %d-%d/%d" % (first, last, size)
         h["Content-Length"] = str(last - first + 1)  # HEAD: the length a GET would send
         return self.reply(status, h, body)
-
-    def list(self):
-        prefix = self.query.get("prefix", "")
-        items = []
-        for name in sorted(os.listdir(self.local)):
-            if not name.startswith(prefix):
-                continue
-            path = os.path.join(self.local, name)
-            if os.path.isdir(path):
-                items.append("<Directory><Name>%s</Name><Properties /></Directory>" % escape(name))
-            else:
-                items.append("<File><Name>%s</Name><Properties><Content-Length>%d</Content-Length></Properties></File>"
-                             % (escape(name), os.path.getsize(path)))
-        body = ('<?xml version="1.0" encoding="utf-8"?><EnumerationResults><Prefix>%s</Prefix><Entries>%s</Entries>'
-                '<NextMarker /></EnumerationResults>' % (escape(prefix), "".join(items))).encode()
-        return self.reply(200, {"Content-Type": "application/xml"}, body)
-
-    def do_DELETE(self):
-        if not self.parse():
-            return
-        restype = self.query.get("restype")
-        if not os.path.exists(self.local):
-            return self.error(404, "ShareNotFound" if restype == "share" else "ResourceNotFound")
-        if restype == "share":
-            shutil.rmtree(self.local)
-        elif restype == "directory":
-            if os.listdir(self.local):
-                return self.error(409, "DirectoryNotEmpty")
-            os.rmdir(self.local)
-        else:
-            os.remove(self.local)
-        PROPS.pop(self.local, None)
-        return self.reply(202)
 
     def log_message(self, fmt, *args):
         sys.stderr.write("%s %s\n" % (self.log_date_time_string(), fmt % args))

@@ -1,7 +1,7 @@
 #!/usr/bin/env python3
 """Twilio REST API stand-in (not Twilio): takes the Messages call the Twilio client library makes,
-POST /2010-04-01/Accounts/{AccountSid}/Messages.json, and keeps each message as a JSON file
-{sid}.json in a folder. Listens on 127.0.0.1; the TwilioApiUrl setting points the client here.
+POST /2010-04-01/Accounts/{AccountSid}/Messages.json, and keeps each message as a JSON file {sid}.json
+in a folder; a To that holds no phone number (E.164, with or without whatsapp:) is refused, as Twilio does. Listens on 127.0.0.1; the TwilioApiUrl setting points the client here.
 Usage: twilio_standin.py [port] [folder]   (defaults 8102, /var/tmp/backend/twilio/messages)"""
 import base64, json, os, re, sys, uuid
 from datetime import datetime, timezone
@@ -39,6 +39,8 @@ class Handler(BaseHTTPRequestHandler):
         to, sender, body = (form.get(k, [""])[0] for k in ("To", "From", "Body"))
         if not to:
             return self.error(400, 21604, "A 'To' phone number is required.")
+        if not re.match(r"^(whatsapp:)?\+?[1-9]\d{1,14}$", to):
+            return self.error(400, 21211, "Invalid 'To' Phone Number: %s" % to)
         if not sender:
             return self.error(400, 21603, "A 'From' phone number is required.")
         if not body and "MediaUrl" not in form:

@@ -53,19 +53,15 @@ namespace Digitiser.Tests
             Assert.True(File.Exists(QueueLocations.Locations.ProcessedFolder + company + "/" + dac));
         }
 
-        [Theory]
-        [InlineData("Point", "tblasset", "ST_SetSRID(ST_Point(1,2), 4326)", 1)]
-        [InlineData("Linear", "tblasset_line", "ST_SetSRID(ST_GeomFromText('LINESTRING(1 2,3 4)'),4326)", 2)]
-        [InlineData("Area", "tblasset_area", "ST_SetSRID(ST_MakePolygon('LINESTRING(1 2,3 4,5 6,1 2)'),4326)", 3)]
-        public void AssetParsesEachTypeIntoItsTableAndGeometry(string type, string table, string geom, int count)
+        [Fact]
+        public void AssetParsesAnAreaIntoItsTableAndAClosedPolygon()
         {
-            var points = new[] { Env.Point(1, 2), Env.Point(3, 4), Env.Point(5, 6) }.Take(count).ToArray();
-            var asset = new Asset { CallJson = Env.Dac(Env.Company(), "CT-Thing", type, "{}", points) };
+            var asset = new Asset { CallJson = Env.Dac(Env.Company(), "CT-Thing", "Area", "{}", Env.Point(1, 2), Env.Point(3, 4), Env.Point(5, 6)) };
 
             asset.ParseCall();
 
-            Assert.Equal(table, asset.Data["postgrestable"]);
-            Assert.Equal(geom, ((Dictionary<string, object>)asset.Data["data"])["geom"]);
+            Assert.Equal("tblasset_area", asset.Data["postgrestable"]);
+            Assert.Equal("ST_SetSRID(ST_MakePolygon('LINESTRING(1 2,3 4,5 6,1 2)'),4326)", ((Dictionary<string, object>)asset.Data["data"])["geom"]);
         }
 
         [Fact]

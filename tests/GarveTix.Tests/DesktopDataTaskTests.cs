@@ -92,11 +92,13 @@ namespace GarveTix.Tests
             Directory.CreateDirectory(audits);
             Shapefile.WriteAllFeatures(new[] { new Feature(new Point(-1.5, 53.8), new AttributesTable { { "FOID", "P1" }, { "HEIGHT", "12" } }) }, Shapes + "Poles.shp");
             Link(assign + "alice/Poles/Poles.lnk", Shapes + "Poles.shp");
-            File.WriteAllText(audits + "audit.jfl", "{_CLASS:\"Poles\",_FOID:\"P1\",_GEOM:\"POINT(-1.5 53.8)\",HEIGHT:\"15\"},\r\n");
+            File.WriteAllText(audits + "audit.jfl", "{_CLASS:\"Poles\",_FOID:\"P1\",_GEOM:\"POINT(-1.5 53.8)\",HEIGHT:\"15\"},\r\n" +
+                "{_CLASS:\"Hydrants\",_FOID:\"H9\",_GEOM:\"POINT(-1.6 53.9)\",HEIGHT:\"7\"},\r\n");
 
             Run<AssignJobsFromCSV>();
 
-            // The shapefile became alice's job, uploaded and assigned to her; the audit record then updated the shapefile.
+            // The shapefile became alice's job, uploaded and assigned to her; the audit record of its class then
+            // updated the shapefile, and the record of another class stayed out of it.
             string job = File.ReadAllText(assign + "alice/Processed/Poles.JFL");
             Assert.Contains("_FOID:\"P1\"", job);
             Assert.Contains("HEIGHT:\"12\"", job);

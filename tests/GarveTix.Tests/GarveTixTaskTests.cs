@@ -61,11 +61,20 @@ namespace GarveTix.Tests
             return feature;
         }
 
-        internal static SqlConnection Sql(string sql)
+        /// <summary>Runs the SQL, its values given as @p0, @p1, ... on the integration database.</summary>
+        internal static SqlConnection Sql(string sql, params object[] values)
         {
             var connection = new SqlConnection(ConfigurationManager.AppSettings["IntergrationDatabase"]);
             connection.Open();
-            if (sql != null) new SqlCommand(sql, connection).ExecuteNonQuery();
+            if (sql != null)
+            {
+                var command = new SqlCommand(sql, connection);
+                for (int i = 0; i < values.Length; i++)
+                {
+                    command.Parameters.AddWithValue("@p" + i, values[i]);
+                }
+                command.ExecuteNonQuery();
+            }
             return connection;
         }
 
@@ -195,7 +204,7 @@ namespace GarveTix.Tests
         public void TotalStationMonitorWritesAndUploadsTheQueryRowsAsJFL()
         {
             string folder = Empty("JFLExportFolder");
-            Sql("DROP TABLE IF EXISTS dbo.TotalStationReading; CREATE TABLE dbo.TotalStationReading (StationID int, m_SiteName nvarchar(50), m_StationId int, m_StationName nvarchar(50), dH float, dN float, dE float, X float, Y float, Z float, MinLogTime datetime, MaxLogTime datetime); " +
+            Sql("DELETE FROM dbo.TotalStationReading; " +
                 "INSERT INTO dbo.TotalStationReading VALUES (7, 'Bridge', 3, 'P3', 0.001, 0.002, 0.003, 430000.5, 433000.25, 12.5, '2026-12-01T08:00:00', '2026-12-01T09:30:00')").Dispose();
 
             Run<TotalStationMonitor>();
@@ -230,13 +239,14 @@ namespace GarveTix.Tests
         public void AssignJobsFromDatabaseExportsAssignedRowsUploadsThemAndClearsTheFlag()
         {
             string assignments = Empty("MasterConsolePath") + "Tordavel Daldarix/Assignments/";
-            Sql("DROP TABLE IF EXISTS dbo.NewMeterReading; CREATE TABLE dbo.NewMeterReading (id int IDENTITY(1,1), company nvarchar(50), meter nvarchar(50), assigned bit); " +
-                "INSERT INTO dbo.NewMeterReading (company, meter, assigned) VALUES ('" + Company + "', 'M1, west', 1), ('" + Company + "', 'M2', 0), ('other', 'M3', 1)").Dispose();
+            Sql("DELETE FROM dbo.NewMeterReading; " +
+                "INSERT INTO dbo.NewMeterReading (company, meter, assigned) VALUES (@p0, 'M1, west', 1), (@p0, 'M2', 0), ('other', 'M3', 1)", Company).Dispose();
 
             Run<AssignJobsFromDatabase>();
 
             string file = Directory.GetFiles(assignments, "*.csv").Single();
-            Assert.Equal(new[] { "id,company,meter,assigned", "1," + Company + ",\"M1, west\",True" }, File.ReadAllLines(file));
+            // The id goes on from earlier runs: each line is compared from its second column.
+            Assert.Equal(new[] { "company,meter,assigned", Company + ",\"M1, west\",True" }, File.ReadAllLines(file).Select(line => line.Substring(line.IndexOf(',') + 1)));
             Assert.Equal(File.ReadAllText(file), File.ReadAllText(PortalStore + Company + "/" + Path.GetFileName(file)));
             using (var connection = Sql(null))
                 Assert.Equal(0, (int)new SqlCommand("SELECT COUNT(*) FROM dbo.NewMeterReading WHERE assigned = 1", connection).ExecuteScalar());

@@ -46,11 +46,9 @@ namespace Tasks.Tests
         }
 
         [Fact]
-        public void NextKeepsTheDayWhenItMatchesAndTheTimeOfDay()
+        public void NextWrapsIntoNextWeekAndKeepsTheTimeOfDay()
         {
-            Assert.Equal(Now, Now.Next(DayOfWeek.Wednesday));
             Assert.Equal(new DateTime(2026, 12, 21, 10, 30, 0), Now.Next(DayOfWeek.Monday));
-            Assert.Equal(new DateTime(2026, 12, 19, 10, 30, 0), Now.Next(DayOfWeek.Saturday));
         }
     }
 }

@@ -184,7 +184,8 @@ namespace Unzipper.Tests
         [Fact]
         public void APausedFolderIsLeftAlone()
         {
-            var folder = NewFolder("scan-pc");
+            // -pc for the unzip, repro and delme tasks, -PC for FixFileNames: each task reaches the folder.
+            var folder = NewFolder("scan-pc-PC");
             Zip(folder + "/acme~scan1.zip", "a.txt");
             Write(folder, "~pause.txt", "beta~scan2.repro", "old.delme", "SITE0001_scan_20240101_120000_abcdefgh.lep");
             File.SetLastWriteTime(folder + "/old.delme", DateTime.Now.AddYears(-1));

@@ -64,7 +64,7 @@ namespace Unzipper.Tasks
                     if (Directory.Exists(potreeFolder))
                     {
                         // The folder name relative to sourceFolder, used as the cloud directory
-                        // name; this relies on sourceFolder having no trailing backslash.
+                        // name; this relies on sourceFolder having no trailing separator.
                         var pc = directory.Replace(sourceFolder + Path.DirectorySeparatorChar, "");
 
                         var ztestpc = rootDir.GetDirectoryReference(pointCloudFolder + "\\ztest-pc\\" + pc);

@@ -89,7 +89,7 @@ namespace Unzipper.Tasks
 
                                     using (ZipFile zip = ZipFile.Read(folder + "\\" + sourceFile))
                                     {
-                                        // The trailing backslash makes the prefix check below
+                                        // The trailing separator makes the prefix check below
                                         // match whole folder names only, so "acme2" does not pass
                                         // as being inside "acme".
                                         string extractFolder = Path.GetFullPath(unzipFolder + company).TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar;
