@@ -55,8 +55,14 @@ namespace Carto
             while (true)
             {
                 job = JsonConvert.DeserializeObject<CartoJobResponse>(Send(client => client.DownloadString(JobUrl("/" + job.job_id))));
-                if (job.status == "done") return true;
-                if (job.status == "failed" || job.status == "cancelled" || DateTime.Now > until) return false;
+                if (job.status == "done")
+                {
+                    return true;
+                }
+                if (job.status == "failed" || job.status == "cancelled" || DateTime.Now > until)
+                {
+                    return false;
+                }
                 Thread.Sleep(1000);
             }
         }
@@ -90,10 +96,18 @@ namespace Carto
             return true;
         }
 
+        public bool UpdateInspectJson(string table, string company, string foid, string inspectJson)
+        {
+            Query($"update {table} set inspectjson = {Literal(inspectJson)} where company = {Literal(company)} and foid = {Literal(foid)}");
+            return true;
+        }
+
         public bool DeleteLayerByJobName(string company, string jobName, string layerId)
         {
             foreach (string table in Tables)
+            {
                 Query($"delete from {table} where company = {Literal(company)} and featclass like {Literal(layerId + "%")} and jobname = {Literal(jobName)}");
+            }
             return true;
         }
 
@@ -101,9 +115,11 @@ namespace Carto
         {
             string layer = Literal(layerId), newLayer = Literal(newLayerId);
             foreach (string table in Tables)
+            {
                 Query($@"insert into {table} (foid, featclass, the_geom, fielduser, lastedit, json, company, jobname, inspectjson, syncstatus, allowdeletion, kcapdate, created, modified, project, editable, deletable, isdeleted, lastinspectionid)
                     select {newLayer} || replace(foid, {layer}, ''), replace(featclass, {layer}, {newLayer}), the_geom, fielduser, lastedit, json, company, replace(jobname, {layer}, {newLayer}), inspectjson, syncstatus, true, kcapdate, created, modified,
                     project, true, true, isdeleted, lastinspectionid from {table} where company = {Literal(company)} and featclass like {Literal(layerId + "%")} and jobname = {Literal(jobName)}");
+            }
             return true;
         }
 
@@ -119,7 +135,9 @@ namespace Carto
             string find = $"select {key} from {table} where {foidField} = {Literal(data["foid"].ToString())} order by {key} desc limit 1";
             CartoResponse found = Query(find);
             if (found.total_rows == 0)
+            {
                 found = Query($"insert into {table} ({foidField}) values ({Literal(data["foid"].ToString())}) returning {key}");
+            }
             int id = found.Rows[0].cartodb_id;
 
             // As in PostgresHandler.InsertAsset: the asset tables take their known columns, other tables every key.
@@ -140,16 +158,28 @@ namespace Carto
                 {
                     return request(client);
                 }
-                catch (WebException e) when (e.Response != null)
+                catch (WebException e)
                 {
+                    if (e.Response == null)
+                    {
+                        throw;
+                    }
                     using (var reader = new System.IO.StreamReader(e.Response.GetResponseStream()))
+                    {
                         throw new Exception("CARTO: " + string.Join("; ", JObject.Parse(reader.ReadToEnd())["error"].Values<string>()), e);
+                    }
                 }
             }
         }
 
-        private string JobUrl(string job) => sqlApi + "/job" + job + "?api_key=" + Uri.EscapeDataString(apiKey);
+        private string JobUrl(string job)
+        {
+            return sqlApi + "/job" + job + "?api_key=" + Uri.EscapeDataString(apiKey);
+        }
 
-        private static string Literal(string value) => "'" + value.Replace("'", "''") + "'";
+        private static string Literal(string value)
+        {
+            return "'" + value.Replace("'", "''") + "'";
+        }
     }
 }

@@ -18,16 +18,22 @@ namespace DAL.Extensions
             using (var writer = new StreamWriter(file))
             {
                 if (header)
+                {
                     writer.WriteLine(string.Join(delimiter, Enumerable.Range(0, reader.FieldCount).Select(i => Field(reader.GetName(i), delimiter))));
+                }
                 while (reader.Read())
+                {
                     writer.WriteLine(string.Join(delimiter, Enumerable.Range(0, reader.FieldCount).Select(i => Field(reader[i]?.ToString(), delimiter))));
+                }
             }
         }
 
         private static string Field(string value, string delimiter)
         {
             if (value.Contains(delimiter) || value.Contains("\"") || value.Contains("\n") || value.Contains("\r"))
+            {
                 return "\"" + value.Replace("\"", "\"\"") + "\"";
+            }
             return value;
         }
     }

@@ -54,8 +54,13 @@ namespace DAL.Models
 
         private static object Raw(object value)
         {
-            if (value is JValue jValue) return jValue.Value;
-            return value is JToken token ? token.ToString(Formatting.None) : value;
+            JValue jValue = value as JValue;
+            if (jValue != null)
+            {
+                return jValue.Value;
+            }
+            JToken token = value as JToken;
+            return token != null ? token.ToString(Formatting.None) : value;
         }
 
         private static string Name(object name)
@@ -65,16 +70,31 @@ namespace DAL.Models
 
         private static string SqlType(object value)
         {
-            if (value is bool) return "[bit]";
-            if (value is long || value is int) return "[bigint]";
-            if (value is double || value is decimal || value is float) return "[float]";
-            if (value is DateTime) return "[datetime]";
+            if (value is bool)
+            {
+                return "[bit]";
+            }
+            if (value is long || value is int)
+            {
+                return "[bigint]";
+            }
+            if (value is double || value is decimal || value is float)
+            {
+                return "[float]";
+            }
+            if (value is DateTime)
+            {
+                return "[datetime]";
+            }
             return "[nvarchar](max)";
         }
 
         private static string Literal(object value, string dataType)
         {
-            if (value == null || value is DBNull) return "NULL";
+            if (value == null || value is DBNull)
+            {
+                return "NULL";
+            }
             switch (dataType)
             {
                 case "System.Boolean":
@@ -91,7 +111,7 @@ namespace DAL.Models
                 case "System.DateTime":
                     return "'" + Convert.ToDateTime(value, CultureInfo.InvariantCulture).ToString("yyyy-MM-ddTHH:mm:ss.fff", CultureInfo.InvariantCulture) + "'";
                 default:
-                    string text = value is DateTime date ? date.ToString("yyyy-MM-ddTHH:mm:ss.fffffff", CultureInfo.InvariantCulture) : Convert.ToString(value, CultureInfo.InvariantCulture);
+                    string text = value is DateTime ? ((DateTime)value).ToString("yyyy-MM-ddTHH:mm:ss.fffffff", CultureInfo.InvariantCulture) : Convert.ToString(value, CultureInfo.InvariantCulture);
                     return "N'" + text.Replace("'", "''") + "'";
             }
         }

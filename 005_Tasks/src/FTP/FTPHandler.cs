@@ -25,17 +25,26 @@ namespace FTP
         {
             using (var response = Request(folder, WebRequestMethods.Ftp.ListDirectory))
             using (var reader = new StreamReader(response.GetResponseStream()))
+            {
                 return reader.ReadToEnd().Split(new[] { '\r', '\n' }, StringSplitOptions.RemoveEmptyEntries).Count();
+            }
         }
 
         public bool FileExists(string path)
         {
             try
             {
-                using (Request(path, WebRequestMethods.Ftp.GetFileSize)) return true;
+                using (Request(path, WebRequestMethods.Ftp.GetFileSize))
+                {
+                    return true;
+                }
             }
-            catch (WebException e) when ((e.Response as FtpWebResponse)?.StatusCode == FtpStatusCode.ActionNotTakenFileUnavailable)
+            catch (WebException e)
             {
+                if ((e.Response as FtpWebResponse)?.StatusCode != FtpStatusCode.ActionNotTakenFileUnavailable)
+                {
+                    throw;
+                }
                 return false;
             }
         }
@@ -45,11 +54,16 @@ namespace FTP
             var request = Create(remotePath, WebRequestMethods.Ftp.UploadFile);
             using (var file = File.OpenRead(localPath))
             using (var upload = request.GetRequestStream())
+            {
                 file.CopyTo(upload);
+            }
             using (request.GetResponse()) { }
         }
 
-        private FtpWebResponse Request(string path, string method) => (FtpWebResponse)Create(path, method).GetResponse();
+        private FtpWebResponse Request(string path, string method)
+        {
+            return (FtpWebResponse)Create(path, method).GetResponse();
+        }
 
         private FtpWebRequest Create(string path, string method)
         {

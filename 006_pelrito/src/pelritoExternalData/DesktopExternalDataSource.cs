@@ -22,9 +22,13 @@ namespace pelritoExternalData
         public void GenericConversion(string sSource, string sTarget)
         {
             if (sSource.ToUpper().EndsWith(".SHP"))
+            {
                 File.WriteAllText(sTarget, string.Concat(ShapefileToJFL(sSource)));
+            }
             else if (sTarget.ToUpper().EndsWith(".SHP"))
-                JFLsIntoShapefile(JFLFiles(sSource).SelectMany(ReadJFL).ToList(), sTarget);
+            {
+                JFLsIntoShapefile(JFLFiles(sSource).SelectMany(ReadJFL).Where(r => r.ContainsKey("_CLASS") && r["_CLASS"].Equals(Path.GetFileNameWithoutExtension(sTarget), StringComparison.OrdinalIgnoreCase)).ToList(), sTarget);
+            }
         }
 
         /// <summary>Stores each record of the JFL in the table of its class, keyed by _FOID (a later load replaces it).</summary>
@@ -39,7 +43,9 @@ namespace pelritoExternalData
                     Execute(db, "CREATE TABLE IF NOT EXISTS " + table + " (\"_CLASS\" TEXT, \"_FOID\" TEXT PRIMARY KEY, \"_GEOM\" TEXT, \"_LOADED\" TEXT)");
                     var columns = new HashSet<string>(pelritoDBaccess.Columns(db, record["_CLASS"]), StringComparer.OrdinalIgnoreCase);
                     foreach (var name in record.Keys.Where(n => !columns.Contains(n)))
+                    {
                         Execute(db, "ALTER TABLE " + table + " ADD COLUMN " + pelritoDBaccess.Quote(name) + " TEXT");
+                    }
 
                     var values = record.ToList();
                     values.Add(new KeyValuePair<string, string>("_LOADED", loaded));
@@ -47,7 +53,10 @@ namespace pelritoExternalData
                     {
                         cmd.CommandText = "INSERT OR REPLACE INTO " + table + " (" + string.Join(",", values.Select(v => pelritoDBaccess.Quote(v.Key))) +
                             ") VALUES (" + string.Join(",", values.Select((v, i) => "@p" + i)) + ")";
-                        for (int i = 0; i < values.Count; i++) cmd.Parameters.AddWithValue("@p" + i, values[i].Value);
+                        for (int i = 0; i < values.Count; i++)
+                        {
+                            cmd.Parameters.AddWithValue("@p" + i, values[i].Value);
+                        }
                         cmd.ExecuteNonQuery();
                     }
                 }
@@ -68,14 +77,22 @@ namespace pelritoExternalData
             foreach (string line in File.ReadAllLines(sJFL).Where(l => l.Trim().StartsWith("{")))
             {
                 var record = new Dictionary<string, string>();
-                foreach (Match field in JFLField.Matches(line)) record[field.Groups[1].Value] = field.Groups[2].Value;
-                if (record.Count > 0) yield return record;
+                foreach (Match field in JFLField.Matches(line))
+                {
+                    record[field.Groups[1].Value] = field.Groups[2].Value;
+                }
+                if (record.Count > 0)
+                {
+                    yield return record;
+                }
             }
         }
 
         /// <summary>One JFL line: {name:"value",...},</summary>
-        internal static string JFLLine(IEnumerable<KeyValuePair<string, string>> fields) =>
-            "{" + string.Join(",", fields.Select(f => pelritoUtils.mkJSONpair(f.Key, f.Value))) + "},\r\n";
+        internal static string JFLLine(IEnumerable<KeyValuePair<string, string>> fields)
+        {
+            return "{" + string.Join(",", fields.Select(f => pelritoUtils.mkJSONpair(f.Key, f.Value))) + "},\r\n";
+        }
 
         private static IEnumerable<string> JFLFiles(string sSource)
         {
@@ -92,7 +109,8 @@ namespace pelritoExternalData
             {
                 number++;
                 var names = feature.Attributes.GetNames();
-                string foid = FoidField(names) is string f ? Text(feature.Attributes[f]) : number.ToString();
+                string foidField = FoidField(names);
+                string foid = foidField != null ? Text(feature.Attributes[foidField]) : number.ToString();
                 var fields = new List<KeyValuePair<string, string>>
                 {
                     new KeyValuePair<string, string>("_CLASS", sClass),
@@ -118,21 +136,33 @@ namespace pelritoExternalData
             var keys = features.Select((ft, i) => foidField != null ? Text(ft.Attributes[foidField]) : (i + 1).ToString()).ToList();
             foreach (var record in records)
             {
-                string foid = record.TryGetValue("_FOID", out var f) ? f : "";
+                string f;
+                string foid = record.TryGetValue("_FOID", out f) ? f : "";
                 int index = keys.IndexOf(foid);
                 var feature = index >= 0 ? features[index] : new Feature(null, new AttributesTable(fields.ToDictionary(n => n, n => (object)"")));
                 foreach (var name in fields)
                 {
                     string key = name == foidField ? "_FOID" : record.Keys.FirstOrDefault(k => FieldName(k).Equals(name, StringComparison.OrdinalIgnoreCase));
-                    if (key != null && record.ContainsKey(key)) feature.Attributes[name] = As(feature.Attributes[name], record[key]);
+                    if (key != null && record.ContainsKey(key))
+                    {
+                        feature.Attributes[name] = As(feature.Attributes[name], record[key]);
+                    }
                 }
-                if (record.TryGetValue("_GEOM", out var geom) && FromWKT(geom) is Geometry g) feature.Geometry = g;
+                string geom;
+                Geometry g = record.TryGetValue("_GEOM", out geom) ? FromWKT(geom) : null;
+                if (g != null)
+                {
+                    feature.Geometry = g;
+                }
                 if (index < 0 && feature.Geometry != null) { features.Add(feature); keys.Add(foid); }
             }
             Shapefile.WriteAllFeatures(features, sShapefile);
         }
 
-        private static string FoidField(string[] names) => names.FirstOrDefault(n => n.Equals("FOID", StringComparison.OrdinalIgnoreCase));
+        private static string FoidField(string[] names)
+        {
+            return names.FirstOrDefault(n => n.Equals("FOID", StringComparison.OrdinalIgnoreCase));
+        }
 
         private static string FieldName(string key)
         {
@@ -140,12 +170,18 @@ namespace pelritoExternalData
             return key.Length > 10 ? key.Substring(0, 10) : key;
         }
 
-        private static string Text(object value) => Convert.ToString(value, CultureInfo.InvariantCulture) ?? "";
+        private static string Text(object value)
+        {
+            return Convert.ToString(value, CultureInfo.InvariantCulture) ?? "";
+        }
 
         /// <summary>The text as the type the field already holds (a shapefile field keeps its type).</summary>
         private static object As(object current, string text)
         {
-            if (current == null || current is string) return text;
+            if (current == null || current is string)
+            {
+                return text;
+            }
             try { return Convert.ChangeType(text, current.GetType(), CultureInfo.InvariantCulture); }
             catch (Exception) { return current; }
         }
@@ -153,31 +189,50 @@ namespace pelritoExternalData
         /// <summary>The pelrito form: POINT(x y z), LINESTRING(x y z,...), POLYGON(x y z,...) (outer ring).</summary>
         internal static string ToWKT(Geometry geometry)
         {
-            if (geometry == null || geometry.IsEmpty) return "";
+            if (geometry == null || geometry.IsEmpty)
+            {
+                return "";
+            }
             Geometry part = geometry.GetGeometryN(0);
-            var coordinates = part is Polygon p ? p.ExteriorRing.Coordinates : part.Coordinates;
+            Polygon p = part as Polygon;
+            var coordinates = p != null ? p.ExteriorRing.Coordinates : part.Coordinates;
             string type = part is Point ? "POINT" : part is Polygon ? "POLYGON" : "LINESTRING";
             return type + "(" + string.Join(",", coordinates.Select(c => Number(c.X) + " " + Number(c.Y) + (double.IsNaN(c.Z) ? "" : " " + Number(c.Z)))) + ")";
         }
 
-        private static string Number(double d) => d.ToString("R", CultureInfo.InvariantCulture);
+        private static string Number(double d)
+        {
+            return d.ToString("R", CultureInfo.InvariantCulture);
+        }
 
         /// <summary>Reads the pelrito form and the usual WKT of a point, line or polygon (rings joined).</summary>
         internal static Geometry FromWKT(string wkt)
         {
             int open = wkt.IndexOf('(');
-            if (open < 0) return null;
+            if (open < 0)
+            {
+                return null;
+            }
             var coordinates = wkt.Substring(open).Replace("(", "").Replace(")", "").Split(',')
                 .Select(c => c.Split(new[] { ' ' }, StringSplitOptions.RemoveEmptyEntries).Select(n => double.Parse(n, CultureInfo.InvariantCulture)).ToArray())
                 .Where(n => n.Length >= 2)
                 .Select(n => (Coordinate)new CoordinateZ(n[0], n[1], n.Length > 2 ? n[2] : double.NaN)).ToList();
-            if (coordinates.Count == 0) return null;
+            if (coordinates.Count == 0)
+            {
+                return null;
+            }
             var factory = GeometryFactory.Default;
             string type = wkt.Substring(0, open).Trim().ToUpper();
-            if (type.StartsWith("POINT")) return factory.CreatePoint(coordinates[0]);
+            if (type.StartsWith("POINT"))
+            {
+                return factory.CreatePoint(coordinates[0]);
+            }
             if (type.StartsWith("POLY"))
             {
-                if (!coordinates[0].Equals2D(coordinates[coordinates.Count - 1])) coordinates.Add(coordinates[0].Copy());
+                if (!coordinates[0].Equals2D(coordinates[coordinates.Count - 1]))
+                {
+                    coordinates.Add(coordinates[0].Copy());
+                }
                 return factory.CreatePolygon(coordinates.ToArray());
             }
             return factory.CreateLineString(coordinates.ToArray());

@@ -35,7 +35,10 @@ namespace pelritoExternalData
                 foreach (string table in Tables(db).Where(t => sClass == "" || t == sClass))
                 {
                     var columns = Columns(db, table);
-                    if (sField != "" && !columns.Contains(sField)) continue;
+                    if (sField != "" && !columns.Contains(sField))
+                    {
+                        continue;
+                    }
                     using (var cmd = db.CreateCommand())
                     {
                         cmd.CommandText = "SELECT * FROM " + Quote(table) + " WHERE \"_LOADED\" BETWEEN @from AND @to" +
@@ -44,6 +47,7 @@ namespace pelritoExternalData
                         cmd.Parameters.AddWithValue("@to", DBDate(dTo));
                         cmd.Parameters.AddWithValue("@value", sValue);
                         using (var reader = cmd.ExecuteReader())
+                        {
                             while (reader.Read())
                             {
                                 writer.Write(DesktopExternalDataSource.JFLLine(Enumerable.Range(0, reader.FieldCount)
@@ -51,6 +55,7 @@ namespace pelritoExternalData
                                     .Select(i => new KeyValuePair<string, string>(reader.GetName(i), reader.GetString(i)))));
                                 written++;
                             }
+                        }
                     }
                 }
             }
@@ -65,9 +70,15 @@ namespace pelritoExternalData
             return db;
         }
 
-        internal static string DBDate(DateTime d) => d.ToString("yyyy-MM-dd HH:mm:ss");
+        internal static string DBDate(DateTime d)
+        {
+            return d.ToString("yyyy-MM-dd HH:mm:ss");
+        }
 
-        internal static string Quote(string name) => "\"" + name.Replace("\"", "\"\"") + "\"";
+        internal static string Quote(string name)
+        {
+            return "\"" + name.Replace("\"", "\"\"") + "\"";
+        }
 
         private static List<string> Tables(SqliteConnection db)
         {
@@ -76,7 +87,12 @@ namespace pelritoExternalData
             {
                 cmd.CommandText = "SELECT name FROM sqlite_master WHERE type = 'table' ORDER BY name";
                 using (var reader = cmd.ExecuteReader())
-                    while (reader.Read()) tables.Add(reader.GetString(0));
+                {
+                    while (reader.Read())
+                    {
+                        tables.Add(reader.GetString(0));
+                    }
+                }
             }
             return tables;
         }
@@ -88,7 +104,12 @@ namespace pelritoExternalData
             {
                 cmd.CommandText = "PRAGMA table_info(" + Quote(table) + ")";
                 using (var reader = cmd.ExecuteReader())
-                    while (reader.Read()) columns.Add(reader.GetString(1));
+                {
+                    while (reader.Read())
+                    {
+                        columns.Add(reader.GetString(1));
+                    }
+                }
             }
             return columns;
         }

@@ -402,6 +402,30 @@ namespace Postgres
             }
         }
 
+        public bool UpdateInspectJson(string table, string company, string foid, string inspectJson)
+        {
+            using (NpgsqlConnection conn = new NpgsqlConnection(connectionString))
+            {
+                try
+                {
+                    conn.Open();
+                    string sql = $@"update kglobal.{table} set inspectjson = @inspectjson where company = @company and foid = @foid";
+                    NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
+                    cmd.Parameters.AddWithValue("inspectjson", inspectJson);
+                    cmd.Parameters.AddWithValue("company", company);
+                    cmd.Parameters.AddWithValue("foid", foid);
+                    cmd.ExecuteNonQuery();
+
+                    return true;
+                }
+                catch (Exception)
+                {
+                    throw;
+                }
+                finally { if (conn.State == ConnectionState.Open) conn.Close(); }
+            }
+        }
+
         public bool UpdateLineGeom(string company, string foid, string geom)
         {
             using (NpgsqlConnection conn = new NpgsqlConnection(connectionString))

@@ -9,42 +9,42 @@ namespace Tasks.Configuration
     public class BackgroundTaskSetting : ConfigurationElement
     {
         [ConfigurationProperty("Type", IsKey = true, IsRequired = true)]
-        public string Type => (string)this["Type"];
+        public string Type { get { return (string)this["Type"]; } }
 
         [ConfigurationProperty("Assembly", IsRequired = true)]
-        public string Assembly => (string)this["Assembly"];
+        public string Assembly { get { return (string)this["Assembly"]; } }
 
         [ConfigurationProperty("LogFilePath")]
-        public string LogFilePath => (string)this["LogFilePath"];
+        public string LogFilePath { get { return (string)this["LogFilePath"]; } }
 
         [ConfigurationProperty("WhenServiceStarts", DefaultValue = false)]
-        public bool WhenServiceStarts => (bool)this["WhenServiceStarts"];
+        public bool WhenServiceStarts { get { return (bool)this["WhenServiceStarts"]; } }
 
         [ConfigurationProperty("Daily", DefaultValue = false)]
-        public bool Daily => (bool)this["Daily"];
+        public bool Daily { get { return (bool)this["Daily"]; } }
 
         [ConfigurationProperty("DailyHour", DefaultValue = 0)]
-        public int DailyHour => (int)this["DailyHour"];
+        public int DailyHour { get { return (int)this["DailyHour"]; } }
 
         [ConfigurationProperty("DailyMinute", DefaultValue = 0)]
-        public int DailyMinute => (int)this["DailyMinute"];
+        public int DailyMinute { get { return (int)this["DailyMinute"]; } }
 
         [ConfigurationProperty("Weekly", DefaultValue = false)]
-        public bool Weekly => (bool)this["Weekly"];
+        public bool Weekly { get { return (bool)this["Weekly"]; } }
 
         [ConfigurationProperty("WeeklyDayOfWeek", DefaultValue = 0)]
-        public int WeeklyDayOfWeek => (int)this["WeeklyDayOfWeek"];
+        public int WeeklyDayOfWeek { get { return (int)this["WeeklyDayOfWeek"]; } }
 
         [ConfigurationProperty("WeeklyHour", DefaultValue = 0)]
-        public int WeeklyHour => (int)this["WeeklyHour"];
+        public int WeeklyHour { get { return (int)this["WeeklyHour"]; } }
 
         [ConfigurationProperty("WeeklyMinute", DefaultValue = 0)]
-        public int WeeklyMinute => (int)this["WeeklyMinute"];
+        public int WeeklyMinute { get { return (int)this["WeeklyMinute"]; } }
 
         [ConfigurationProperty("Loop", DefaultValue = false)]
-        public bool Loop => (bool)this["Loop"];
+        public bool Loop { get { return (bool)this["Loop"]; } }
 
         [ConfigurationProperty("LoopTimeSpanSeconds", DefaultValue = 0)]
-        public int LoopTimeSpanSeconds => (int)this["LoopTimeSpanSeconds"];
+        public int LoopTimeSpanSeconds { get { return (int)this["LoopTimeSpanSeconds"]; } }
     }
 }
