@@ -113,11 +113,6 @@ class Handler(BaseHTTPRequestHandler):
     def do_GET(self):
         if not self.parse():
             return
-        restype = self.query.get("restype")
-        if restype in ("share", "directory"):
-            if not os.path.isdir(self.local):
-                return self.error(404, "ShareNotFound" if restype == "share" else "ResourceNotFound")
-            return self.reply(200, self.stamp(self.local))
         if not os.path.isfile(self.local):
             return self.error(404, "ResourceNotFound")
         size = os.path.getsize(self.local)

@@ -118,8 +118,7 @@ namespace Spire.Xls
 
         public bool IsBold
         {
-            get => _cell.Style.Font.Bold;
-            set => _cell.Style.Font.Bold = value;
+            set { _cell.Style.Font.Bold = value; }
         }
     }
 
@@ -138,14 +137,12 @@ namespace Spire.Xls
 
         public string TextToDisplay
         {
-            get => _cell.GetString();
-            set => _cell.SetValue(value ?? "");
+            set { _cell.SetValue(value ?? ""); }
         }
 
         public string Address
         {
-            get => _cell.HasHyperlink ? _cell.Hyperlink.ExternalAddress.OriginalString : "";
-            set => _cell.Hyperlink = new XLHyperlink(new System.Uri(value, System.UriKind.RelativeOrAbsolute));
+            set { _cell.Hyperlink = new XLHyperlink(new System.Uri(value, System.UriKind.RelativeOrAbsolute)); }
         }
     }
 }

@@ -8,14 +8,12 @@ Usage: python3 tds_server.py [--host 127.0.0.1] [--port 1433] [--dir DIR] [--ini
 """
 import argparse
 import datetime
-import decimal
 import os
 import re
 import socketserver
 import sqlite3
 import struct
 import threading
-import uuid
 
 COLLATION = bytes([0x09, 0x04, 0xD0, 0x00, 0x34])  # SQL_Latin1_General_CP1_CI_AS, code page 1252
 BASE = datetime.datetime(1900, 1, 1)
@@ -44,8 +42,7 @@ def rewrite(sql):
     sql = re.sub(r"(?i)\"?\b(?:big)?int\b\"?\s+IDENTITY\s*\(\s*\d+\s*,\s*\d+\s*\)", "INTEGER PRIMARY KEY AUTOINCREMENT", sql)
     sql = re.sub(r"(?i)\(\s*max\s*\)", "", sql)
     sql = re.sub(r"(?i)\bGETDATE\s*\(\s*\)", "strftime('%Y-%m-%d %H:%M:%f', 'now', 'localtime')", sql)
-    sql = re.sub(r"(?i)\bGETUTCDATE\s*\(\s*\)", "strftime('%Y-%m-%d %H:%M:%f', 'now')", sql)
-    sql = re.sub(r"(?i)\bSCOPE_IDENTITY\s*\(\s*\)|@@IDENTITY", "last_insert_rowid()", sql)
+    sql = re.sub(r"(?i)\bSCOPE_IDENTITY\s*\(\s*\)", "last_insert_rowid()", sql)
     sql = re.sub(r"(?i)\bINFORMATION_SCHEMA\s*\.\s*TABLES\b", TABLES_VIEW, sql)
     return re.sub(r"(?i)\bN'", "'", sql)
 
@@ -305,68 +302,31 @@ class Reader:
         self.take(self.unpack("I") - 4)
 
 
-def scaled_time(raw, scale):
-    return datetime.timedelta(microseconds=int.from_bytes(raw, "little") * 10 ** (6 - scale) if scale <= 6
-                              else int.from_bytes(raw, "little") // 10 ** (scale - 6))
-
-
 def read_param_value(r):
-    """Reads one RPC parameter's TYPE_INFO and value into a Python value for SQLite."""
+    """Reads one RPC parameter's TYPE_INFO and value (the types the program sends: int, datetime, varchar,
+    nvarchar) into a Python value for SQLite."""
     t = r.unpack("B")
-    fixed = {0x30: ("B", 1), 0x32: ("B", 1), 0x34: ("h", 2), 0x38: ("i", 4), 0x7F: ("q", 8), 0x3B: ("f", 4), 0x3E: ("d", 8)}
-    if t in fixed:
-        return r.unpack(fixed[t][0])
-    if t == 0x1F:
-        return None
-    if t in (0x24, 0x26, 0x68, 0x6D, 0x6E, 0x6F, 0x6A, 0x6C, 0x28, 0x29, 0x2A, 0x2B):
-        scale = 0
-        if t in (0x6A, 0x6C):
-            r.take(2)
-            scale = r.unpack("B")
-        elif t in (0x29, 0x2A, 0x2B):
-            scale = r.unpack("B")
-        elif t != 0x28:
-            r.take(1)
+    if t in (0x26, 0x6F):
+        r.take(1)
         n = r.unpack("B")
         raw = r.take(n)
         if n == 0:
             return None
-        if t == 0x24:
-            return str(uuid.UUID(bytes_le=raw))
         if t == 0x26:
             return int.from_bytes(raw, "little", signed=n > 1)
-        if t == 0x68:
-            return raw[0]
-        if t == 0x6D:
-            return struct.unpack("<f" if n == 4 else "<d", raw)[0]
-        if t == 0x6E:
-            value = struct.unpack("<i", raw)[0] if n == 4 else (struct.unpack("<i", raw[:4])[0] << 32) + struct.unpack("<I", raw[4:])[0]
-            return value / 10000
-        if t in (0x6A, 0x6C):
-            value = decimal.Decimal(int.from_bytes(raw[1:], "little")).scaleb(-scale)
-            return float(value if raw[0] else -value)
-        if t == 0x6F:
-            days, ticks = struct.unpack("<hH", raw) if n == 4 else struct.unpack("<iI", raw)
-            d = BASE + datetime.timedelta(days=days, minutes=ticks) if n == 4 else \
-                BASE + datetime.timedelta(days=days, milliseconds=round(ticks * 10 / 3))
-            return d.strftime("%Y-%m-%d %H:%M:%S.%f")[:-3]
-        date_part = raw[-3:] if t in (0x28, 0x2A) else raw[-5:-2] if t == 0x2B else b""
-        time_part = raw[:-3] if t == 0x2A else raw[:-5] if t == 0x2B else raw if t == 0x29 else b""
-        d = datetime.datetime(1, 1, 1) + datetime.timedelta(days=int.from_bytes(date_part, "little"))
-        d += scaled_time(time_part, scale) if time_part else datetime.timedelta()
-        return d.strftime("%H:%M:%S.%f") if t == 0x29 else d.strftime("%Y-%m-%d %H:%M:%S.%f")[:-3]
-    if t in (0xA5, 0xA7, 0xAD, 0xAF, 0xE7, 0xEF):
+        days, ticks = struct.unpack("<iI", raw)
+        return (BASE + datetime.timedelta(days=days, milliseconds=round(ticks * 10 / 3))).strftime("%Y-%m-%d %H:%M:%S.%f")[:-3]
+    if t in (0xA7, 0xE7):
         size = r.unpack("H")
-        if t in (0xA7, 0xAF, 0xE7, 0xEF):
-            r.take(5)
+        r.take(5)
         if size == 0xFFFF:
             raw = r.plp()
         else:
             n = r.unpack("H")
             raw = None if n == 0xFFFF else r.take(n)
-        if raw is None or t in (0xA5, 0xAD):
+        if raw is None:
             return raw
-        return raw.decode("utf-16-le") if t in (0xE7, 0xEF) else raw.decode("cp1252")
+        return raw.decode("utf-16-le") if t == 0xE7 else raw.decode("cp1252")
     raise SqlError("The stand-in does not take parameters of TDS type 0x%02X." % t, 8016)
 
 

@@ -18,7 +18,7 @@ namespace pelritoExternalData
     /// </summary>
     public class DesktopExternalDataSource
     {
-        /// <summary>A shapefile into a JFL, or JFL files (the source may hold a wildcard) into a shapefile.</summary>
+        /// <summary>A shapefile into a JFL, or the records of its class in JFL files (the source may hold a wildcard) into a shapefile.</summary>
         public void GenericConversion(string sSource, string sTarget)
         {
             if (sSource.ToUpper().EndsWith(".SHP"))
