@@ -27,7 +27,9 @@ namespace pelritoExternalData
             }
             else if (sTarget.ToUpper().EndsWith(".SHP"))
             {
-                JFLsIntoShapefile(JFLFiles(sSource).SelectMany(ReadJFL).Where(r => r.ContainsKey("_CLASS") && r["_CLASS"].Equals(Path.GetFileNameWithoutExtension(sTarget), StringComparison.OrdinalIgnoreCase)).ToList(), sTarget);
+                // The shapefile's class is its name, as ShapefileToJFL gives it.
+                string sClass = Path.GetFileNameWithoutExtension(sTarget);
+                JFLsIntoShapefile(JFLFiles(sSource).SelectMany(ReadJFL).Where(r => r.ContainsKey("_CLASS") && r["_CLASS"].Equals(sClass, StringComparison.OrdinalIgnoreCase)).ToList(), sTarget);
             }
         }
 
@@ -117,7 +119,7 @@ namespace pelritoExternalData
                     new KeyValuePair<string, string>("_FOID", foid),
                     new KeyValuePair<string, string>("_GEOM", ToWKT(feature.Geometry)),
                 };
-                fields.AddRange(names.Where(n => n != FoidField(names)).Select(n => new KeyValuePair<string, string>(n, Text(feature.Attributes[n]))));
+                fields.AddRange(names.Where(n => n != foidField).Select(n => new KeyValuePair<string, string>(n, Text(feature.Attributes[n]))));
                 yield return JFLLine(fields);
             }
         }
