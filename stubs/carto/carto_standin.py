@@ -3,13 +3,14 @@
 
 Serves, on 127.0.0.1:8101, what Carto.CartoHandler calls:
   GET/POST /api/v2/sql            q, api_key      -> {"rows", "time", "fields", "total_rows"}
-  POST     /api/v2/sql/job        {"query": ...}  -> the new job (runs in the background)
+  POST     /api/v2/sql/job        {"query": ...}  -> the new job (runs in the background, after the jobs before it)
   GET      /api/v2/sql/job/<id>                   -> the job and its status
 The SQL runs for real, through psql, in the local PostgreSQL database of its own (carto, see
 carto.sql). Settings: CARTO_API_KEY, CARTO_PORT, PGHOST, PGDATABASE, PGUSER, PGPASSWORD.
 """
 import json
 import os
+import queue
 import re
 import subprocess
 import threading
@@ -24,6 +25,7 @@ PORT = int(os.environ.get("CARTO_PORT", "8101"))
 PSQL_ENV = dict(os.environ, PGHOST=os.environ.get("PGHOST", "127.0.0.1"), PGDATABASE=os.environ.get("PGDATABASE", "carto"),
                 PGUSER=os.environ.get("PGUSER", "carto"), PGPASSWORD=os.environ.get("PGPASSWORD", "carto"))
 JOBS = {}
+PENDING = queue.Queue()  # one worker runs the jobs in the order they came, as CARTO queues a user's jobs
 ROW_QUERY = re.compile(r"^\s*(select|with|values|table)\b|\breturning\b", re.I | re.S)
 
 
@@ -67,6 +69,11 @@ def run_job(job):
         job.update(status="failed", failed_reason=str(error), updated_at=now())
 
 
+def run_jobs():
+    while True:
+        run_job(PENDING.get())
+
+
 class Handler(BaseHTTPRequestHandler):
     def answer(self, code, body):
         data = json.dumps(body, default=str).encode()
@@ -102,7 +109,7 @@ class Handler(BaseHTTPRequestHandler):
             job = {"job_id": str(uuid.uuid4()), "user": "backend", "status": "pending", "query": params.get("query"),
                    "created_at": now(), "updated_at": now()}
             JOBS[job["job_id"]] = job
-            threading.Thread(target=run_job, args=(job,), daemon=True).start()
+            PENDING.put(job)
             return self.answer(201, job)
         if path.startswith("/api/v2/sql/job/") and path[16:] in JOBS:
             return self.answer(200, JOBS[path[16:]])
@@ -112,4 +119,5 @@ class Handler(BaseHTTPRequestHandler):
 
 
 if __name__ == "__main__":
+    threading.Thread(target=run_jobs, daemon=True).start()
     ThreadingHTTPServer(("127.0.0.1", PORT), Handler).serve_forever()
