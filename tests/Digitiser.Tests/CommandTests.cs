@@ -53,12 +53,14 @@ namespace Digitiser.Tests
         public void DuplicateLayerByJobNameCopiesTheLayerHereAndInCarto()
         {
             string company = Env.Company();
-            Env.Asset("tblasset", company, "L1-1", "L1-Pole", "J1", "{}", "POINT(1 1)");
+            Env.Asset("tblasset", company, "L1-1", "L1-Pole", "JOBL1", "{}", "POINT(1 1)");
 
-            RunCommand(company, "DuplicateLayerByJobName", ",\"JobName\":\"J1\",\"LayerId\":\"L1\",\"NewLayerId\":\"L2\"");
+            // Run twice: the second run replaces the first copy (job name JOBL2) in both.
+            RunCommand(company, "DuplicateLayerByJobName", ",\"JobName\":\"JOBL1\",\"LayerId\":\"L1\",\"NewLayerId\":\"L2\"");
+            RunCommand(company, "DuplicateLayerByJobName", ",\"JobName\":\"JOBL1\",\"LayerId\":\"L1\",\"NewLayerId\":\"L2\"");
 
-            Assert.Equal(1L, Env.Scalar(Env.Pg, "select count(*) from kglobal.tblasset where company = @p0 and featclass = 'L2-Pole' and foid = 'L2-1'", company));
-            Assert.Equal(1L, Env.Scalar(Env.Carto, "select count(*) from tblasset where company = @p0 and featclass = 'L2-Pole' and foid = 'L2-1'", company));
+            Assert.Equal(1L, Env.Scalar(Env.Pg, "select count(*) from kglobal.tblasset where company = @p0 and featclass = 'L2-Pole' and foid = 'L2-1' and jobname = 'JOBL2'", company));
+            Assert.Equal(1L, Env.Scalar(Env.Carto, "select count(*) from tblasset where company = @p0 and featclass = 'L2-Pole' and foid = 'L2-1' and jobname = 'JOBL2'", company));
         }
 
         [Fact]

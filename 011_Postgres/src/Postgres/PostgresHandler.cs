@@ -1151,27 +1151,6 @@ namespace Postgres
 
         public bool DeleteLayerByProject(string Company, string Project, string LayerId)
         {
-            return DeleteLayerWhere("project", Company, Project, LayerId);
-        }
-
-        public bool DuplicateLayerByProject(string Company, string Project, string LayerId, string NewLayerId)
-        {
-            return DuplicateLayerWhere("project", Company, Project, LayerId, NewLayerId);
-        }
-
-        public bool DeleteLayerByJobName(string Company, string JobName, string LayerId)
-        {
-            return DeleteLayerWhere("jobname", Company, JobName, LayerId);
-        }
-
-        public bool DuplicateLayerByJobName(string Company, string JobName, string LayerId, string NewLayerId)
-        {
-            return DuplicateLayerWhere("jobname", Company, JobName, LayerId, NewLayerId);
-        }
-
-        /// <summary>Deletes the company's layer (featclass starting with LayerId) where column (project or jobname) holds the value.</summary>
-        private bool DeleteLayerWhere(string column, string Company, string Value, string LayerId)
-        {
             using (NpgsqlConnection conn = new NpgsqlConnection(connectionString))
             {
                 try
@@ -1182,11 +1161,11 @@ namespace Postgres
                     foreach (string DeleteFromTable in DeleteFromTables)
                     {
 
-                        string sql = $@"delete from kglobal.{DeleteFromTable} Where company = @company and featclass like @featclass and {column} = @value";
+                        string sql = $@"delete from kglobal.{DeleteFromTable} Where company = @company and featclass like @featclass and project = @project";
                         NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
                         cmd.Parameters.AddWithValue("company", Company);
                         cmd.Parameters.AddWithValue("featclass", $"{LayerId}%");
-                        cmd.Parameters.AddWithValue("value", Value);
+                        cmd.Parameters.AddWithValue("project", Project);
                         int result = cmd.ExecuteNonQuery();
                     }
 
@@ -1200,8 +1179,7 @@ namespace Postgres
             }
         }
 
-        /// <summary>Copies the company's layer where column (project or jobname) holds the value as NewLayerId.</summary>
-        private bool DuplicateLayerWhere(string column, string Company, string Value, string LayerId, string NewLayerId)
+        public bool DuplicateLayerByProject(string Company, string Project, string LayerId, string NewLayerId)
         {
             using (NpgsqlConnection conn = new NpgsqlConnection(connectionString))
             {
@@ -1214,11 +1192,73 @@ namespace Postgres
                     {
                         string sql = $@"insert into kglobal.{DeleteFromTable} (foid, featclass, geom, fielduser, lastedit, json, company, jobName, inspectjson, syncstatus, allowdeletion, kcapdate, created, modified, project, editable, deletable, isdeleted, lastinspectionid)
                                             Select @newlayerid || replace(foid, @layerid,'') as foid, replace(featclass, @layerid, @newlayerid) as featclass, geom, fielduser, lastedit, json, company, replace(jobname, @layerid, @newlayerid) as jobname, inspectjson, syncstatus, true, kcapdate, created, modified, 
-                                            project, true, true, isdeleted, lastinspectionid From kglobal.{DeleteFromTable} Where company = @company and featclass like @featclass and {column} = @value";
+                                            project, true, true, isdeleted, lastinspectionid From kglobal.{DeleteFromTable} Where company = @company and featclass like @featclass and project = @project";
                         NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
                         cmd.Parameters.AddWithValue("company", Company);
                         cmd.Parameters.AddWithValue("featclass", $"{LayerId}%");
-                        cmd.Parameters.AddWithValue("value", Value);
+                        cmd.Parameters.AddWithValue("project", Project);
+                        cmd.Parameters.AddWithValue("layerid", LayerId);
+                        cmd.Parameters.AddWithValue("newlayerid", NewLayerId);
+                        cmd.ExecuteNonQuery();
+                    }
+
+                    return true;
+                }
+                catch (Exception e)
+                {
+                    throw e;
+                }
+                finally { if (conn.State == ConnectionState.Open) conn.Close(); }
+            }
+        }
+
+        public bool DeleteLayerByJobName(string Company, string JobName, string LayerId)
+        {
+            using (NpgsqlConnection conn = new NpgsqlConnection(connectionString))
+            {
+                try
+                {
+                    conn.Open();
+                    string[] DeleteFromTables = new string[] { "tblasset", "tblasset_line", "tblasset_area" };
+
+                    foreach (string DeleteFromTable in DeleteFromTables)
+                    {
+                        string sql = $@"delete from kglobal.{DeleteFromTable} Where company = @company and featclass like @featclass and jobname = @jobname";
+                        NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
+                        cmd.Parameters.AddWithValue("company", Company);
+                        cmd.Parameters.AddWithValue("featclass", $"{LayerId}%");
+                        cmd.Parameters.AddWithValue("jobname", JobName);
+                        cmd.ExecuteNonQuery();
+                    }
+
+                    return true;
+                }
+                catch (Exception)
+                {
+                    return false;
+                }
+                finally { if (conn.State == ConnectionState.Open) conn.Close(); }
+            }
+        }
+
+        public bool DuplicateLayerByJobName(string Company, string JobName, string LayerId, string NewLayerId)
+        {
+            using (NpgsqlConnection conn = new NpgsqlConnection(connectionString))
+            {
+                try
+                {
+                    conn.Open();
+                    string[] DuplicateTables = new string[] { "tblasset", "tblasset_line", "tblasset_area" };
+
+                    foreach (string DuplicateTable in DuplicateTables)
+                    {
+                        string sql = $@"insert into kglobal.{DuplicateTable} (foid, featclass, geom, fielduser, lastedit, json, company, jobName, inspectjson, syncstatus, allowdeletion, kcapdate, created, modified, project, editable, deletable, isdeleted, lastinspectionid)
+                                            Select @newlayerid || replace(foid, @layerid,'') as foid, replace(featclass, @layerid, @newlayerid) as featclass, geom, fielduser, lastedit, json, company, replace(jobname, @layerid, @newlayerid) as jobname, inspectjson, syncstatus, true, kcapdate, created, modified, 
+                                            project, true, true, isdeleted, lastinspectionid From kglobal.{DuplicateTable} Where company = @company and featclass like @featclass and jobname = @jobname";
+                        NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
+                        cmd.Parameters.AddWithValue("company", Company);
+                        cmd.Parameters.AddWithValue("featclass", $"{LayerId}%");
+                        cmd.Parameters.AddWithValue("jobname", JobName);
                         cmd.Parameters.AddWithValue("layerid", LayerId);
                         cmd.Parameters.AddWithValue("newlayerid", NewLayerId);
                         cmd.ExecuteNonQuery();

@@ -27,7 +27,7 @@ namespace Reflection.Commands
 
                 CartoHandler carto = new CartoHandler();
 
-                bool carto_success = carto.DeleteLayerByJobName(Company, JobName, Dest);
+                bool carto_success = carto.DeleteLayerByJobName(Company, JobName.Replace(Source, Dest), Dest);
 
                 // Overwrites the Carto delete result, so only the duplicate outcome counts.
                 carto_success = carto.DuplicateLayerByJobName(Company, JobName, Source, Dest);
