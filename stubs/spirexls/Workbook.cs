@@ -23,7 +23,10 @@ namespace Spire.Xls
             _book = new XLWorkbook(new MemoryStream(File.ReadAllBytes(fileName)));
         }
 
-        public void SaveToFile(string fileName) => _book.SaveAs(fileName);
+        public void SaveToFile(string fileName)
+        {
+            _book.SaveAs(fileName);
+        }
     }
 
     public class WorksheetsCollection : IEnumerable<Worksheet>
@@ -36,16 +39,28 @@ namespace Spire.Xls
 
         public Worksheet this[int index] => new Worksheet(_book.Worksheet(index + 1));
 
-        public Worksheet Add(string name) => new Worksheet(_book.Worksheets.Add(name));
+        public Worksheet Add(string name)
+        {
+            return new Worksheet(_book.Worksheets.Add(name));
+        }
 
         public void Clear()
         {
-            foreach (var sheet in _book.Worksheets.ToList()) sheet.Delete();
+            foreach (var sheet in _book.Worksheets.ToList())
+            {
+                sheet.Delete();
+            }
         }
 
-        public IEnumerator<Worksheet> GetEnumerator() => _book.Worksheets.Select(s => new Worksheet(s)).ToList().GetEnumerator();
+        public IEnumerator<Worksheet> GetEnumerator()
+        {
+            return _book.Worksheets.Select(s => new Worksheet(s)).ToList().GetEnumerator();
+        }
 
-        IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
+        IEnumerator IEnumerable.GetEnumerator()
+        {
+            return GetEnumerator();
+        }
     }
 
     public class Worksheet
@@ -124,7 +139,10 @@ namespace Spire.Xls
 
     public class HyperLinksCollection
     {
-        public HyperLink Add(CellRange range) => new HyperLink(range.Cell);
+        public HyperLink Add(CellRange range)
+        {
+            return new HyperLink(range.Cell);
+        }
     }
 
     public class HyperLink

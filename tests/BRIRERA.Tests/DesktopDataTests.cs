@@ -19,7 +19,10 @@ namespace BRIRERA.Tests
 
         public DesktopDataTests()
         {
-            if (Directory.Exists(Folder)) Directory.Delete(Folder, true);
+            if (Directory.Exists(Folder))
+            {
+                Directory.Delete(Folder, true);
+            }
             Directory.CreateDirectory(Folder);
         }
 
@@ -73,7 +76,9 @@ namespace BRIRERA.Tests
             }
         }
 
-        private static void Step(WeeklyReport task, string method, params object[] args) =>
+        private static void Step(WeeklyReport task, string method, params object[] args)
+        {
             typeof(WeeklyReport).GetMethod(method, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(task, args);
+        }
     }
 }

@@ -34,7 +34,10 @@ namespace BRIRERA.Tests
             foreach (var folder in new[] { Local, FtpFolder })
             {
                 Directory.CreateDirectory(folder);
-                foreach (var file in Directory.GetFiles(folder, "*", SearchOption.AllDirectories)) File.Delete(file);
+                foreach (var file in Directory.GetFiles(folder, "*", SearchOption.AllDirectories))
+                {
+                    File.Delete(file);
+                }
             }
         }
 
@@ -51,10 +54,15 @@ namespace BRIRERA.Tests
             new FTP.FTPHandler("127.0.0.1", "brirera", "brirera-ftp").Upload("/test-images/" + name, Local + "../" + name);
         }
 
-        private static string OnServer(string name) => File.Exists(FtpFolder + name) ? File.ReadAllText(FtpFolder + name) : null;
+        private static string OnServer(string name)
+        {
+            return File.Exists(FtpFolder + name) ? File.ReadAllText(FtpFolder + name) : null;
+        }
 
-        private static string[] MailsSince(DateTime since) =>
-            Directory.Exists(Mailbox) ? Directory.GetFiles(Mailbox).Where(f => File.GetLastWriteTimeUtc(f) >= since).Select(File.ReadAllText).ToArray() : new string[0];
+        private static string[] MailsSince(DateTime since)
+        {
+            return Directory.Exists(Mailbox) ? Directory.GetFiles(Mailbox).Where(f => File.GetLastWriteTimeUtc(f) >= since).Select(File.ReadAllText).ToArray() : new string[0];
+        }
 
         [Fact]
         public void CountImagesEmailsOnlyWhenTheCountsDiffer()
@@ -66,7 +74,10 @@ namespace BRIRERA.Tests
             ConfiguredTasks.Get<CountImages>().Execute();
 
             string[] mails = null;
-            for (int i = 0; i < 40 && (mails = MailsSince(since).Where(m => m.Contains("BRIRERA file mismatch")).ToArray()).Length == 0; i++) Thread.Sleep(500);
+            for (int i = 0; i < 40 && (mails = MailsSince(since).Where(m => m.Contains("BRIRERA file mismatch")).ToArray()).Length == 0; i++)
+            {
+                Thread.Sleep(500);
+            }
             Assert.Single(mails);
             Assert.Contains("There is 3 files on K-Matic and 2 files on the FTP Server.", mails[0]);
         }

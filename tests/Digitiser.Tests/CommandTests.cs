@@ -17,8 +17,10 @@ namespace Digitiser.Tests
             Assert.Empty(Env.Files(Env.Queue, "*.djc"));
         }
 
-        private static object Json(string connection, string table, string company, string key) =>
-            Env.Scalar(connection, $"select (json::jsonb)->>@p1 from {table} where company = @p0 and featclass = 'GL-Pole'", company, key);
+        private static object Json(string connection, string table, string company, string key)
+        {
+            return Env.Scalar(connection, $"select (json::jsonb)->>@p1 from {table} where company = @p0 and featclass = 'GL-Pole'", company, key);
+        }
 
         [Theory]
         [InlineData("AssignWorkPackages", "JM-WorksPackage", "{\"WorksID\":\"W7\"}", "worksid", "W7")]

@@ -11,7 +11,10 @@ namespace Digitiser.Tests
     public class ShareTests
     {
         /// <summary>The stand-in keeps share paths as folders under its root (.ci/servers.d/41-azurefiles.sh).</summary>
-        private static string Remote(string local) => "/var/tmp/backend/azurefiles/kconfig-tests/" + Path.GetFullPath(local).TrimStart('/');
+        private static string Remote(string local)
+        {
+            return "/var/tmp/backend/azurefiles/kconfig-tests/" + Path.GetFullPath(local).TrimStart('/');
+        }
 
         private static string Write(string folder, string name, string text, int daysOld)
         {

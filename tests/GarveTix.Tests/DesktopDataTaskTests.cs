@@ -17,7 +17,10 @@ namespace GarveTix.Tests
     /// <summary>Runs ProcessNewDataIntoSqlLite in a domain of its own, under the configuration given to it.</summary>
     public class SqlLiteDeployment : MarshalByRefObject
     {
-        public void Run() => Run<ProcessNewDataIntoSqlLite>();
+        public void Run()
+        {
+            Run<ProcessNewDataIntoSqlLite>();
+        }
     }
 
     /// <summary>The tasks that hand features to the desktop data classes, the ArcGIS stand-in and the portal stand-in.</summary>
@@ -25,7 +28,10 @@ namespace GarveTix.Tests
     {
         private const string Maps = "/var/tmp/backend-tests/garvetix/maps/", Shapes = "/var/tmp/backend-tests/garvetix/shapes/";
 
-        private static string Record(JObject feature) => "{_CLASS:\"GarveTixPole\",_FOID:\"" + feature["foid"] + "\",_GEOM:\"POINT(-1.5 53.8)\",Height:\"12\"}";
+        private static string Record(JObject feature)
+        {
+            return "{_CLASS:\"GarveTixPole\",_FOID:\"" + feature["foid"] + "\",_GEOM:\"POINT(-1.5 53.8)\",Height:\"12\"}";
+        }
 
         /// <summary>A Windows shortcut (.lnk) whose link info holds the target's local path.</summary>
         private static void Link(string lnk, string target)
@@ -35,7 +41,10 @@ namespace GarveTix.Tests
             {
                 link.Write(0x4C); link.Write(new byte[16]); link.Write(3); link.Write(new byte[0x34]);
                 link.Write((short)2); link.Write((short)0);
-                foreach (int value in new[] { 0x1C + path.Length + 2, 0x1C, 1, 0, 0x1C, 0, 0x1C + path.Length + 1 }) link.Write(value);
+                foreach (int value in new[] { 0x1C + path.Length + 2, 0x1C, 1, 0, 0x1C, 0, 0x1C + path.Length + 1 })
+                {
+                    link.Write(value);
+                }
                 link.Write(path); link.Write((short)0);
             }
         }
@@ -44,7 +53,10 @@ namespace GarveTix.Tests
         public void ProcessNewDataIntoESRIWritesTheFeatureAsJFLAndLoadsItIntoTheMapLayer()
         {
             string folder = Empty("ESRIExportFolder", "ESRILastImported.txt");
-            if (Directory.Exists(Maps)) Directory.Delete(Maps, true);
+            if (Directory.Exists(Maps))
+            {
+                Directory.Delete(Maps, true);
+            }
             var feature = Give(new { Height = "12" });
 
             Run<ProcessNewDataIntoESRI>();
@@ -86,7 +98,10 @@ namespace GarveTix.Tests
         public void AssignJobsFromCSVMakesJobsOfLinkedShapefilesAppliesAuditsAndAssignsThem()
         {
             string assign = Empty("AssignJobsFolder"), audits = Empty("JFLExportFolder");
-            if (Directory.Exists(Shapes)) Directory.Delete(Shapes, true);
+            if (Directory.Exists(Shapes))
+            {
+                Directory.Delete(Shapes, true);
+            }
             Directory.CreateDirectory(Shapes);
             Directory.CreateDirectory(assign + "alice/Poles");
             Directory.CreateDirectory(audits);

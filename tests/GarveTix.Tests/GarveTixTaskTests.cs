@@ -41,10 +41,19 @@ namespace GarveTix.Tests
         internal static string Empty(string setting, string watermark = null)
         {
             string folder = ConfigurationManager.AppSettings[setting];
-            if (Directory.Exists(folder)) Directory.Delete(folder, true);
+            if (Directory.Exists(folder))
+            {
+                Directory.Delete(folder, true);
+            }
             // A watermark of now leaves out the features that earlier runs gave the stand-in.
-            if (watermark != null) Directory.CreateDirectory(folder);
-            if (watermark != null) File.WriteAllText(folder + watermark, DateTime.Now.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
+            if (watermark != null)
+            {
+                Directory.CreateDirectory(folder);
+            }
+            if (watermark != null)
+            {
+                File.WriteAllText(folder + watermark, DateTime.Now.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
+            }
             return folder;
         }
 
@@ -107,7 +116,10 @@ namespace GarveTix.Tests
             string queue = Empty("DownloaderQueue");
             Queue("http://127.0.0.1:8103/store/" + Company + "/missing.jpg");
 
-            for (int run = 1; run < 10; run++) Run<Downloader>();
+            for (int run = 1; run < 10; run++)
+            {
+                Run<Downloader>();
+            }
             var request = JsonConvert.DeserializeObject<DownloadRequest>(File.ReadAllText(queue + "r.drf"));
             Assert.Equal(9, request.DownloadAttempts);
             Assert.Contains("404", request.LastError);

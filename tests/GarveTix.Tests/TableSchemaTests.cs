@@ -9,11 +9,14 @@ namespace GarveTix.Tests
     /// <summary>The T-SQL that ProcessNewDataIntoDatabase runs for a feature's columns.</summary>
     public class TableSchemaTests
     {
-        private static Dictionary<string, object> Feature() => new Dictionary<string, object>
+        private static Dictionary<string, object> Feature()
         {
-            ["featclass"] = new JValue("Pole]s"), ["foid"] = new JValue("O'Brien"), ["height"] = new JValue(12L),
-            ["ok"] = new JValue(true), ["modified"] = new JValue(new DateTime(2026, 12, 1, 10, 0, 0, 123)), ["extra"] = new JValue("x")
-        };
+            return new Dictionary<string, object>
+            {
+                ["featclass"] = new JValue("Pole]s"), ["foid"] = new JValue("O'Brien"), ["height"] = new JValue(12L),
+                ["ok"] = new JValue(true), ["modified"] = new JValue(new DateTime(2026, 12, 1, 10, 0, 0, 123)), ["extra"] = new JValue("x")
+            };
+        }
 
         private static readonly TableSchema Table = new TableSchema
         {

@@ -28,7 +28,10 @@ namespace Messaging.Tests
         public QueueTests()
         {
             foreach (var queue in new[] { Locations.EmailQueue, Locations.MessageQueue })
-                if (Directory.Exists(queue)) Directory.Delete(queue, true);
+                if (Directory.Exists(queue))
+                {
+                    Directory.Delete(queue, true);
+                }
         }
 
         private string QueueEmail(string queue, string to = "to@example.test", string cc = "cc@example.test", string bcc = "bcc@example.test", string attachments = "")

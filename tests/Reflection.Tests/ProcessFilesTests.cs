@@ -22,7 +22,10 @@ namespace Reflection.Tests
 
         public ProcessFilesTests()
         {
-            if (Directory.Exists(Queue)) Directory.Delete(Queue, true);
+            if (Directory.Exists(Queue))
+            {
+                Directory.Delete(Queue, true);
+            }
             foreach (string table in new[] { "tblasset", "tblasset_line", "tblasset_area" })
             {
                 Sql("backend", $"delete from kglobal.{table} where company like @p0; delete from archived.{table} where company like @p0", Company + "%");
@@ -70,7 +73,10 @@ namespace Reflection.Tests
             Assert.Equal("F1", Sql("backend", "select string_agg(foid, ',') from archived.tblasset where company = @p0", Company));
             // The CARTO jobs run on after the command returns.
             string carto = "select string_agg(foid || ':' || isdeleted, ',' order by foid) from tblasset where company like @p0";
-            for (int i = 0; i < 50 && (string)Sql("carto", carto, Company + "%") != "F2:false,F3:true"; i++) Thread.Sleep(200);
+            for (int i = 0; i < 50 && (string)Sql("carto", carto, Company + "%") != "F2:false,F3:true"; i++)
+            {
+                Thread.Sleep(200);
+            }
             Assert.Equal("F2:false,F3:true", Sql("carto", carto, Company + "%"));
         }
 
@@ -112,7 +118,10 @@ namespace Reflection.Tests
         {
             Directory.CreateDirectory(Queue);
             File.WriteAllText(Queue + file, new JObject { ["Command"] = command, ["Parameters"] = new JArray(parameters) }.ToString());
-            if (more == null) Execute();
+            if (more == null)
+            {
+                Execute();
+            }
         }
 
         /// <summary>Program's own loader reads this assembly's App.config once; its one task is ProcessFiles.</summary>
@@ -120,9 +129,15 @@ namespace Reflection.Tests
             ((List<TaskBase>)Assembly.Load("Tasks.Service").GetType("Tasks.Service.Program")
                 .GetMethod("LoadTasksFromApplicationConfig", BindingFlags.NonPublic | BindingFlags.Static).Invoke(null, null)).Single());
 
-        private static void Execute() => Assert.IsType<SQLExecuter.Tasks.ProcessFiles>(Task.Value).Execute();
+        private static void Execute()
+        {
+            Assert.IsType<SQLExecuter.Tasks.ProcessFiles>(Task.Value).Execute();
+        }
 
-        private static string LastError(string file) => (string)JObject.Parse(File.ReadAllText(Queue + file))["Parameters"][0]["LastError"];
+        private static string LastError(string file)
+        {
+            return (string)JObject.Parse(File.ReadAllText(Queue + file))["Parameters"][0]["LastError"];
+        }
 
         /// <summary>Runs the SQL, its values given as @p0, @p1, ...; returns the first column of the first row.</summary>
         private static object Sql(string database, string sql, params object[] values)

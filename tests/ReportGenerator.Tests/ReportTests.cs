@@ -25,17 +25,26 @@ namespace ReportGenerator.Tests
 
         public ReportTests()
         {
-            if (Directory.Exists(Locations.Digitiser)) Directory.Delete(Locations.Digitiser, true);
+            if (Directory.Exists(Locations.Digitiser))
+            {
+                Directory.Delete(Locations.Digitiser, true);
+            }
             // EmailReport compares the time to the minute: start early in a minute.
-            while (DateTime.Now.Second > 50) Thread.Sleep(1000);
+            while (DateTime.Now.Second > 50)
+            {
+                Thread.Sleep(1000);
+            }
         }
 
-        private Dictionary<string, string> Definition(DateTime when, string lastSent = "", string sql = Rows) => new Dictionary<string, string>
+        private Dictionary<string, string> Definition(DateTime when, string lastSent = "", string sql = Rows)
         {
-            ["Company"] = "Acme", ["LastSent"] = lastSent, ["ScheduledDay"] = when.DayOfWeek.ToString(),
-            ["ScheduledTime"] = when.ToShortTimeString(), ["SQL"] = sql, ["FileName"] = id + ".xlsx",
-            ["Recipients"] = "boss@example.test", ["Subject"] = "Report " + id, ["Body"] = "The weekly report."
-        };
+            return new Dictionary<string, string>
+            {
+                ["Company"] = "Acme", ["LastSent"] = lastSent, ["ScheduledDay"] = when.DayOfWeek.ToString(),
+                ["ScheduledTime"] = when.ToShortTimeString(), ["SQL"] = sql, ["FileName"] = id + ".xlsx",
+                ["Recipients"] = "boss@example.test", ["Subject"] = "Report " + id, ["Body"] = "The weekly report."
+            };
+        }
 
         [Fact]
         public void ProcessReportsSendsADueReportThroughTheMessageQueue()

@@ -18,17 +18,22 @@ namespace Tasks.Tests
 
         public override void WriteLine(string message)
         {
-            if (message == "Good morning trace!") Heard.Set();
+            if (message == "Good morning trace!")
+            {
+                Heard.Set();
+            }
         }
     }
 
     public class ServiceStartTests
     {
         /// <summary>Program's own loader, reading this assembly's App.config.</summary>
-        internal static List<TaskBase> LoadTasksFromApplicationConfig() =>
-            (List<TaskBase>)Assembly.Load("Tasks.Service").GetType("Tasks.Service.Program")
-                .GetMethod("LoadTasksFromApplicationConfig", BindingFlags.NonPublic | BindingFlags.Static)
-                .Invoke(null, null);
+        internal static List<TaskBase> LoadTasksFromApplicationConfig()
+        {
+            return (List<TaskBase>)Assembly.Load("Tasks.Service").GetType("Tasks.Service.Program")
+                    .GetMethod("LoadTasksFromApplicationConfig", BindingFlags.NonPublic | BindingFlags.Static)
+                    .Invoke(null, null);
+        }
 
         [Fact]
         public void ConfiguredTasksLoadAndAWhenServiceStartsTaskRuns()

@@ -59,8 +59,10 @@ namespace Tasks.Tests
             }
         }
 
-        private static List<object> States(string taskName) =>
-            Query("SELECT CurrentStates FROM [dbo].[BackGroundTaskStatus] WHERE TaskName = @p0 ORDER BY Id", taskName);
+        private static List<object> States(string taskName)
+        {
+            return Query("SELECT CurrentStates FROM [dbo].[BackGroundTaskStatus] WHERE TaskName = @p0 ORDER BY Id", taskName);
+        }
 
         private static void Drain(params TaskStatusLogs[] entries)
         {
@@ -70,8 +72,10 @@ namespace Tasks.Tests
             new TaskLog().Dispose();
         }
 
-        private static TaskStatusLogs Entry(string name, TaskStatusLogs.CurrentState state) =>
-            new TaskStatusLogs { TaskName = name, State = state };
+        private static TaskStatusLogs Entry(string name, TaskStatusLogs.CurrentState state)
+        {
+            return new TaskStatusLogs { TaskName = name, State = state };
+        }
 
         [Fact]
         public void ARunLeavesStatusAndLogRowsAndAFailedRunItsStoppedRowAndAnEmail()

@@ -28,15 +28,24 @@ namespace Unzipper.Tests
         private static readonly Lazy<FixFileNames> Fix = Task(t => new FixFileNames(t, Log("FixFileNames")));
         private static readonly Lazy<DeleteDelmeFiles> Delme = Task(t => new DeleteDelmeFiles(t, Log("DeleteDelmeFiles")));
 
-        private static Lazy<T> Task<T>(Func<Trigger, T> make) => new Lazy<T>(() => make(Trigger.WhenServiceStarts()));
+        private static Lazy<T> Task<T>(Func<Trigger, T> make)
+        {
+            return new Lazy<T>(() => make(Trigger.WhenServiceStarts()));
+        }
 
-        private static FileInfo Log(string name) => new FileInfo("logs/" + name + ".log");
+        private static FileInfo Log(string name)
+        {
+            return new FileInfo("logs/" + name + ".log");
+        }
 
         /// <summary>An empty share with one project folder in it.</summary>
         private static string NewFolder(string name)
         {
             foreach (var dir in new[] { Root, LocalUnzip })
-                if (Directory.Exists(dir)) Directory.Delete(dir, true);
+                if (Directory.Exists(dir))
+                {
+                    Directory.Delete(dir, true);
+                }
             return Directory.CreateDirectory(Path.Combine(Root, name)).FullName;
         }
 
@@ -115,7 +124,10 @@ namespace Unzipper.Tests
                 ConfigurationManager.AppSettings["StorageKey"]), new Uri(ConfigurationManager.AppSettings["BlobEndpoint"]), null, null, null);
             var container = account.CreateCloudBlobClient().GetContainerReference("unzippertests-pc");
             if (container.Exists())
-                foreach (CloudBlob blob in container.ListBlobs(null, true)) blob.Delete();
+                foreach (CloudBlob blob in container.ListBlobs(null, true))
+                {
+                    blob.Delete();
+                }
 
             new PointCloudsUploader(Trigger.WhenServiceStarts(), Log("PointCloudsUploader")).Execute();
 
@@ -143,8 +155,10 @@ namespace Unzipper.Tests
                 Assert.Equal(file, File.ReadAllText(Root + "/potree/ztest-pc/scan-pc/" + file));
         }
 
-        private static void RunFileStorageUploader() =>
+        private static void RunFileStorageUploader()
+        {
             new PointCloudsFileStorageUploader(Trigger.WhenServiceStarts(), Log("PointCloudsFileStorageUploader")).Execute();
+        }
 
         [Fact]
         public void ProcessReproFilesTurnsAReproBackIntoTheZip()

@@ -12,10 +12,15 @@ namespace DAL.Extensions
         /// </summary>
         public static int GetFileHashCode(this string file)
         {
-            if (!File.Exists(file)) return -1;
+            if (!File.Exists(file))
+            {
+                return -1;
+            }
             using (MD5 md5 = MD5.Create())
             using (FileStream stream = File.OpenRead(file))
+            {
                 return BitConverter.ToInt32(md5.ComputeHash(stream), 0);
+            }
         }
     }
 }

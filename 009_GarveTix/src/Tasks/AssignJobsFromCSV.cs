@@ -197,7 +197,10 @@ namespace GarveTix.Tasks
                 UpdateAnySHPswithJFLauditUpdates(this.assignJobsFolder);
                 
                 var files = Directory.EnumerateFiles(this.assignJobsFolder, "*.csv", SearchOption.AllDirectories).Where(s => !s.ToLower().Contains(Path.DirectorySeparatorChar + "processed")).ToList();
-                if (files.Count == 0) files = Directory.EnumerateFiles(this.assignJobsFolder, "*.JFL", SearchOption.AllDirectories).Where(s => !s.ToLower().Contains(Path.DirectorySeparatorChar + "processed")).ToList();
+                if (files.Count == 0)
+                {
+                    files = Directory.EnumerateFiles(this.assignJobsFolder, "*.JFL", SearchOption.AllDirectories).Where(s => !s.ToLower().Contains(Path.DirectorySeparatorChar + "processed")).ToList();
+                }
                 if (files.Count > 0)
                 {
                     foreach (string file in files)

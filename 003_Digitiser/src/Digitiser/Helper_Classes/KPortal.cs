@@ -13,7 +13,10 @@ namespace Digitiser.Helper_Classes
         public static string GetConfigSetting(string company, string key)
         {
             string file = ConfigurationManager.AppSettings["KPortalDataPath"] + "\\" + company + "\\k-config.txt";
-            if (!File.Exists(file)) return null;
+            if (!File.Exists(file))
+            {
+                return null;
+            }
             return JObject.Parse(File.ReadAllText(file))[key]?.ToString();
         }
     }

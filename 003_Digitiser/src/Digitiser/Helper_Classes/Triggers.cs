@@ -18,7 +18,10 @@ namespace Digitiser.Helper_Classes
         {
             string company = data["company"].ToString();
             string shiftEndTrigger = KPortal.GetConfigSetting(company, "SHIFTENDTRIGGER");
-            if (shiftEndTrigger == null || !shiftEndTrigger.Split(',').Contains(data["featclass"].ToString())) return;
+            if (shiftEndTrigger == null || !shiftEndTrigger.Split(',').Contains(data["featclass"].ToString()))
+            {
+                return;
+            }
 
             var command = new ReflectionCommand { Command = "AssignDayShifts", Parameters = new JArray(new JObject(new JProperty("Company", company))) };
             string path = QueueLocations.Locations.DigitiserQueue + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + Guid.NewGuid().ToString().Substring(1, 6) + ".djc";

@@ -58,7 +58,10 @@ namespace Digitiser.Models
         public long GetFileLength(string path)
         {
             CloudFile cloudFile = FileReference(path);
-            if (!cloudFile.Exists()) return -1;
+            if (!cloudFile.Exists())
+            {
+                return -1;
+            }
             return cloudFile.Properties.Length;
         }
 
@@ -66,7 +69,10 @@ namespace Digitiser.Models
         public int GetFileHashCode(string path)
         {
             CloudFile cloudFile = FileReference(path);
-            if (!cloudFile.Exists()) return -1;
+            if (!cloudFile.Exists())
+            {
+                return -1;
+            }
             using (MemoryStream stream = new MemoryStream())
             using (MD5 md5 = MD5.Create())
             {
@@ -90,6 +96,9 @@ namespace Digitiser.Models
             return directory.GetFileReference(parts.Last());
         }
 
-        private static string[] Parts(string path) => path.Split(new[] { '\\', '/' }, StringSplitOptions.RemoveEmptyEntries);
+        private static string[] Parts(string path)
+        {
+            return path.Split(new[] { '\\', '/' }, StringSplitOptions.RemoveEmptyEntries);
+        }
     }
 }
