@@ -50,7 +50,11 @@ namespace Email
             mail.IsBodyHtml = Message.IsBodyHtml;
 
             mail.Body = Message.Body;
-            mailer.Send(mail);
+            using (mailer)
+            using (mail)
+            {
+                mailer.Send(mail);
+            }
             return true;
         }
 
@@ -72,7 +76,7 @@ namespace Email
             try
             {
                 SmtpClient mailer = new SmtpClient(host, port);
-                mailer.EnableSsl = false;
+                mailer.EnableSsl = true;
                 mailer.UseDefaultCredentials = false;
                 mailer.DeliveryMethod = SmtpDeliveryMethod.Network;
                 mailer.Credentials = new NetworkCredential(username, password);

@@ -80,6 +80,8 @@ namespace BRIRERA.Tests
             }
             Assert.Single(mails);
             Assert.Contains("There is 3 files on K-Matic and 2 files on the FTP Server.", mails[0]);
+            // Postfix writes ESMTPS into the Received header of a message that came over TLS.
+            Assert.Contains("with ESMTPS", mails[0]);
         }
 
         [Fact]

@@ -69,13 +69,16 @@ namespace Digitiser.Tests
         public void ARecordWithAParentQueuesUpdateInspectJsonWhichSavesItOnTheParent()
         {
             string company = Env.Company(",\"CT-Insp-ParentField\":\"parent\"");
-            Env.Asset("tblasset", company, "PAR-1", "CT-Pole", "J1", "{}", "POINT(1 1)");
-            Env.Put(Env.Queue, Env.Dac(company, "CT-Insp", "Point", "{\"parent\":\"PAR-1\",\"result\":\"it's \\\"ok\\\"\"}", Env.Point(1, 1)), ".dac");
+            Env.Asset("tblasset", company, "PAR-\"1", "CT-Pole", "J1", "{}", "POINT(1 1)");
+            Env.Put(Env.Queue, Env.Dac(company, "CT-Insp", "Point", "{\"parent\":\"PAR-\\\"1\",\"result\":\"it's \\\"ok\\\"\"}", Env.Point(1, 1)), ".dac");
+            // A record without the parent field has no parent.
+            string orphan = Env.Put(Env.Queue, Env.Dac(company, "CT-Insp", "Point", "{\"result\":\"none\"}", Env.Point(1, 1)), ".dac");
 
             Env.Run<DigitiserQueue>();
             Env.Run<DigitiserQueue>();
 
-            const string sql = "select (inspectjson::jsonb)->>'result' from {0} where company = @p0 and foid = 'PAR-1'";
+            Assert.True(File.Exists(Env.Queue + "Processed/" + company + "/" + orphan));
+            const string sql = "select (inspectjson::jsonb)->>'result' from {0} where company = @p0 and foid = 'PAR-\"1'";
             Assert.Equal("it's \"ok\"", Env.Scalar(Env.Pg, string.Format(sql, "kglobal.tblasset"), company));
             Assert.Equal("it's \"ok\"", Env.Scalar(Env.Carto, string.Format(sql, "tblasset"), company));
         }

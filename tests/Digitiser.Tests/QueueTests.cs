@@ -43,6 +43,86 @@ namespace Digitiser.Tests
         }
 
         [Fact]
+        public void RecordsWithoutEastingsOrWithAQuoteInTheirFoidAreInserted()
+        {
+            string company = Env.Company();
+            string point = "{\"lat\":51.5,\"lng\":-0.1,\"eastnorth\":null}", other = "{\"lat\":51.6,\"lng\":-0.2,\"eastnorth\":null}";
+            string[] dacs =
+            {
+                Env.Put(Env.Queue, Env.Dac(company, "CT-Pole", "Point", "{}", point), ".dac"),
+                Env.Put(Env.Queue, Env.Dac(company, "GL-Duct", "Linear", "{}", point, other), ".dac"),
+                Env.Put(Env.Queue, Env.Dac(company, "CT-Zone", "Area", "{}", point, other, Env.Point(1, 2)), ".dac"),
+                Env.Put(Env.Queue, Env.Dac(company, "CT-Mast", "Point", "{}", Env.Point(1, 2)).Replace("&Foid=", "&Foid=O'"), ".dac"),
+            };
+
+            Env.Run<DigitiserQueue>();
+
+            Assert.All(dacs, dac => Assert.True(File.Exists(Env.Queue + "Processed/" + company + "/" + dac)));
+            Assert.Equal(4L, Env.Scalar(Env.Pg, "select count(*) from (select company, geom from kglobal.tblasset union all select company, geom from kglobal.tblasset_line union all select company, geom from kglobal.tblasset_area) a where company = @p0 and geom is not null", company));
+            Assert.Equal(1L, Env.Scalar(Env.Pg, "select count(*) from kglobal.tblasset where company = @p0 and foid like 'O''CT-Mast-%'", company));
+        }
+
+        [Fact]
+        public void ALowerCasePlannedWorkFormQueuesItsProgressCopyAsPs()
+        {
+            string company = Env.Company();
+            Env.Put(Env.Queue, Env.Dac(company, "pm-Pole", "Point", "{\"taskstatus\":\"open\"}", Env.Point(1, 2)), ".dac");
+            Env.Put(QueueLocations.Locations.BackLogQueue, Env.Dac(company, "pm-Duct", "Linear", "{\"taskstatus\":\"open\"}", Env.Point(0, 0), Env.Point(1, 1)), ".dac");
+
+            Env.Run<DigitiserQueue>();
+            Env.Run<BackLogQueue>();
+
+            Assert.Contains("formname=PS-Pole", File.ReadAllText(Env.Queue + Env.Files(Env.Queue, "*.dac").Single()));
+            Assert.Contains("formname=PS-Duct", File.ReadAllText(QueueLocations.Locations.BackLogQueue + Env.Files(QueueLocations.Locations.BackLogQueue, "*.dac").Single()));
+            File.Delete(QueueLocations.Locations.BackLogQueue + Env.Files(QueueLocations.Locations.BackLogQueue, "*.dac").Single());
+        }
+
+        [Fact]
+        public void CompanySettingsOnJobsFieldUsersAndJobSummariesLetTheirRecordsIn()
+        {
+            string jobs = Env.Company(",\"MultipleJobAssignments\":true");
+            string users = Env.Company();
+            string kportal = System.Configuration.ConfigurationManager.AppSettings["KPortalDataPath"] + "/" + users;
+            File.WriteAllText(kportal + "/k-config.txt", "{\"DigitiseCheckFieldUser\":true}");
+            Directory.CreateDirectory(kportal + "/K-Users");
+            File.WriteAllText(kportal + "/K-Users/u1.txt", "");
+            string summary = Env.Company();
+            string kmatic = System.Configuration.ConfigurationManager.AppSettings["MasterConsoleDataPath"] + summary + " K-matic";
+            Directory.CreateDirectory(kmatic);
+            File.WriteAllText(kmatic + "/k-config.txt", "{\"ProcessJobSummary\":true}");
+            var dacs = new Dictionary<string, string>
+            {
+                [jobs] = Env.Put(Env.Queue, Env.Dac(jobs, "CT-Pole", "Point", "{}", Env.Point(1, 2)).Replace("&jobname=J1", ""), ".dac"),
+                [users] = Env.Put(Env.Queue, Env.Dac(users, "CT-Pole", "Point", "{}", Env.Point(1, 2)), ".dac"),
+                [summary] = Env.Put(Env.Queue, Env.Dac(summary, "JobSummary", "Point", "{}", Env.Point(1, 2)), ".dac"),
+            };
+
+            Env.Run<DigitiserQueue>();
+
+            foreach (var dac in dacs)
+            {
+                Assert.True(File.Exists(Env.Queue + "Processed/" + dac.Key + "/" + dac.Value));
+                Assert.Equal(1L, Env.Scalar(Env.Pg, "select count(*) from kglobal.tblasset where company = @p0", dac.Key));
+            }
+        }
+
+        [Fact]
+        public void ParsedFormFieldsFillOnlyTheirOwnColumnsAndAFailedInsertIsNoSuccess()
+        {
+            string company = Env.Company();
+            string kmatic = System.Configuration.ConfigurationManager.AppSettings["MasterConsoleDataPath"] + company + " K-Matic";
+            Directory.CreateDirectory(kmatic);
+            File.WriteAllText(kmatic + "/K-config.txt", "\"PARSEDIGITISERJSON\":true");
+            string dac = Env.Put(Env.Queue, Env.Dac(company, "CT-Pole", "Point", "{\"ProjectRef\":\"R1\",\"Color\":\"red\"}", Env.Point(1, 2)), ".dac");
+
+            Env.Run<DigitiserQueue>();
+
+            Assert.True(File.Exists(Env.Queue + "Processed/" + company + "/" + dac));
+            Assert.Equal("red", Env.Scalar(Env.Pg, "select color from kglobal.tblasset where company = @p0", company));
+            Assert.False(new Asset { CallJson = Env.Dac(company, "CT-Pole", "Point", "{\"SyncStatus\":\"pending\"}", Env.Point(1, 2)) }.ProcessCall());
+        }
+
+        [Fact]
         public void SortProcessedTasksMovesALooseRecordIntoItsCompanyFolder()
         {
             string company = Env.Company();

@@ -100,6 +100,22 @@ namespace Messaging.Tests
         }
 
         [Fact]
+        public void MessageQueueRunsACommandWithoutCompany()
+        {
+            Directory.CreateDirectory(Locations.MessageQueue);
+            File.WriteAllText(Locations.MessageQueue + id + ".wapp", JsonConvert.SerializeObject(new
+            {
+                Command = "SendWhatsappMessage",
+                Parameters = new[] { new { Recipient = "+15555550123", Message = "Hello " + id } }
+            }));
+
+            MessageQueue.Execute();
+
+            Assert.True(File.Exists(Locations.MessageQueue + "Sent\\" + id + ".wapp"));
+            Assert.Single(Directory.EnumerateFiles(TwilioMessages).Select(File.ReadAllText), x => x.Contains("Hello " + id));
+        }
+
+        [Fact]
         public void PauseFilesHoldTheQueues()
         {
             var email = QueueEmail(Locations.EmailQueue);

@@ -92,6 +92,18 @@ namespace Reflection.Tests
         }
 
         [Fact]
+        public void AFileThatIsNoCommandOrABatchJobThatFailsLandsInFailed()
+        {
+            string longSql = $"update tblasset set colour = '{new string('x', 1600)}' where company = '{Company}'";
+            Run("job.djc", "ExecuteSQL", new JObject { ["PostgresSQL"] = "[]", ["CartoSQL"] = new JArray(longSql) }, "broken.djc");
+            File.WriteAllText(Queue + "broken.djc", "{\"Command\": \"ExecuteSQL\", \"Parameters\": [{");
+            Execute();
+
+            Assert.Equal("{\"Command\": \"ExecuteSQL\", \"Parameters\": [{", File.ReadAllText(Queue + "~Failed/broken.djc"));
+            Assert.Contains("did not finish", LastError("~Failed/job.djc"));
+        }
+
+        [Fact]
         public void MoveOnCompletionAndMoveOnFailFalseKeepTheFileInTheQueue()
         {
             Run("kept.djc", "SetIsDeletedByJobName", new JObject { ["Company"] = Company, ["JobName"] = "J1", ["MoveOnCompletion"] = "false" }, "failed.djc");

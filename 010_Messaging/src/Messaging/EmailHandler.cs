@@ -58,7 +58,11 @@ namespace Messaging
             mailMessage.IsBodyHtml = Message.IsBodyHtml;
             mailMessage.Body = Message.Body;
 
-            netClient.Send(mailMessage);
+            using (netClient)
+            using (mailMessage)
+            {
+                netClient.Send(mailMessage);
+            }
             bool result = true;
             return result;
         }
@@ -71,7 +75,7 @@ namespace Messaging
             try
             {
                 var netClient = new SmtpClient(host, port);
-                netClient.EnableSsl = false;
+                netClient.EnableSsl = true;
                 netClient.UseDefaultCredentials = false;
                 netClient.DeliveryMethod = SmtpDeliveryMethod.Network;
                 netClient.Credentials = new System.Net.NetworkCredential(username, password);

@@ -44,7 +44,7 @@ namespace Postgres
 
                     conn.Close();
                 }
-                catch (Exception) { }
+                catch (Exception e) { throw e; }
                 finally { if (conn.State == ConnectionState.Open) conn.Close(); }
             }
         }
@@ -57,8 +57,9 @@ namespace Postgres
                 {
                     conn.Open();
 
-                    string sql = string.Format($@"select * from renlevio.{type} where CAST(date || ' ' || time AS timestamp) > cast('{datetime}' as timestamp)");
+                    string sql = string.Format($@"select * from renlevio.{type} where CAST(date || ' ' || time AS timestamp) > @datetime");
                     NpgsqlCommand command = new NpgsqlCommand(sql, conn);
+                    command.Parameters.AddWithValue("datetime", datetime);
                     NpgsqlDataReader reader = command.ExecuteReader();
 
                     DataTable dt = new DataTable();
@@ -98,7 +99,7 @@ namespace Postgres
             }
         }
 
-        public int ExecuteInsert(string sql)
+        public int ExecuteInsert(string sql, params NpgsqlParameter[] parameters)
         {
             using (NpgsqlConnection conn = new NpgsqlConnection(connectionString))
             {
@@ -106,6 +107,7 @@ namespace Postgres
                 {
                     conn.Open();
                     NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
+                    cmd.Parameters.AddRange(parameters);
                     var id = cmd.ExecuteScalar();
 
                     return id == null ? 0 : (int)id;
@@ -132,10 +134,10 @@ namespace Postgres
                             sql = $@"update {schema}.{table} set {column}=kglobal.lowerjsonkeys(json)::jsonb || @value::jsonb  where company = @company and foid=@foid";
                             break;
                         case "int":
-                            sql = $@"update {schema}.{table} set {column}={newValue} where company = @company and foid=@foid";
+                            sql = $@"update {schema}.{table} set {column}=@value where company = @company and foid=@foid";
                             break;
                         default:
-                            sql = $@"update {schema}.{table} set {column}='{newValue}' where company = @company and foid=@foid";
+                            sql = $@"update {schema}.{table} set {column}=@value where company = @company and foid=@foid";
                             break;
                     }
 
@@ -143,6 +145,11 @@ namespace Postgres
                     cmd.Parameters.AddWithValue("company", company);
                     cmd.Parameters.AddWithValue("foid", foid);
                     cmd.Parameters.AddWithValue("value", dataType.ToLower() == "json" ? (object)newValue.AsJson() : newValue);
+                    // Any other value is sent untyped, so the column's type reads it as it read a literal.
+                    if (dataType.ToLower() != "json")
+                    {
+                        cmd.Parameters["value"].NpgsqlDbType = NpgsqlDbType.Unknown;
+                    }
                     var result = cmd.ExecuteScalar();
                     return true;
                 }
@@ -174,7 +181,7 @@ namespace Postgres
             }
         }
 
-        public bool ExecuteUpdate(string sql)
+        public bool ExecuteUpdate(string sql, params NpgsqlParameter[] parameters)
         {
             using (NpgsqlConnection conn = new NpgsqlConnection(connectionString))
             {
@@ -182,6 +189,7 @@ namespace Postgres
                 {
                     conn.Open();
                     NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
+                    cmd.Parameters.AddRange(parameters);
                     var result = cmd.ExecuteScalar();
                     return true;
                 }
@@ -220,8 +228,9 @@ namespace Postgres
                 try
                 {
                     conn.Open();
-                    string sql = $@"select gid from {schema}.{table} where {primaryKeyField} = '{value}' order by gid desc limit 1";
+                    string sql = $@"select gid from {schema}.{table} where {primaryKeyField} = @value order by gid desc limit 1";
                     NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
+                    cmd.Parameters.Add(new NpgsqlParameter("value", NpgsqlDbType.Unknown) { Value = value });
                     var newFoid = cmd.ExecuteScalar();
                     return newFoid == null ? 0 : (int)newFoid;
                 }
@@ -714,7 +723,7 @@ namespace Postgres
                 {
                     conn.Open();
 
-                    string sql = $@"delete from kglobal.tblasset_line Where company=@company and foid=@foid";
+                    string sql = $@"update kglobal.tblasset_line set isdeleted = true Where company=@company and foid=@foid";
                     NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
                     cmd.Parameters.AddWithValue("company", company);
                     cmd.Parameters.AddWithValue("foid", foid);
@@ -770,7 +779,6 @@ namespace Postgres
 
                     DataTable dt = new DataTable();
                     da.Fill(dt);
-                    NpgsqlDataReader dr = cmd.ExecuteReader();
 
                     return dt;
                 }
@@ -1021,7 +1029,7 @@ namespace Postgres
                         var projectValue = json["project"];
                         UpdateFields.Add(" project = @project ");
                         command.Parameters.AddWithValue("project", projectValue.ToString());
-                        DigitiserJson = Regex.Replace(DigitiserJson, @",\""project\"":\"".*\""", "");
+                        DigitiserJson = Regex.Replace(DigitiserJson, @",\""project\"":\""[^\""]*\""", "");
                     }
 
                     if (json["jobname"] != null)
@@ -1061,18 +1069,19 @@ namespace Postgres
 
             if (newFoid == 0)
             {
-                string sql = $@"insert into {AssetData["postgresschema"].ToString()}.{AssetData["postgrestable"].ToString()} ({AssetData["postgresfoidfield"].ToString()}) values ('{data["foid"].ToString()}') returning {AssetData["postgresprimarykey"].ToString()}";
-                newFoid = this.ExecuteInsert(sql);
+                string sql = $@"insert into {AssetData["postgresschema"].ToString()}.{AssetData["postgrestable"].ToString()} ({AssetData["postgresfoidfield"].ToString()}) values (@foid) returning {AssetData["postgresprimarykey"].ToString()}";
+                newFoid = this.ExecuteInsert(sql, new NpgsqlParameter("foid", NpgsqlDbType.Unknown) { Value = data["foid"].ToString() });
             }
 
             if (AssetData["postgrestable"].ToString().Contains("tblasset"))
             {
                 string[] tableColumns = new string[] { "color", "foid", "featclass", "geom", "fielduser", "lastedit", "json", "company", "jobname", "inspectjson", "syncstatus", "allowdeletion", "kcapdate", "created", "modified", "project", "editable", "deletable", "deleted", "isdeleted", "lastinspectionid" };
                 string columns = $@"update {AssetData["postgresschema"].ToString()}.{AssetData["postgrestable"].ToString()} set ";
+                List<NpgsqlParameter> values = new List<NpgsqlParameter>();
 
                 foreach (var item in (Dictionary<String, Object>)AssetData["data"])
                 {
-                    if (tableColumns.Any(item.Key.Contains))
+                    if (tableColumns.Contains(item.Key))
                     {
                         switch (item.Key.ToLower())
                         {
@@ -1088,7 +1097,8 @@ namespace Postgres
                                 columns += item.Key + "='" + lastEdit.ToString("dd/MMM/yyyy HH:mm:ss") + "',";
                                 break;
                             default:
-                                columns += item.Key + "='" + item.GetValue() + "',";
+                                columns += item.Key + "=@" + item.Key + ",";
+                                values.Add(new NpgsqlParameter(item.Key, NpgsqlDbType.Unknown) { Value = item.Value?.ToString() ?? "" });
                                 break;
                         }
                     }
@@ -1096,7 +1106,11 @@ namespace Postgres
 
                 columns = columns.TrimEnd(',');
                 columns += $" where {AssetData["postgresprimarykey"].ToString()} = {newFoid}";
-                bool executed = this.ExecuteUpdate(columns);
+                bool executed = this.ExecuteUpdate(columns, values.ToArray());
+                if (!executed)
+                {
+                    return false;
+                }
             }
             else
             {
@@ -1114,11 +1128,11 @@ namespace Postgres
                             columns = $@"update {AssetData["postgresschema"].ToString()}.{AssetData["postgrestable"].ToString()} set {item.Key} = '{date.ToString("dd/MMM/yyyy")}' where {AssetData["postgresprimarykey"].ToString()} = {newFoid} ";
                             break;
                         default:
-                            columns = $@"update {AssetData["postgresschema"].ToString()}.{AssetData["postgrestable"].ToString()} set {item.Key} = '{item.GetValue()}' where {AssetData["postgresprimarykey"].ToString()} = {newFoid} ";
+                            columns = $@"update {AssetData["postgresschema"].ToString()}.{AssetData["postgrestable"].ToString()} set {item.Key} = @value where {AssetData["postgresprimarykey"].ToString()} = {newFoid} ";
                             break;
                     }
 
-                    bool executed = this.ExecuteUpdate(columns);
+                    bool executed = this.ExecuteUpdate(columns, new NpgsqlParameter("value", NpgsqlDbType.Unknown) { Value = item.Value?.ToString() ?? "" });
                 }
             }
 
@@ -1139,8 +1153,8 @@ namespace Postgres
                         string needXY = AssetData["needsxyupdating"].ToString();
                         if (needXY != "")
                         {
-                            columns = $@"update {AssetData["postgresschema"].ToString()}.{sourceInspection[0]} set x={data["x"]}, y={data["y"]} where gid = {lineFoid} ";
-                            executed = this.ExecuteUpdate(columns);
+                            columns = $@"update {AssetData["postgresschema"].ToString()}.{sourceInspection[0]} set x=@x, y=@y where gid = {lineFoid} ";
+                            executed = this.ExecuteUpdate(columns, new NpgsqlParameter("x", NpgsqlDbType.Unknown) { Value = data["x"].ToString() }, new NpgsqlParameter("y", NpgsqlDbType.Unknown) { Value = data["y"].ToString() });
                         }
 
                     }

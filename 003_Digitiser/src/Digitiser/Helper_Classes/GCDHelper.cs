@@ -1,6 +1,7 @@
 using Digitiser.Models;
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 
@@ -20,8 +21,12 @@ namespace Digitiser.Helper_Classes
             foreach (var potAsset in justPots)
             {
                 // The match is against every asset's id, not just properties. A pot whose
-                // property_id matches nothing passes null on, and reading its _GEOM then throws.
+                // property_id matches nothing gets no line.
                 var propertyToConvertTo = assets.Where(x => x["id"] == potAsset["property_id"]).FirstOrDefault();
+                if (propertyToConvertTo == null)
+                {
+                    continue;
+                }
                 var propAsSpecAsset = GenPotToPropAsset(potAsset, propertyToConvertTo, verifiedGCD);
                 assetsToGenerate.Add(propAsSpecAsset);
             }
@@ -172,12 +177,10 @@ namespace Digitiser.Helper_Classes
             if (Asset.TryGetValue("_GEOM", out geomLine))
             {
                 var lines = GenerateLinesFromGEOM(geomLine).ToList();
-                // Only the first segment is measured, and only between its own two ends. A
-                // geometry with one point yields no segments, so FirstOrDefault returns null here.
-                var firstPoint = lines.FirstOrDefault().FirstPoint;
-                var lastPoint = lines.FirstOrDefault().LastPoint;
-                var dist = GetDistance(firstPoint, lastPoint);
-                // Straight-line distance in coordinate units. Exactly 500 is still "Short".
+                // Every segment is measured. A geometry with one point yields no segments, so its
+                // length is 0.
+                var dist = lines.Sum(line => GetDistance(line.FirstPoint, line.LastPoint));
+                // Length in coordinate units. Exactly 500 is still "Short".
                 if (dist > 500)
                 {
                     return "Long";
@@ -280,13 +283,12 @@ namespace Digitiser.Helper_Classes
             var geometriesToCheck = new List<Line>();
 
             var points = new List<Point>();
-            // Each point must be "x y" with a single space. decimal.Parse uses the current
-            // culture, so the decimal separator follows it.
+            // Each point must be "x y" with a single space, with a dot as the decimal separator.
             var individualPoints = geomSubstring.Split(',');
             foreach (var point in individualPoints)
             {
                 var coords = point.Trim().Split(' ');
-                points.Add(new Point(decimal.Parse(coords[0].Trim()), decimal.Parse(coords[1].Trim())));
+                points.Add(new Point(decimal.Parse(coords[0].Trim(), CultureInfo.InvariantCulture), decimal.Parse(coords[1].Trim(), CultureInfo.InvariantCulture)));
             }
 
             if (points.Count == 2)

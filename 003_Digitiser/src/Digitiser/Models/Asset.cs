@@ -171,7 +171,7 @@ namespace Digitiser.Models
 
             if (continueNew)
             {
-                var newPlace = jobname.Split('~').FirstOrDefault();
+                var newPlace = jobname?.Split('~').FirstOrDefault();
                 data.Add("jobname", newPlace);
             }
             else
@@ -318,7 +318,7 @@ namespace Digitiser.Models
             //User needs to make sure the data is null not empty
             JObject eastnorth = JsonConvert.DeserializeObject<JObject>(point["eastnorth"].ToString(), settings);
             string geomString = "";
-            if ((bool)this.assetData["usenortheastings"] & (decimal)eastnorth["x"] != decimal.Zero & (decimal)eastnorth["y"] != decimal.Zero)
+            if ((bool)this.assetData["usenortheastings"] && (decimal)eastnorth["x"] != decimal.Zero && (decimal)eastnorth["y"] != decimal.Zero)
             {
                 geomString = string.Format("ST_Transform(ST_SetSRID(ST_Point({0},{1}), " + srid + "),4326)", FormatCoordinate(eastnorth["x"]), FormatCoordinate(eastnorth["y"]));            
             }
@@ -347,7 +347,7 @@ namespace Digitiser.Models
                 throw new Exception("Invalid area feature");
 
             string geomString = "";
-            if ((bool)this.assetData["usenortheastings"] & (decimal)eastnorth["x"] != decimal.Zero & (decimal)eastnorth["y"] != decimal.Zero)
+            if ((bool)this.assetData["usenortheastings"] && (decimal)eastnorth["x"] != decimal.Zero && (decimal)eastnorth["y"] != decimal.Zero)
             {
                 geomString = "ST_Transform(ST_SetSRID(ST_MakePolygon('LINESTRING(";
 
@@ -393,7 +393,7 @@ namespace Digitiser.Models
                 throw new Exception("Invalid linear feature");
 
             string geomString = "";
-            if ((bool)this.assetData["usenortheastings"] & (decimal)eastnorth["x"] != decimal.Zero & (decimal)eastnorth["y"] != decimal.Zero)
+            if ((bool)this.assetData["usenortheastings"] && (decimal)eastnorth["x"] != decimal.Zero && (decimal)eastnorth["y"] != decimal.Zero)
             {
                 geomString = "ST_Transform(ST_SetSRID(ST_GeomFromText('LINESTRING(";
 
@@ -622,7 +622,7 @@ namespace Digitiser.Models
                     if (File.Exists(filePath))
                     {
                         string fileContent = System.IO.File.ReadAllText(filePath);
-                        string actualFileContent = "{" + fileContent + "}";
+                        string actualFileContent = fileContent.Trim().StartsWith("{") ? fileContent : "{" + fileContent + "}";
                         dynamic jsonObject = JsonConvert.DeserializeObject(actualFileContent);
                         processCall = Convert.ToBoolean(jsonObject["ProcessJobSummary"]);
                     }
@@ -631,7 +631,10 @@ namespace Digitiser.Models
                 if (processCall && isValidFieldUser)
                 {
                     Postgres.PostgresHandler postgresHandler = new Postgres.PostgresHandler();
-                    postgresHandler.InsertAsset(this.assetData);
+                    if (!postgresHandler.InsertAsset(this.assetData))
+                    {
+                        return false;
+                    }
 
                     Carto.CartoHandler cartoHandler = new Carto.CartoHandler();
                     cartoHandler.InsertAsset(this.assetData);
@@ -654,7 +657,7 @@ namespace Digitiser.Models
 
                 if (CheckFieldUser)
                 {
-                    string FieldUserFile = data["fielduser"].ToString();
+                    string FieldUserFile = string.Format(ConfigurationManager.AppSettings["KPortalDataPath"] + "\\{0}\\K-Users\\{1}", data["company"], data["fielduser"]);
                     if (File.Exists(FieldUserFile + ".txt"))
                         isValidFieldUser = true;
                     else

@@ -60,9 +60,9 @@ namespace Digitiser.Tasks
             int archivedDays = Convert.ToInt32(ConfigurationManager.AppSettings["ArchivedDays"]);
 
             using (Impersonator impersonator = new Impersonator(
-            "service-account",
-            "AZURE",
-            "<password>",
+            ConfigurationManager.AppSettings["KConfigShareUsername"],
+            ConfigurationManager.AppSettings["KConfigShareDomain"],
+            ConfigurationManager.AppSettings["KConfigSharePassword"],
             LogonType.LOGON32_LOGON_NEW_CREDENTIALS,
             LogonProvider.LOGON32_PROVIDER_WINNT50))
             {

@@ -4,6 +4,7 @@ using System.Configuration;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
+using System.Text.RegularExpressions;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using Reflection.Models;
@@ -143,7 +144,8 @@ namespace Digitiser.Tasks
 
                             // A planned-work form (formname=PM-) spawns a progress copy (PS-),
                             // plus an as-built copy (AB-) when taskstatus is "completed". Here
-                            // every "PM-" in the record text is replaced, not only the form name.
+                            // every "PM-" in the record text, in any case, is replaced, not only the
+                            // form name.
                             if (dacString.ToLower().Contains("&formname=pm-"))//contains PM
                             {
                                 Log.Error("Creating progress dac");
@@ -154,7 +156,7 @@ namespace Digitiser.Tasks
                                 // ddMMyyyyHHmmssfff, then " - ", then the short GUID.
                                 string path = queueFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + guid + ".dac";
 
-                                string dacString2 = dacString.Replace("PM-", "PS-");
+                                string dacString2 = Regex.Replace(dacString, "PM-", "PS-", RegexOptions.IgnoreCase);
                                 File.AppendAllText(path, dacString2);
 
                                 Log.Error("Finished creating progress dac");
@@ -168,7 +170,7 @@ namespace Digitiser.Tasks
                                     guid = System.Guid.NewGuid().ToString().Substring(1, 6);
                                     path = queueFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + guid + ".dac";
 
-                                    dacString2 = dacString.Replace("PM-", "AB-");
+                                    dacString2 = Regex.Replace(dacString, "PM-", "AB-", RegexOptions.IgnoreCase);
                                     File.AppendAllText(path, dacString2);
 
                                     Log.Error("Finished creating asbuilt dac");

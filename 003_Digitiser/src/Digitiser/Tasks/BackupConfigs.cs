@@ -58,9 +58,9 @@ namespace Digitiser.Tasks
             // only for outbound network access. Disposing the impersonator ends it, so every
             // transfer must stay inside this block.
             using (Impersonator impersonator = new Impersonator(
-            "service-account",
-            "AZURE",
-            "<password>",
+            ConfigurationManager.AppSettings["KConfigShareUsername"],
+            ConfigurationManager.AppSettings["KConfigShareDomain"],
+            ConfigurationManager.AppSettings["KConfigSharePassword"],
             LogonType.LOGON32_LOGON_NEW_CREDENTIALS,
             LogonProvider.LOGON32_PROVIDER_WINNT50))
             {

@@ -4,6 +4,7 @@ using System.Configuration;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
+using System.Text.RegularExpressions;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 using Reflection.Models;
@@ -36,10 +37,9 @@ namespace Digitiser.Tasks
             // Escapes backslashes before quotes so that the backslashes added for quotes are not
             // doubled again; the JSON can then sit inside a JSON string.
             sJSON = sJSON.Replace("\\", "\\\\").Replace("\"", "\\\"");
-            // Company and parent FOID are inserted without escaping, so a quote or backslash in
-            // either makes an invalid command, which is then filed under Failed. The InspectJson
-            // value gets a space at each end.
-            string djc = "{\"Command\":\"UpdateInspectJson\",\"Parameters\":[{\"Company\":\"" + company + "\",\"Foid\":\"" + sParentFOID + "\",\"InspectJson\":\" " + sJSON + " \"}]}";
+            // Company and parent FOID are written as JSON strings, escaped. The InspectJson value
+            // gets a space at each end.
+            string djc = "{\"Command\":\"UpdateInspectJson\",\"Parameters\":[{\"Company\":" + JsonConvert.ToString(company) + ",\"Foid\":" + JsonConvert.ToString(sParentFOID) + ",\"InspectJson\":\" " + sJSON + " \"}]}";
 
             //create GUID
             string guid = System.Guid.NewGuid().ToString().Substring(1, 6);
@@ -165,11 +165,10 @@ namespace Digitiser.Tasks
                             var parentField = KPortal.GetConfigSetting(company, featClass + "-ParentField");
 
                             // The per-class "<featclass>-ParentField" setting names the field that
-                            // holds the parent FOID. If that field is missing from the JSON, the
-                            // indexer returns null and ToString throws.
+                            // holds the parent FOID. A record without that field has no parent.
                             if (parentField != null)
                             {
-                                var parentFieldValue = jsonDataToPost[parentField].ToString();
+                                var parentFieldValue = jsonDataToPost[parentField]?.ToString();
 
                                 if (parentFieldValue != null && parentFieldValue != "")
                                 {
@@ -185,10 +184,10 @@ namespace Digitiser.Tasks
                                 string guid = System.Guid.NewGuid().ToString().Substring(1, 6);
                                 string path = queueFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + guid + ".dac";
 
-                                // Only the form name, FOID and form field are renamed. Replace is
-                                // case-sensitive, and a "Foid=" key comes out as lower-case
+                                // Only the form name, FOID and form field are renamed, in any case
+                                // as the check above, and a "Foid=" key comes out as lower-case
                                 // "foid=".
-                                string dacString2 = dacString.Replace("formname=PM-", "formname=PS-").Replace("Foid=PM-", "foid=PS-").Replace("\"form\"=\"PM-", "\"form\"=\"PS-");
+                                string dacString2 = Regex.Replace(Regex.Replace(Regex.Replace(dacString, "formname=PM-", "formname=PS-", RegexOptions.IgnoreCase), "Foid=PM-", "foid=PS-", RegexOptions.IgnoreCase), "\"form\"=\"PM-", "\"form\"=\"PS-", RegexOptions.IgnoreCase);
 
                                 File.AppendAllText(path, dacString2);
 
@@ -204,7 +203,7 @@ namespace Digitiser.Tasks
                                     path = queueFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + guid + ".dac";
 
 
-                                    dacString2 = dacString.Replace("formname=PM-", "formname=AB-").Replace("Foid=PM-", "foid=AB-").Replace("\"form\"=\"PM-", "\"form\"=\"AB-");
+                                    dacString2 = Regex.Replace(Regex.Replace(Regex.Replace(dacString, "formname=PM-", "formname=AB-", RegexOptions.IgnoreCase), "Foid=PM-", "foid=AB-", RegexOptions.IgnoreCase), "\"form\"=\"PM-", "\"form\"=\"AB-", RegexOptions.IgnoreCase);
 
                                     File.AppendAllText(path, dacString2);
 

@@ -54,7 +54,7 @@ namespace Messaging.Tasks
                             command.Parameters[0]["LastExecution"] = DateTime.Now.ToString();
                             command.Parameters[0]["LastError"] = "";
                             File.WriteAllText(MessageQueue + item, JsonConvert.SerializeObject(command));
-                            var Company = command.Parameters.Where(x => x["Company"] != null).FirstOrDefault()["Company"].ToString();
+                            var Company = command.Parameters.Where(x => x["Company"] != null).FirstOrDefault()?["Company"].ToString();
                             success = RunCommandWithParameters(command);
                         }
                         else

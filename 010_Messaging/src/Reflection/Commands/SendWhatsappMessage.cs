@@ -6,7 +6,8 @@ namespace Reflection.Commands
     {
         public static bool Execute(Dictionary<string, string> parameters)
         {
-            var Company = parameters["Company"];
+            string Company;
+            parameters.TryGetValue("Company", out Company);
             var Recipient = parameters["Recipient"];
             var message = parameters["Message"];
 

@@ -1,6 +1,7 @@
 using Carto;
 using Carto.Models;
 using Newtonsoft.Json;
+using System;
 using System.Collections.Generic;
 
 
@@ -19,7 +20,7 @@ namespace Reflection.Commands
             {
                 int length = s.Length;
                 // Statements under 1600 characters go as a direct request; longer ones run as a
-                // batch job and are waited on.
+                // batch job and are waited on; a job that fails or does not finish is an error.
                 if (length < 1600)
                 {
                     long newDate = ch.ExecuteWebRequest(s);
@@ -28,9 +29,13 @@ namespace Reflection.Commands
                 {
                     CartoJobResponse response = ch.CreateCartoJob(new[] { s });
                     bool success = ch.CartoWaitForJob(response, 10);
+                    if (!success)
+                    {
+                        throw new Exception("CARTO batch job " + response.job_id + " did not finish");
+                    }
                 }
             }
-            // Always reports success; only an exception marks the file as failed.
+            // Reports success; an exception marks the file as failed.
             return true;
         }
     }

@@ -90,14 +90,18 @@ namespace SQLExecuter.Tasks
                     catch (Exception ex)
                     {
                         // MoveOnFail is read from the first parameter object and written back, so
-                        // the saved file records the value used.
+                        // the saved file records the value used. A file that holds no command with
+                        // a parameter object is moved as it is.
                         bool moveOnFail = true;
-                        if (command.Parameters[0]["MoveOnFail"]!=null)  moveOnFail = (bool) command.Parameters[0]["MoveOnFail"];
+                        if (command.Parameters != null && command.Parameters.Count > 0)
+                        {
+                            if (command.Parameters[0]["MoveOnFail"]!=null)  moveOnFail = (bool) command.Parameters[0]["MoveOnFail"];
 
-                        command.Parameters[0]["LastError"] = ex.ToString();
-                        command.Parameters[0]["MoveOnFail"] = moveOnFail;
+                            command.Parameters[0]["LastError"] = ex.ToString();
+                            command.Parameters[0]["MoveOnFail"] = moveOnFail;
 
-                        File.WriteAllText(queue + file, Newtonsoft.Json.JsonConvert.SerializeObject(command));
+                            File.WriteAllText(queue + file, Newtonsoft.Json.JsonConvert.SerializeObject(command));
+                        }
 
                         // With MoveOnFail false the file stays in the queue with its error and is
                         // retried each cycle.
