@@ -207,8 +207,9 @@ Public Class clsJFLtoIceXLSX
             Dim linenum As Integer = 2
             Dim bFoundFirstline As Boolean = False
             JSONfile.BaseStream.Seek(0, IO.SeekOrigin.Begin)
+            JSONfile.DiscardBufferedData()
             Dim csvCols As List(Of String)
-            csvCols = Nothing
+            csvCols = New List(Of String)
             Dim iCol As Integer = 1
             While True
                 sLine = JSONfile.ReadLine
@@ -475,7 +476,7 @@ Public Class clsJFLtoIceXLSX
                 sText = mySheet.Range(iRow, iCol).Text
                 If sText Is Nothing Then Continue For
                 If sText.StartsWith("{") And sText.EndsWith("}") Then
-                    specialCells.Add(New clsSpecialCell(sText, mySheet.SheetId, iRow, iCol))
+                    specialCells.Add(New clsSpecialCell(sText, mySheet.Index, iRow, iCol))
                 End If
             Next
             If iRow > 50 Then Exit For

@@ -71,8 +71,8 @@ namespace Spire.Xls
 
         public string Name => Sheet.Name;
 
-        /// <summary>The 0-based position of the sheet, the index the callers use on Worksheets.</summary>
-        public int SheetId => Sheet.Position - 1;
+        /// <summary>The 0-based position of the sheet in the workbook, the index the callers use on Worksheets.</summary>
+        public int Index => Sheet.Position - 1;
 
         public CellRanges Range => new CellRanges(this);
 

@@ -57,4 +57,33 @@ Public Class clsJFLtoIceXLSXTests
             Assert.False(span.Cell(3, 2).HasHyperlink)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub EachClassSheetIsHeadedFromTheClassFirstRecord()
+        ' The Span scan stops at P1; the Pole scan reads the file again from its first line.
+        File.AppendAllLines(_jfl, {"{_CLASS:""Pole"",_FOID:""P2"",_GEOM:""POINT(1 2 3)"",Owner:""North"",Height:""4""},"})
+        Dim xls As String = Folder & "poles.xlsx"
+        Call New clsJFLtoIceXLSX().ConvertJFLtoXLS(_jfl, xls)
+        Using book As New XLWorkbook(xls)
+            Dim pole As IXLWorksheet = book.Worksheet("Pole")
+            Assert.Equal("_FOID|X|Y|Z|Height", Row(pole, 1))
+            Assert.Equal("P2|1.000|2.000|3.000|4", Row(pole, 3))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub APagedTemplateFillsThePlaceholdersOfEverySheet()
+        Dim template As String = Folder & "paged.xlsx"
+        Using book As New XLWorkbook()
+            book.Worksheets.Add("Cover").Cell(2, 2).Value = "{Span!_FOID}"
+            book.Worksheets.Add("Poles").Cell(2, 1).Value = "{Pole!Height}"
+            book.SaveAs(template)
+        End Using
+        Dim xls As String = Folder & "pages.xlsx"
+        Assert.Equal(3, New clsJFLtoIceXLSX().ConvertJFLtoPagedXLSTemplate(_jfl, xls, template))
+        Using book As New XLWorkbook(xls)
+            Assert.Equal("S1 S2", book.Worksheet("Cover").Cell(2, 2).GetString() & " " & book.Worksheet("Cover").Cell(3, 2).GetString())
+            Assert.Equal("9", book.Worksheet("Poles").Cell(2, 1).GetString())
+        End Using
+    End Sub
 End Class
