@@ -16,8 +16,8 @@ Public Class clsPostCodeFinder
             ' Every comma splits, so a quoted value containing a comma would shift the columns
             ' read below.
             Dim csv() As String = sLine.Split(",")
-            Dim dX1 As Double = pelritoUtils.ToDouble(csv(2))
-            Dim dY1 As Double = pelritoUtils.ToDouble(csv(3))
+            Dim dX1 As Double = pelritoUtils.ToDouble(csv(3).Replace("""", ""))
+            Dim dY1 As Double = pelritoUtils.ToDouble(csv(4).Replace("""", ""))
             Dim dDist As Double = pelritoMaths.GetDist(dX, dY, dX1, dY1)
             ' Strict less-than, so on a tie the earlier row in the file is kept.
             If dDist < dBestDist Or dBestDist = -1 Then

@@ -535,7 +535,7 @@ Public Class pelritoMaths
         If (nOff > 9999) Then
             ' calc offset to closest vertex if no,offset then chn =0
             nSegChn = 0 : Dim vert = -1 ' sanity 
-            For nVerts As Integer = 1 To pts.Count - 1
+            For nVerts As Integer = 0 To pts.Count - 1
                 Dim nDist As Double = GetDist(pt.X, pt.Y, pts(nVerts).X, pts(nVerts).Y)
                 If (nDist < nOff) Then nOff = nDist : vert = nVerts
             Next
@@ -569,9 +569,9 @@ Public Class pelritoMaths
             If ((nSegChn + nSegLen) > dChn) Then Exit For
             nSegChn += nSegLen
         Next
-        ' A loop that runs to completion leaves nVerts at Count-1, so it is pulled back to the
-        ' last segment.
-        If (nVerts > pts.Count - 2) Then nVerts = pts.Count - 2
+        ' A loop that runs to completion leaves nVerts at Count-1 and nSegChn at the whole
+        ' length, so both are pulled back to the start of the last segment.
+        If (nVerts > pts.Count - 2) Then nVerts = pts.Count - 2 : nSegChn -= nSegLen
         myPT.X = pts(nVerts).X
         myPT.Y = pts(nVerts).Y
         nRmdr = dChn - nSegChn : nBrg = GetBearing(pts(nVerts).X, pts(nVerts).Y, pts(nVerts + 1).X, pts(nVerts + 1).Y)
