@@ -1096,6 +1096,14 @@ Public Class pelritoUtils
 
     End Sub
 
+    ' The key shared by EncryptJFL and DecryptJFL: the JFLENCRYPTIONKEY setting (16 characters),
+    ' else the built-in key that the files already encrypted were written with.
+    Private Shared Function GetJFLEncryptionKey() As String
+        Dim sKey As String = GetConfigSetting("JFLENCRYPTIONKEY")
+        If sKey = "" Then sKey = "ENCRYPTION_KEY16"
+        Return sKey
+    End Function
+
     Public Shared Function EncryptJFL(sFile As String) As Boolean
 
         Try
@@ -1105,7 +1113,7 @@ Public Class pelritoUtils
             If Not sContents.StartsWith("{") Then
                 Return False
             End If
-            Dim encryptKey() As Byte = Text.ASCIIEncoding.ASCII.GetBytes("ENCRYPTION_KEY16")
+            Dim encryptKey() As Byte = Text.ASCIIEncoding.ASCII.GetBytes(GetJFLEncryptionKey())
 
             Dim algEncrypt As Security.Cryptography.SymmetricAlgorithm = New Security.Cryptography.RijndaelManaged
             algEncrypt.Key = encryptKey : algEncrypt.IV = encryptKey
@@ -1130,7 +1138,7 @@ Public Class pelritoUtils
 
         Try
 
-            Dim encryptKey() As Byte = Text.ASCIIEncoding.ASCII.GetBytes("ENCRYPTION_KEY16")
+            Dim encryptKey() As Byte = Text.ASCIIEncoding.ASCII.GetBytes(GetJFLEncryptionKey())
             Dim algCrypt As Security.Cryptography.SymmetricAlgorithm = New Security.Cryptography.RijndaelManaged
             algCrypt.Key = encryptKey : algCrypt.IV = encryptKey
 
