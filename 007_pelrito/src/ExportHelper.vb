@@ -192,6 +192,7 @@ Public Class ExportHelper
                 If sField <> "" Then
                     sFieldType = ExtractJSONfield("FieldType", sLine)
                     iFieldLength = ToInt(ExtractJSONfield("FieldLength", sLine))
+                    iFieldDec = 0
                     If sFieldType = "Photo" Or sFieldType = "Sketch" Then
                         sFieldType = "C"
                         iFieldLength = 99
