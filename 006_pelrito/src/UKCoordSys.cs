@@ -257,9 +257,9 @@ namespace pelrito
             latrd = (INs - NGN) / (NGSM * NGSF) + NGLAT;
             M = calcM(n, latrd);
 
-            // The loop only continues while the gap is at least acurc, so a negative gap ends it
-            // at once.
-            while (INs - NGN - M >= acurc)
+            // The loop continues while the gap either way is at least acurc: south of the true
+            // origin the first estimate overshoots and the gap is negative.
+            while (Math.Abs(INs - NGN - M) >= acurc)
             {
                 latrd = (INs - NGN - M) / (NGSM * NGSF) + latrd;
                 M = calcM(n, latrd);
@@ -356,7 +356,7 @@ namespace pelrito
             latrd = (INs - NGN) / (NGSM * NGSF) + NGLAT;
             M = calcM(n, latrd);
 
-            while (INs - NGN - M >= acurc)
+            while (Math.Abs(INs - NGN - M) >= acurc)
             {
                 latrd = (INs - NGN - M) / (NGSM * NGSF) + latrd;
                 M = calcM(n, latrd);
@@ -415,11 +415,10 @@ namespace pelrito
             }
             else if (_iSystem == 4)
             {
-                // Mode 4 scales degrees by 100000, so 1 degree becomes 100000 units. bOk is never
-                // set in this branch, so the method returns false even though dE and dN are
-                // filled.
+                // Mode 4 scales degrees by 100000, so 1 degree becomes 100000 units.
                 dE = dLng * 100000;
                 dN = dLat * 100000;
+                bOk = true;
             }
 			return bOk;
 		}
@@ -464,10 +463,10 @@ namespace pelrito
             }
             else if (_iSystem == 4)
             {
-                // Mode 4 divides by the same 100000 used in the forward direction and likewise
-                // returns false.
+                // Mode 4 divides by the same 100000 used in the forward direction.
                 dLng = dE / 100000;
                 dLat = dN / 100000;
+                bOk = true;
             }
             dAlt = dZ;
 

@@ -76,6 +76,35 @@ namespace BRIRERA.Tests
             }
         }
 
+        [Fact]
+        public void GridPointsSouthOfTheTrueOriginConvertBack()
+        {
+            var coords = new pelrito.UKCoordSys();
+            double e, n, z, lat, lng, alt;
+            // An empty grid-shift file: OSGB's conversions then add no shift.
+            File.WriteAllText(Folder + "OSTN02.dat", "");
+            foreach (double[] point in new[] { new[] { 1, 48.9, -2.5 }, new[] { 2, 51.9, -8.47 }, new[] { 3, 51.9, -8.47 } })
+            {
+                Assert.True(coords.SetCoordSystem((int)point[0], Folder + "OSTN02.dat"));
+                Assert.True(coords.LatLngAltToENZ(point[1], point[2], 0, out e, out n, out z));
+                Assert.True(coords.ENZToLatLngAlt(e, n, z, out lat, out lng, out alt));
+                Assert.Equal(point[1], lat, 6);
+                Assert.Equal(point[2], lng, 6);
+            }
+        }
+
+        [Fact]
+        public void ScaledDegreeConversionsReportSuccess()
+        {
+            var coords = new pelrito.UKCoordSys();
+            double e, n, z, lat, lng, alt;
+            coords.SetCoordSystem(4, "");
+            Assert.True(coords.LatLngAltToENZ(51.5, -0.25, 7, out e, out n, out z));
+            Assert.Equal(new[] { -25000.0, 5150000.0 }, new[] { e, n });
+            Assert.True(coords.ENZToLatLngAlt(e, n, z, out lat, out lng, out alt));
+            Assert.Equal(new[] { 51.5, -0.25 }, new[] { lat, lng });
+        }
+
         private static void Step(WeeklyReport task, string method, params object[] args)
         {
             typeof(WeeklyReport).GetMethod(method, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(task, args);
