@@ -19,7 +19,9 @@ namespace Unzipper.Tests
     /// </summary>
     public class UnzipperTests
     {
-        private static readonly string Root = ConfigurationManager.AppSettings["UnzipPointClouds"];
+        // UnzipPointClouds is a list of root folders: the share, then a second root.
+        private static readonly string[] Roots = ConfigurationManager.AppSettings["UnzipPointClouds"].Split(',');
+        private static readonly string Root = Roots[0];
         private static readonly string LocalUnzip = ConfigurationManager.AppSettings["LocalUnzip"];
 
         // A task's name is its log4net repository, made once per process: one instance of each.
@@ -27,6 +29,7 @@ namespace Unzipper.Tests
         private static readonly Lazy<ProcessReproFiles> Repro = Task(t => new ProcessReproFiles(t, Log("ProcessReproFiles")));
         private static readonly Lazy<FixFileNames> Fix = Task(t => new FixFileNames(t, Log("FixFileNames")));
         private static readonly Lazy<DeleteDelmeFiles> Delme = Task(t => new DeleteDelmeFiles(t, Log("DeleteDelmeFiles")));
+        private static readonly Lazy<PointCloudsUploader> Uploader = Task(t => new PointCloudsUploader(t, Log("PointCloudsUploader")));
 
         private static Lazy<T> Task<T>(Func<Trigger, T> make)
         {
@@ -41,11 +44,12 @@ namespace Unzipper.Tests
         /// <summary>An empty share with one project folder in it.</summary>
         private static string NewFolder(string name)
         {
-            foreach (var dir in new[] { Root, LocalUnzip })
+            foreach (var dir in Roots.Concat(new[] { LocalUnzip }))
                 if (Directory.Exists(dir))
                 {
                     Directory.Delete(dir, true);
                 }
+            Directory.CreateDirectory(Roots[1]);
             return Directory.CreateDirectory(Path.Combine(Root, name)).FullName;
         }
 
@@ -102,6 +106,19 @@ namespace Unzipper.Tests
         }
 
         [Fact]
+        public void UnzipPointCloudsMovesAnArchiveItCannotReadToFailedAndGoesOn()
+        {
+            var folder = NewFolder("scan-pc");
+            Write(folder, "acme~broken.zip");
+            Zip(folder + "/acme~scan1.zip", "a.txt");
+
+            Unzip.Value.Execute();
+
+            Assert.Equal("acme~broken.zip", File.ReadAllText(folder + "/~Failed/acme~broken.zip"));
+            Assert.True(File.Exists(folder + "/~Completed/acme~scan1.zip"));
+        }
+
+        [Fact]
         public void UnzipPointCloudsWritesNoEntryOutsideItsUnzipFolder()
         {
             var folder = NewFolder("scan-pc");
@@ -120,6 +137,19 @@ namespace Unzipper.Tests
             Write(potree + "/run1", Potree);
             Write(potree + "/run1", "convertcomplete.mrk.txt");
             Write(potree + "/run2", "index.html");
+            var container = EmptyContainer();
+
+            Uploader.Value.Execute();
+
+            // run2 has no convertcomplete.mrk.* marker and is left alone; the marker stays, claimed.
+            Assert.Equal(Sent(), container.ListBlobs(null, true).Cast<CloudBlob>().Select(b => b.Name));
+            Assert.Equal("libs/x.js", container.GetBlockBlobReference("run1/libs/x.js").DownloadText());
+            Assert.StartsWith("convertcomplete.mrk.txt.~", Path.GetFileName(Directory.GetFileSystemEntries(potree + "/run1").Single()));
+            Assert.True(File.Exists(potree + "/run2/index.html"));
+        }
+
+        private static CloudBlobContainer EmptyContainer()
+        {
             var account = new CloudStorageAccount(new StorageCredentials(ConfigurationManager.AppSettings["StorageName"],
                 ConfigurationManager.AppSettings["StorageKey"]), new Uri(ConfigurationManager.AppSettings["BlobEndpoint"]), null, null, null);
             var container = account.CreateCloudBlobClient().GetContainerReference("unzippertests-pc");
@@ -128,15 +158,35 @@ namespace Unzipper.Tests
                 {
                     blob.Delete();
                 }
+            return container;
+        }
 
-            new PointCloudsUploader(Trigger.WhenServiceStarts(), Log("PointCloudsUploader")).Execute();
+        private static IOrderedEnumerable<string> Sent()
+        {
+            return Potree.Concat(new[] { "convertcomplete.mrk.txt" }).Select(f => "run1/" + f).OrderBy(f => f, StringComparer.Ordinal);
+        }
 
-            // run2 has no convertcomplete.mrk.* marker and is left alone; the marker stays, claimed.
-            Assert.Equal(Potree.Concat(new[] { "convertcomplete.mrk.txt" }).Select(f => "run1/" + f).OrderBy(f => f, StringComparer.Ordinal),
-                container.ListBlobs(null, true).Cast<CloudBlob>().Select(b => b.Name));
-            Assert.Equal("libs/x.js", container.GetBlockBlobReference("run1/libs/x.js").DownloadText());
-            Assert.StartsWith("convertcomplete.mrk.txt.~", Path.GetFileName(Directory.GetFileSystemEntries(potree + "/run1").Single()));
-            Assert.True(File.Exists(potree + "/run2/index.html"));
+        [Fact]
+        public void PointCloudsUploaderSendsAgainWhatFailedToUpload()
+        {
+            var potree = NewFolder("scan-pc") + "/potree";
+            Write(potree + "/run1", Potree);
+            Write(potree + "/run1", "convertcomplete.mrk.txt");
+            var container = EmptyContainer();
+            container.CreateIfNotExists();
+            // A leased blob refuses the upload: a loose file and a file of a folder sent in one transfer.
+            var leased = new[] { "run1/pointclouds/index/cloud.js", "run1/libs/three/three.js" }.Select(n => container.GetBlockBlobReference(n)).ToList();
+            var leases = leased.Select(b => { b.UploadText(""); return b.AcquireLease(TimeSpan.FromSeconds(15), null); }).ToList();
+
+            Assert.ThrowsAny<Exception>(() => Uploader.Value.Execute());
+            for (int i = 0; i < leased.Count; i++)
+            {
+                leased[i].ReleaseLease(AccessCondition.GenerateLeaseCondition(leases[i]));
+            }
+            Uploader.Value.Execute();
+
+            Assert.Equal(Sent(), container.ListBlobs(null, true).Cast<CloudBlob>().Select(b => b.Name));
+            Assert.Equal(new[] { "pointclouds/index/cloud.js", "libs/three/three.js" }, leased.Select(b => b.DownloadText()));
         }
 
         [Fact]
@@ -146,9 +196,14 @@ namespace Unzipper.Tests
             Write(potree, Potree);
             Directory.CreateDirectory(Root + "/potree");
 
-            // In a domain of its own: it has PointCloudsUploader's task name.
+            RunSendingPotreeToTheShare(RunFileStorageUploader);
+        }
+
+        /// <summary>In a domain of its own: it has PointCloudsUploader's task name.</summary>
+        private static void RunSendingPotreeToTheShare(CrossAppDomainDelegate run)
+        {
             var domain = AppDomain.CreateDomain("PointCloudsFileStorageUploader", null, AppDomain.CurrentDomain.SetupInformation);
-            domain.DoCallBack(RunFileStorageUploader);
+            domain.DoCallBack(run);
             AppDomain.Unload(domain);
 
             foreach (var file in Potree)
@@ -158,6 +213,32 @@ namespace Unzipper.Tests
         private static void RunFileStorageUploader()
         {
             new PointCloudsFileStorageUploader(Trigger.WhenServiceStarts(), Log("PointCloudsFileStorageUploader")).Execute();
+        }
+
+        // A folder where a file is to go makes its upload fail: a loose file and a file of a folder sent in one transfer.
+        private static readonly string[] Obstacles = { "pointclouds/index/cloud.js", "libs/three/three.js" };
+
+        [Fact]
+        public void PointCloudsFileStorageUploaderSendsAgainWhatFailedToUpload()
+        {
+            Write(NewFolder("scan-pc") + "/potree", Potree);
+            foreach (var file in Obstacles)
+            {
+                Directory.CreateDirectory(Root + "/potree/ztest-pc/scan-pc/" + file);
+            }
+
+            RunSendingPotreeToTheShare(RunFileStorageUploaderPastObstacles);
+        }
+
+        private static void RunFileStorageUploaderPastObstacles()
+        {
+            var task = new PointCloudsFileStorageUploader(Trigger.WhenServiceStarts(), Log("PointCloudsFileStorageUploader"));
+            Assert.ThrowsAny<Exception>(() => task.Execute());
+            foreach (var file in Obstacles)
+            {
+                Directory.Delete(Root + "/potree/ztest-pc/scan-pc/" + file);
+            }
+            task.Execute();
         }
 
         [Fact]
@@ -173,12 +254,30 @@ namespace Unzipper.Tests
         }
 
         [Fact]
-        public void FixFileNamesPutsAHyphenBeforeTheLast28Characters()
+        public void ProcessReproFilesReadsEachRootFolderOfTheList()
+        {
+            NewFolder("scan-pc");
+            var folder = Directory.CreateDirectory(Roots[1] + "/more-pc").FullName;
+            Write(folder, "beta~scan2.repro");
+
+            Repro.Value.Execute();
+
+            Assert.Equal("beta~scan2.repro", File.ReadAllText(folder + "/beta.zip"));
+        }
+
+        // A second run finds the file it renamed and leaves it as it is.
+        [Theory]
+        [InlineData(1)]
+        [InlineData(2)]
+        public void FixFileNamesPutsAHyphenBeforeTheLast28Characters(int runs)
         {
             var folder = NewFolder("scan-PC");
             Write(folder, "SITE0001_scan_20240101_120000_abcdefgh.lep");
 
-            Fix.Value.Execute();
+            for (int i = 0; i < runs; i++)
+            {
+                Fix.Value.Execute();
+            }
 
             Assert.Equal(new[] { "SITE0001_scan_-20240101_120000_abcdefgh.lep" }, Directory.GetFiles(folder).Select(Path.GetFileName));
         }

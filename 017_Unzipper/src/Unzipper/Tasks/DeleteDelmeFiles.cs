@@ -29,7 +29,7 @@ namespace Unzipper.Tasks
             {
                 var potreeFolder = ConfigurationManager.AppSettings["UnzipPointClouds"];
 
-                var directories = Directory.EnumerateDirectories(potreeFolder).Where(x => x.Contains("-pc")).ToList();
+                var directories = potreeFolder.Split(',').SelectMany(x => Directory.EnumerateDirectories(x)).Where(x => x.Contains("-pc")).ToList();
                 foreach (var itemDir in directories)
                 {
                     if (!File.Exists(itemDir + "\\~pause.txt"))

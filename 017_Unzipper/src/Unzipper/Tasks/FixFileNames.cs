@@ -32,7 +32,7 @@ namespace Unzipper.Tasks
 
                 // The match is case sensitive, so only folder paths containing "-PC" in upper case
                 // are renamed here, unlike the other tasks which look for "-pc".
-                var directories = Directory.EnumerateDirectories(potreeFolder).Where(x => x.Contains("-PC")).ToList();
+                var directories = potreeFolder.Split(',').SelectMany(x => Directory.EnumerateDirectories(x)).Where(x => x.Contains("-PC")).ToList();
                 foreach (var itemDir in directories)
                 {
                     // A ~pause.txt file in a folder makes every task skip that folder for this
@@ -53,9 +53,13 @@ namespace Unzipper.Tasks
                             // first 12 characters and b as the last 28.
                             var a = item.Substring(0, item.Length - 28);
                             var b = item.Substring(a.Length);
-                            // File.Move throws if the hyphenated name already exists, which stops
-                            // the whole run.
-                            File.Move(itemDir + "\\" + item, itemDir + "\\" + a + "-" + b);
+                            // A name that already has the hyphen there (renamed by an earlier run)
+                            // is left as it is. File.Move throws if the hyphenated name already
+                            // exists, which stops the whole run.
+                            if (!a.EndsWith("-"))
+                            {
+                                File.Move(itemDir + "\\" + item, itemDir + "\\" + a + "-" + b);
+                            }
 
                             sw.Stop();
                             var elapsed = sw.Elapsed;

@@ -109,8 +109,8 @@ namespace Unzipper.Tasks
         /// <param name="directory"></param>
         private void UploadDirectory(string potreeFolder, CloudFileDirectory directory)
         {
-            // Each local subfolder is first renamed with a ~ suffix and then uploaded recursively
-            // under its original name; the rename marks it as in progress so a later run skips it.
+            // Each local subfolder is uploaded recursively and, once every file was sent, renamed
+            // with a ~ suffix, so a later run skips it; a folder that failed is sent again.
             var fileNames = Directory.EnumerateDirectories(potreeFolder);
             foreach (var item in fileNames)
             {
@@ -134,13 +134,11 @@ namespace Unzipper.Tasks
 
                     if (Directory.Exists(item))
                     {
-                        Directory.Move(item, newSourceDirectory);
-
-                        if (Directory.Exists(newSourceDirectory))
+                        if (Directory.Exists(item))
                         {
                             var reference = directory.GetDirectoryReference(destDir);
                             reference.CreateIfNotExists();
-                            if (Directory.Exists(newSourceDirectory))
+                            if (Directory.Exists(item))
                             {
                                 UploadDirectoryOptions uploadDirectoryOptions = new UploadDirectoryOptions() { Recursive = true };
                                 // Sets a process wide option of TransferManager, so every later
@@ -154,10 +152,14 @@ namespace Unzipper.Tasks
                                 context.FileSkipped += FileSkippedCallback;
                                 context.ShouldOverwriteCallbackAsync = ShouldOverwriteCallback;
 
-                                Task<TransferStatus> t = TransferManager.UploadDirectoryAsync(newSourceDirectory, reference, uploadDirectoryOptions, context);
+                                Task<TransferStatus> t = TransferManager.UploadDirectoryAsync(item, reference, uploadDirectoryOptions, context);
                                 // Blocks until the directory transfer ends; a failed transfer
                                 // arrives here as an AggregateException.
                                 t.Wait();
+                                if (t.Result.NumberOfFilesFailed == 0 & t.Result.NumberOfFilesSkipped == 0)
+                                {
+                                    Directory.Move(item, newSourceDirectory);
+                                }
                             }
                         }
                     }
@@ -221,8 +223,8 @@ namespace Unzipper.Tasks
         }
 
         /// <summary>
-        /// Renames each file with a ".~" suffix before uploading it under its original name, so a
-        /// file that is partly processed is recognised and skipped by later runs.
+        /// Uploads each file under its original name, then renames it with a ".~" suffix, so later
+        /// runs skip a file that was sent and send again one whose upload failed or was cut off.
         /// </summary>
         private void UploadFiles(string potreeFolder, CloudFileDirectory directory)
         {
@@ -233,7 +235,7 @@ namespace Unzipper.Tasks
                 // skipped too.
                 if (item.Contains(".~"))
                 {
-                    // Ignore files with ~, they are the ones in the process of being renamed, these are to be ignored.
+                    // Ignore files with ~, they are the ones already sent, these are to be ignored.
                     continue;
                 }
 
@@ -242,15 +244,12 @@ namespace Unzipper.Tasks
 
                 var newFileName = Path.GetFileName(item);
 
+                // The renamed file remains locally after the upload.
                 if (File.Exists(item))
-                    File.Move(item, potreeFolder + "\\" + fileName); // rename the files to have a .~ at the end, to show that the file is being processed.
-
-                // The upload goes ahead only if the rename worked; the renamed file remains
-                // locally after the upload.
-                if (File.Exists(potreeFolder + "\\" + fileName))
                 {
                     var cloudFile2 = directory.GetFileReference(newFileName);
-                    UploadFile(potreeFolder + "\\" + fileName, cloudFile2); // upload the file
+                    UploadFile(item, cloudFile2); // upload the file
+                    File.Move(item, potreeFolder + "\\" + fileName); // rename the files to have a .~ at the end, to show that the file has been sent.
                 }
 
             }

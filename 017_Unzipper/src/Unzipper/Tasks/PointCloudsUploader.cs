@@ -90,9 +90,9 @@ namespace Unzipper.Tasks
 
                                 // Copy the potree version to the cloud, overwriting similar files
                                 CloudBlobDirectory cloudDirectory = container.GetDirectoryReference(runFolderName);
-                                // Top-level files go first, each renamed with a ".~" suffix and
-                                // deleted after upload, so a rerun skips whatever is already in
-                                // flight or done.
+                                // Top-level files go first, each deleted after upload (the
+                                // marker renamed with a ".~" suffix), so a rerun skips what is
+                                // done.
                                 UploadFiles(runFolder, cloudDirectory);
 
 
@@ -175,7 +175,7 @@ namespace Unzipper.Tasks
                 {
                     // rename the folder to make sure the start of the folder has been uploaded
                     string filename = file.Split('\\', '/').LastOrDefault();
-                    // Folders whose name already contains "~" were claimed by an earlier pass and
+                    // Folders whose name already contains "~" were sent by an earlier pass and
                     // are skipped.
                     if (!filename.Contains("~"))
                     {
@@ -187,15 +187,14 @@ namespace Unzipper.Tasks
                             string sourceFolder = file + extension;
                             if (Directory.Exists(file))
                             {
-                                // Renaming claims the folder before upload. The blob path uses the
-                                // original name, so the suffix never reaches storage.
-                                Directory.Move(file, sourceFolder);
-                                if (Directory.Exists(sourceFolder))
+                                // The folder is uploaded under its own name and renamed only once
+                                // all of it was sent, so a failed or interrupted upload is sent again.
+                                if (Directory.Exists(file))
                                 {
                                     CloudBlobDirectory cloudDirectory = directory.GetDirectoryReference(filename);
-                                    if (Directory.Exists(sourceFolder))
+                                    if (Directory.Exists(file))
                                     {
-                                        Log.Info("Uploading folder " + sourceFolder);
+                                        Log.Info("Uploading folder " + file);
                                         // Upload folder to blob
                                         UploadDirectoryOptions options = new UploadDirectoryOptions() { Recursive = true };
                                         // This is a process-wide TransferManager setting, so it
@@ -209,13 +208,14 @@ namespace Unzipper.Tasks
                                         context.ShouldOverwriteCallbackAsync += ShouldOverwriteCallback;
 
                                         Task<TransferStatus> status = null;
-                                        status = TransferManager.UploadDirectoryAsync(sourceFolder, cloudDirectory, options, context);
+                                        status = TransferManager.UploadDirectoryAsync(file, cloudDirectory, options, context);
                                         status.Wait();
-                                        // The local copy is deleted only when nothing failed or
-                                        // was skipped. Otherwise the renamed "~" folder stays, and
-                                        // later passes skip it because of its name.
+                                        // The local copy is renamed and deleted only when nothing
+                                        // failed or was skipped; a "~" folder left by a delete that
+                                        // failed is skipped by later passes.
                                         if (status.Result.NumberOfFilesFailed == 0 & status.Result.NumberOfFilesSkipped == 0)
                                         {
+                                            Directory.Move(file, sourceFolder);
                                             Directory.Delete(sourceFolder, true);
                                         }
                                     }
@@ -241,7 +241,7 @@ namespace Unzipper.Tasks
                     // rename the file to make sure the start of the file has been uploaded
                     Log.Info("Uploading file " + file);
 
-                    // Files with ".~" in their path are treated as already claimed. The check
+                    // Files with ".~" in their path are treated as already sent. The check
                     // covers the full path, so a ".~" in a parent folder name also skips every
                     // file.
                     if (!file.Contains(".~"))
@@ -250,16 +250,16 @@ namespace Unzipper.Tasks
                         string sourceFile = Path.GetFileName(file) + extension;
                         string targetFile = Path.GetFileName(file);
 
-                        // The rename happens before the upload, so an interrupted upload leaves a
-                        // ".~" file that later passes will not retry.
-                        if (File.Exists(file)) File.Move(file, potreeFolder + "\\" + sourceFile);
-
-                        if (File.Exists(potreeFolder + "\\" + sourceFile))
+                        if (File.Exists(file))
                         {
                             // upload the file to blob
                             CloudBlockBlob cloudBlockBlob = directory.GetBlockBlobReference(targetFile);
-                            UploadFile(potreeFolder + "\\" + sourceFile, cloudBlockBlob);
+                            UploadFile(file, cloudBlockBlob);
                         }
+
+                        // Only the sent marker is left (UploadFile deletes the rest) and is renamed; a
+                        // failed or interrupted upload leaves the file as it was for the next pass.
+                        if (File.Exists(file)) File.Move(file, potreeFolder + "\\" + sourceFile);
                     }
                 }
             }

@@ -87,73 +87,83 @@ namespace Unzipper.Tasks
                                     string company = file.Split('~').First();
                                     string projectName = folder.Split('\\').Last();
 
-                                    using (ZipFile zip = ZipFile.Read(folder + "\\" + sourceFile))
+                                    // A corrupt archive or a faulted upload throws here: the
+                                    // archive goes to ~Failed below and the run goes on.
+                                    Task<TransferStatus> status = null;
+                                    try
                                     {
-                                        // The trailing separator makes the prefix check below
-                                        // match whole folder names only, so "acme2" does not pass
-                                        // as being inside "acme".
-                                        string extractFolder = Path.GetFullPath(unzipFolder + company).TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar;
-                                        foreach (ZipEntry entry in zip)
+                                        using (ZipFile zip = ZipFile.Read(folder + "\\" + sourceFile))
                                         {
-                                            string entryPath = Path.GetFullPath(Path.Combine(extractFolder, entry.FileName));
-                                            // Entries whose combined path resolves outside the
-                                            // extract folder, for example through "..", are
-                                            // skipped and not written.
-                                            if (!entryPath.StartsWith(extractFolder, StringComparison.OrdinalIgnoreCase))
+                                            // The trailing separator makes the prefix check below
+                                            // match whole folder names only, so "acme2" does not pass
+                                            // as being inside "acme".
+                                            string extractFolder = Path.GetFullPath(unzipFolder + company).TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar;
+                                            foreach (ZipEntry entry in zip)
                                             {
-                                                Log.Info("Skipping archive entry outside the unzip folder: " + entry.FileName);
-                                                continue;
+                                                string entryPath = Path.GetFullPath(Path.Combine(extractFolder, entry.FileName));
+                                                // Entries whose combined path resolves outside the
+                                                // extract folder, for example through "..", are
+                                                // skipped and not written.
+                                                if (!entryPath.StartsWith(extractFolder, StringComparison.OrdinalIgnoreCase))
+                                                {
+                                                    Log.Info("Skipping archive entry outside the unzip folder: " + entry.FileName);
+                                                    continue;
+                                                }
+                                                entry.Extract(unzipFolder + company, ExtractExistingFileAction.OverwriteSilently);
                                             }
-                                            entry.Extract(unzipFolder + company, ExtractExistingFileAction.OverwriteSilently);
                                         }
+
+                                        Log.Info("Start AZcopy code");
+
+
+                                        // Uploads  all the files in the directory to the Azure file
+                                        // retrieve Storage account from the app settings.
+                                        string storageName = ConfigurationManager.AppSettings["StorageName"];
+                                        string storageKey = ConfigurationManager.AppSettings["StorageKey"];
+                                        StorageCredentials creds = new StorageCredentials(storageName, storageKey);
+                                        CloudStorageAccount storageAccount = new CloudStorageAccount(creds, new Uri(ConfigurationManager.AppSettings["BlobEndpoint"]), null, null, new Uri(ConfigurationManager.AppSettings["FileEndpoint"]));
+
+                                        // Create the file client.
+                                        CloudFileClient fileClient = storageAccount.CreateCloudFileClient();
+
+                                        // Remove the filepath from the folder to calculate the sharename etcc - target the cloud first
+                                        // assumes the root and the store name are the same
+                                        string shareFolder = folder.ToLower().Replace(ConfigurationManager.AppSettings["FileShareRoot"], "").Replace('/', '\\');
+                                        string shareName = shareFolder.Split('\\').FirstOrDefault().ToString();
+                                        // For example, "share1\proj-pc" gives the share "share1" and
+                                        // the path "proj-pc\", and the upload goes to
+                                        // proj-pc\<company>.
+                                        string pathName = shareFolder.Replace(shareName + "\\", "") + "\\";
+                                        CloudFileShare share = fileClient.GetShareReference(shareName);
+                                        CloudFileDirectory rootDir = share.GetRootDirectoryReference();
+                                        CloudFileDirectory dir = rootDir.GetDirectoryReference(pathName + company);   
+
+                                        // Upload folder
+                                        UploadDirectoryOptions options = new UploadDirectoryOptions() { Recursive = true };
+                                        // This is a process-wide TransferManager setting, shared with
+                                        // any other transfer running in this process.
+                                        TransferManager.Configurations.ParallelOperations = 64;
+                                        DirectoryTransferContext context = new DirectoryTransferContext();
+                                        context.FileTransferred += FileTransferredCallback;
+                                        context.FileFailed += FileFailedCallback;
+                                        context.FileSkipped += FileSkippedCallback;
+                                        context.ShouldOverwriteCallbackAsync += ShouldOverwriteCallback;
+                                        status = TransferManager.UploadDirectoryAsync(unzipFolder + company, dir, options, context);
+                                        status.Wait();
+
+                                        Log.Info("Transferred files: " + status.Result.NumberOfFilesTransferred.ToString());
+                                        Log.Info("Failed files: " + status.Result.NumberOfFilesFailed.ToString());
+                                        Log.Info("Skipped files: " + status.Result.NumberOfFilesSkipped.ToString());
+
+                                        Log.Info("Finished AZcopy code");
+                                    }
+                                    catch (Exception ex)
+                                    {
+                                        this.Log.Error("Failed processing of file " + folder + "\\" + file, ex);
                                     }
 
-                                    Log.Info("Start AZcopy code");
-
-
-                                    // Uploads  all the files in the directory to the Azure file
-                                    // retrieve Storage account from the app settings.
-                                    string storageName = ConfigurationManager.AppSettings["StorageName"];
-                                    string storageKey = ConfigurationManager.AppSettings["StorageKey"];
-                                    StorageCredentials creds = new StorageCredentials(storageName, storageKey);
-                                    CloudStorageAccount storageAccount = new CloudStorageAccount(creds, new Uri(ConfigurationManager.AppSettings["BlobEndpoint"]), null, null, new Uri(ConfigurationManager.AppSettings["FileEndpoint"]));
-
-                                    // Create the file client.
-                                    CloudFileClient fileClient = storageAccount.CreateCloudFileClient();
-
-                                    // Remove the filepath from the folder to calculate the sharename etcc - target the cloud first
-                                    // assumes the root and the store name are the same
-                                    string shareFolder = folder.ToLower().Replace(ConfigurationManager.AppSettings["FileShareRoot"], "").Replace('/', '\\');
-                                    string shareName = shareFolder.Split('\\').FirstOrDefault().ToString();
-                                    // For example, "share1\proj-pc" gives the share "share1" and
-                                    // the path "proj-pc\", and the upload goes to
-                                    // proj-pc\<company>.
-                                    string pathName = shareFolder.Replace(shareName + "\\", "") + "\\";
-                                    CloudFileShare share = fileClient.GetShareReference(shareName);
-                                    CloudFileDirectory rootDir = share.GetRootDirectoryReference();
-                                    CloudFileDirectory dir = rootDir.GetDirectoryReference(pathName + company);   
-
-                                    // Upload folder
-                                    UploadDirectoryOptions options = new UploadDirectoryOptions() { Recursive = true };
-                                    // This is a process-wide TransferManager setting, shared with
-                                    // any other transfer running in this process.
-                                    TransferManager.Configurations.ParallelOperations = 64;
-                                    DirectoryTransferContext context = new DirectoryTransferContext();
-                                    context.FileTransferred += FileTransferredCallback;
-                                    context.FileFailed += FileFailedCallback;
-                                    context.FileSkipped += FileSkippedCallback;
-                                    context.ShouldOverwriteCallbackAsync += ShouldOverwriteCallback;
-                                    Task<TransferStatus> status = TransferManager.UploadDirectoryAsync(unzipFolder + company, dir, options, context);
-                                    status.Wait();
-
-                                    Log.Info("Transferred files: " + status.Result.NumberOfFilesTransferred.ToString());
-                                    Log.Info("Failed files: " + status.Result.NumberOfFilesFailed.ToString());
-                                    Log.Info("Skipped files: " + status.Result.NumberOfFilesSkipped.ToString());
-
-                                    Log.Info("Finished AZcopy code");
-
                                     // Cleanup - delete the files from the unzip folder
-                                    if (status.Result.NumberOfFilesFailed == 0 & status.Result.NumberOfFilesSkipped == 0)
+                                    if (status != null && status.Status == TaskStatus.RanToCompletion && status.Result.NumberOfFilesFailed == 0 & status.Result.NumberOfFilesSkipped == 0)
                                     {
                                         Directory.Delete(unzipFolder, true);
                                         Directory.CreateDirectory(folder + "\\~Completed");
@@ -169,10 +179,10 @@ namespace Unzipper.Tasks
                                         Directory.CreateDirectory(folder + "\\~Failed");
                                         if (File.Exists(folder + "\\~Failed\\" + file)) File.Delete(folder + "\\~Failed\\" + file);
                                         File.Move(folder + "\\" + sourceFile, folder + "\\~Failed\\" + file);
-                                        // Wait already throws when the task faults, so this branch
-                                        // mostly handles per-file failures and skips, where
-                                        // Exception is null.
-                                        if (status.Exception != null) Log.Info(status.Exception.InnerException);
+                                        // A corrupt archive leaves status null and a faulted upload
+                                        // was logged by the catch above; per-file failures and
+                                        // skips have no Exception.
+                                        if (status != null && status.Exception != null) Log.Info(status.Exception.InnerException);
                                     }
 
                                     // Debugging code
