@@ -183,15 +183,17 @@ namespace Tools.Network
                     ref logonTokenHandle) != 0)
                     if (Win32NativeMethods.DuplicateToken(logonTokenHandle, 2, ref duplicateTokenHandle) != 0)
                     {
-                        WindowsIdentity wi = new WindowsIdentity(duplicateTokenHandle);
-                        // The context this returns is discarded; undoing the earlier context in
-                        // _wic is what ends impersonation.
-                        wi.Impersonate();
+                        // The identity holds its own copy of the token: disposed once the thread
+                        // impersonates it.
+                        using (WindowsIdentity wi = new WindowsIdentity(duplicateTokenHandle))
+                        {
+                            // The context this returns is discarded; undoing the earlier context
+                            // in _wic is what ends impersonation.
+                            wi.Impersonate();
+                        }
                     }
                     else
                     {
-                        // On failure the exception leaves _wic set, so Dispose still restores the
-                        // original identity.
                         throw new System.ComponentModel.Win32Exception(Marshal.GetLastWin32Error());
                     }
                 else
@@ -199,10 +201,17 @@ namespace Tools.Network
                     throw new System.ComponentModel.Win32Exception(Marshal.GetLastWin32Error());
                 }
             }
+            catch
+            {
+                // A failed logon restores the original identity here: a throwing constructor
+                // leaves the caller no instance to dispose.
+                UndoImpersonation();
+                throw;
+            }
             finally
             {
-                // Both handles are closed even on success; WindowsIdentity keeps its own copy of
-                // the duplicated token, so the impersonation stays in effect.
+                // Both handles are closed even on success; the impersonating thread keeps its own
+                // reference to the duplicated token, so the impersonation stays in effect.
                 if (logonTokenHandle != IntPtr.Zero)
                     Win32NativeMethods.CloseHandle(logonTokenHandle);
 
