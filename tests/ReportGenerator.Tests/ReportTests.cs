@@ -70,6 +70,19 @@ namespace ReportGenerator.Tests
             Assert.Equal(DateTime.Now.ToShortDateString(), (string)sent["Parameters"][0]["LastSent"]);
         }
 
+        [Fact]
+        public void EmailReportQueuesTheReportWithoutTheLoneWorkerTemplate()
+        {
+            var templates = Path.Combine(AppContext.BaseDirectory, "templates");
+            if (Directory.Exists(templates))
+            {
+                Directory.Delete(templates, true);
+            }
+
+            Assert.True(EmailReport.Execute(Definition(DateTime.Now)));
+            Assert.Single(Directory.EnumerateFiles(Locations.MessageQueue, "*.email"));
+        }
+
         [Theory]
         [InlineData(1, 0, false, Rows)]
         [InlineData(0, 1, false, Rows)]
@@ -84,4 +97,5 @@ namespace ReportGenerator.Tests
             Assert.False(Directory.Exists(Locations.MessageQueue) && Directory.EnumerateFiles(Locations.MessageQueue).Any());
         }
     }
+
 }

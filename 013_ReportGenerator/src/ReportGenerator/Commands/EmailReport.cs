@@ -82,7 +82,9 @@ namespace ReportGenerator.Commands
                                     email.Recipients = parameters["Recipients"];
                                     email.Subject = parameters["Subject"];
                                     string templatefile = Path.Combine(AppContext.BaseDirectory, @"templates\SENDEMAIL-LoneWorkerAlert.html");
-                                    string emailBody = File.ReadAllText(templatefile);
+                                    // The lone worker template is no part of a report (its text is not
+                                    // used): a missing template does not stop the report.
+                                    string emailBody = File.Exists(templatefile) ? File.ReadAllText(templatefile) : "";
                                     email.Body = parameters["Body"];
                                     email.Attachments = parameters["FileName"];
 
