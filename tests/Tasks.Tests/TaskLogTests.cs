@@ -5,6 +5,8 @@ using System.Data.SqlClient;
 using System.IO;
 using System.Linq;
 using System.Threading;
+using System.Xml.Linq;
+using log4net.Core;
 using Tasks.Base;
 using Tasks.Base.Examples;
 using Tasks.Logs;
@@ -116,6 +118,32 @@ namespace Tasks.Tests
             Assert.Empty(TaskLog.TaskStatusLogsQueue);
             Assert.Equal(new object[] { 2 }, States("DrainFirst"));
             Assert.Equal(new object[] { 1 }, States("DrainSecond"));
+        }
+
+        [Fact]
+        public void ADisposedTaskLogLeavesTheDrainToOtherThreads()
+        {
+            Forget("DrainOther");
+            new TaskLog().Dispose();
+            var other = new Thread(() => Drain(Entry("DrainOther", TaskStatusLogs.CurrentState.Runing))) { IsBackground = true };
+            other.Start();
+
+            Assert.True(other.Join(10000));
+            Assert.Equal(new object[] { 1 }, States("DrainOther"));
+        }
+
+        [Fact]
+        public void TheXmlLogLayoutWritesWellFormedXml()
+        {
+            var layout = new XslLayout();
+            var writer = new StringWriter();
+            writer.Write(layout.Header);
+            layout.Format(writer, new LoggingEvent(typeof(TaskLogTests), null, "Tasks", Level.Error, "a < b && c > d", new InvalidOperationException("<none>")));
+            writer.Write(layout.Footer);
+
+            var log = XDocument.Parse(writer.ToString()).Root.Element("log");
+            Assert.Equal("a < b && c > d", log.Element("message").Value);
+            Assert.Contains("InvalidOperationException: <none>", log.Element("class").Value);
         }
     }
 }

@@ -2,6 +2,7 @@ using log4net.Layout;
 using log4net.Core;
 using System;
 using System.IO;
+using System.Security;
 using System.Text;
 
 namespace Tasks.Base
@@ -25,17 +26,17 @@ namespace Tasks.Base
             writer.Write("<datetime>" + loggingEvent.TimeStamp.ToString("yyyy-MM-dd HH:mm:ss") + "</datetime>");
             writer.Write("<level>" + loggingEvent.Level.DisplayName + "</level>");
             // Called thread but holds location info, not the thread name.
-            writer.Write("<thread>" + loggingEvent.LocationInformation.FullInfo + "</thread>");
+            writer.Write("<thread>" + SecurityElement.Escape(loggingEvent.LocationInformation.FullInfo) + "</thread>");
             // With an exception the class element holds the exception text instead of the logger
             // name.
             if(loggingEvent.ExceptionObject!=null)
-                writer.Write("<class>" + loggingEvent.ExceptionObject?.ToString() + "</class>");
+                writer.Write("<class>" + SecurityElement.Escape(loggingEvent.ExceptionObject?.ToString()) + "</class>");
             else
                 writer.Write("<class>" + loggingEvent.LoggerName + "</class>");
             writer.Write("<message>");
-            // Message text is written without XML escaping, so markup in a message ends up in the
-            // file.
-            loggingEvent.WriteRenderedMessage(writer);
+            // Text is escaped (<, >, &, quotes), so a message or stack trace keeps the file
+            // well-formed.
+            writer.Write(SecurityElement.Escape(loggingEvent.RenderedMessage));
             writer.Write("</message>");
             writer.Write("</log>");
             writer.WriteLine();
