@@ -1,3 +1,5 @@
+using Newtonsoft.Json;
+
 public static class StringExtension
 {
     public static string AsPostgresString(this string value)
@@ -9,9 +11,9 @@ public static class StringExtension
 
     public static string AsJson(this string value)
     {
-        var splitValue = value.Split(':');
-        // With no colon this throws IndexOutOfRangeException, and text after a second colon is
-        // dropped.
-        return "{\"" + splitValue[0].ToLower() + "\":\"" + splitValue[1] + "\"}";
+        var splitValue = value.Split(new[] { ':' }, 2);
+        // Split at the first colon only, so "time:10:30" yields {"time":"10:30"}; with no colon the
+        // value is empty. JsonConvert.ToString quotes and escapes each part.
+        return "{" + JsonConvert.ToString(splitValue[0].ToLower()) + ":" + JsonConvert.ToString(splitValue.Length > 1 ? splitValue[1] : "") + "}";
     }
 }

@@ -11,8 +11,9 @@ public static partial class StringExtension
     }
     public static string AsJson(this string value)
     {
-        string[] substrings = value.Split(':');
-        // Only the first two pieces are used, so "a:b:c" yields {"a":"b"}.
-        return "{\"" + substrings[0].ToLower() + "\":\"" + substrings[1] + "\"}";
+        string[] substrings = value.Split(new[] { ':' }, 2);
+        // Split at the first colon only, so "time:10:30" yields {"time":"10:30"}; with no colon the
+        // value is empty. JsonConvert.ToString quotes and escapes each part.
+        return "{" + JsonConvert.ToString(substrings[0].ToLower()) + ":" + JsonConvert.ToString(substrings.Length > 1 ? substrings[1] : "") + "}";
     }
 }

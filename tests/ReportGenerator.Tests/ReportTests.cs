@@ -98,4 +98,16 @@ namespace ReportGenerator.Tests
         }
     }
 
+    /// <summary>The global StringExtension's AsJson (011's, built in QueueLocations), the json value of PostgresHandler.UpdateColumn.</summary>
+    public class AsJsonTests
+    {
+        [Theory]
+        [InlineData("Inspected:10:30", "{\"inspected\":\"10:30\"}")]
+        [InlineData("Note:say \"hi\"", "{\"note\":\"say \\\"hi\\\"\"}")]
+        [InlineData("Inspected", "{\"inspected\":\"\"}")]
+        public void AsJsonMakesOneMemberOfTheTextBeforeAndAfterTheFirstColon(string value, string json)
+        {
+            Assert.Equal(json, value.AsJson());
+        }
+    }
 }
