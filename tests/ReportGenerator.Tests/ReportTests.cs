@@ -70,6 +70,19 @@ namespace ReportGenerator.Tests
             Assert.Equal(DateTime.Now.ToShortDateString(), (string)sent["Parameters"][0]["LastSent"]);
         }
 
+        [Fact]
+        public void EmailReportQueuesTheReportWithoutTheLoneWorkerTemplate()
+        {
+            var templates = Path.Combine(AppContext.BaseDirectory, "templates");
+            if (Directory.Exists(templates))
+            {
+                Directory.Delete(templates, true);
+            }
+
+            Assert.True(EmailReport.Execute(Definition(DateTime.Now)));
+            Assert.Single(Directory.EnumerateFiles(Locations.MessageQueue, "*.email"));
+        }
+
         [Theory]
         [InlineData(1, 0, false, Rows)]
         [InlineData(0, 1, false, Rows)]
@@ -82,6 +95,19 @@ namespace ReportGenerator.Tests
 
             Assert.False(EmailReport.Execute(parameters));
             Assert.False(Directory.Exists(Locations.MessageQueue) && Directory.EnumerateFiles(Locations.MessageQueue).Any());
+        }
+    }
+
+    /// <summary>The global StringExtension's AsJson (011's, built in QueueLocations), the json value of PostgresHandler.UpdateColumn.</summary>
+    public class AsJsonTests
+    {
+        [Theory]
+        [InlineData("Inspected:10:30", "{\"inspected\":\"10:30\"}")]
+        [InlineData("Note:say \"hi\"", "{\"note\":\"say \\\"hi\\\"\"}")]
+        [InlineData("Inspected", "{\"inspected\":\"\"}")]
+        public void AsJsonMakesOneMemberOfTheTextBeforeAndAfterTheFirstColon(string value, string json)
+        {
+            Assert.Equal(json, value.AsJson());
         }
     }
 }
