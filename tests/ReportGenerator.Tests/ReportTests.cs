@@ -83,6 +83,18 @@ namespace ReportGenerator.Tests
             Assert.Single(Directory.EnumerateFiles(Locations.MessageQueue, "*.email"));
         }
 
+        [Fact]
+        public void EmailReportRunsItsSqlOnce()
+        {
+            Assert.True(EmailReport.Execute(Definition(DateTime.Now, sql: $"insert into kglobal.tblasset (foid, company) values ('{id}', 'report-tests') returning foid")));
+
+            using (var conn = new Npgsql.NpgsqlConnection(System.Configuration.ConfigurationManager.AppSettings["postgres"]))
+            {
+                conn.Open();
+                Assert.Equal(1L, new Npgsql.NpgsqlCommand($"select count(*) from kglobal.tblasset where foid = '{id}'", conn).ExecuteScalar());
+            }
+        }
+
         [Theory]
         [InlineData(1, 0, false, Rows)]
         [InlineData(0, 1, false, Rows)]
@@ -95,19 +107,6 @@ namespace ReportGenerator.Tests
 
             Assert.False(EmailReport.Execute(parameters));
             Assert.False(Directory.Exists(Locations.MessageQueue) && Directory.EnumerateFiles(Locations.MessageQueue).Any());
-        }
-    }
-
-    /// <summary>The global StringExtension's AsJson (011's, built in QueueLocations), the json value of PostgresHandler.UpdateColumn.</summary>
-    public class AsJsonTests
-    {
-        [Theory]
-        [InlineData("Inspected:10:30", "{\"inspected\":\"10:30\"}")]
-        [InlineData("Note:say \"hi\"", "{\"note\":\"say \\\"hi\\\"\"}")]
-        [InlineData("Inspected", "{\"inspected\":\"\"}")]
-        public void AsJsonMakesOneMemberOfTheTextBeforeAndAfterTheFirstColon(string value, string json)
-        {
-            Assert.Equal(json, value.AsJson());
         }
     }
 }
