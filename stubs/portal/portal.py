@@ -11,12 +11,12 @@ everything in one folder (argument 1, default /var/tmp/backend/portal):
 Calls answered (paths without regard to case):
   /api/getdata?company&featclass&startdate   features of that company (and feature class, when
       given) modified after startdate ("dd/MMM/yyyy HH:mm:ss.fffffff"), oldest first, as
-      {"jsonData": "<JSON list>"}; "" when there are none
+      {"jsonData": "<JSON list>"}; "" when there are none; text as it is, in UTF-8
   /tracker/uploadfile          form fields company, fileName, file (Base64)
   /tracker/uploadjflfile       form fields filename, file (Base64)
   .../tracker/saveuploadedfile a multipart file part
   .../tracker/ixvetorschedassigntasktordavel?sTaskName&sFieldUser&sfiles&sSpecifiedCompany...
-Uploads and assignments answer {"success": "true"} (a string, as the callers compare it).
+Uploads and assignments answer {"success": true}.
 """
 import base64
 import datetime
@@ -62,7 +62,7 @@ def keep(company, name, data):
 
 
 class Handler(BaseHTTPRequestHandler):
-    def reply(self, status, body, ctype="application/json"):
+    def reply(self, status, body, ctype="application/json; charset=utf-8"):
         data = body if isinstance(body, bytes) else body.encode()
         self.send_response(status)
         self.send_header("Content-Type", ctype)
@@ -108,36 +108,36 @@ class Handler(BaseHTTPRequestHandler):
                         and (not query.get("featclass") or f.get("featclass") == query["featclass"])
                         and ticks(f["modified"], "%Y-%m-%dT%H:%M:%S") > since]
                 rows.sort(key=lambda f: ticks(f["modified"], "%Y-%m-%dT%H:%M:%S"))
-                return self.reply(200, json.dumps({"jsonData": json.dumps(rows) if rows else ""}))
+                return self.reply(200, json.dumps({"jsonData": json.dumps(rows, ensure_ascii=False) if rows else ""}, ensure_ascii=False))
             if path == "/features" and posted:
                 os.makedirs(FEATURES, exist_ok=True)
                 name = "%d-%d.json" % (time.time_ns(), os.getpid())
                 with open(os.path.join(FEATURES, name), "w", encoding="utf-8") as f:
                     json.dump(fields, f)
-                return self.reply(200, json.dumps({"success": "true", "file": name}))
+                return self.reply(200, json.dumps({"success": True, "file": name}))
             if path == "/tracker/uploadfile" and posted:
                 keep(fields.get("company"), fields["fileName"], base64.b64decode(fields["file"]))
-                return self.reply(200, json.dumps({"success": "true"}))
+                return self.reply(200, json.dumps({"success": True}))
             if path == "/tracker/uploadjflfile" and posted:
                 keep(None, fields["filename"], base64.b64decode(fields["file"]))
-                return self.reply(200, json.dumps({"success": "true"}))
+                return self.reply(200, json.dumps({"success": True}))
             if path.endswith("/tracker/saveuploadedfile") and files:
                 for name, data in files.items():
                     keep(None, name, data)
-                return self.reply(200, json.dumps({"success": "true"}))
+                return self.reply(200, json.dumps({"success": True}))
             if path.endswith("/tracker/ixvetorschedassigntasktordavel"):
                 os.makedirs(ROOT, exist_ok=True)
                 with open(os.path.join(ROOT, "assignments.jsonl"), "a", encoding="utf-8") as f:
                     f.write(json.dumps(query) + "\n")
-                return self.reply(200, json.dumps({"success": "true"}))
+                return self.reply(200, json.dumps({"success": True}))
             if path.startswith("/store/") and posted is None:
                 file = os.path.join(STORE, *[safe(urllib.parse.unquote(p)) for p in url.path.split("/")[2:]])
                 if os.path.isfile(file):
                     with open(file, "rb") as f:
                         return self.reply(200, f.read(), "application/octet-stream")
-            return self.reply(404, json.dumps({"success": "false", "error": "not found"}))
+            return self.reply(404, json.dumps({"success": False, "error": "not found"}))
         except (KeyError, ValueError) as e:
-            return self.reply(400, json.dumps({"success": "false", "error": str(e)}))
+            return self.reply(400, json.dumps({"success": False, "error": str(e)}))
 
     def log_message(self, fmt, *args):
         sys.stderr.write("portal: " + fmt % args + "\n")

@@ -56,9 +56,9 @@ namespace FileHandler
                     var response = await client.PostAsync(this.Host, content);
                     var responseBody = response.Content.ReadAsStringAsync();            
                     JToken parsedJson = JsonConvert.DeserializeObject<JToken>(responseBody.Result);
-                    // The reply must hold a "success" field whose text equals "true". If the field
-                    // is absent, the index gives null, which throws and leads to false.
-                    if (parsedJson["success"].ToString() == "true") success = true;
+                    // The reply must hold a "success" field that reads as true, the boolean or the
+                    // text. If the field is absent, the index gives null, which throws and leads to false.
+                    if ((bool)parsedJson["success"]) success = true;
                 }
 
             }

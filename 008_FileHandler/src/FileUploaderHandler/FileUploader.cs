@@ -45,7 +45,7 @@ namespace FileUploaderHandler
                     var successValue = JsonConvert.DeserializeObject<Newtonsoft.Json.Linq.JToken>(response.Content.ReadAsStringAsync().Result);
                     // Any exception here, such as a body that is not JSON or has no "success"
                     // field, is swallowed below, so the call reports false.
-                    if (successValue["success"].ToString() == "true")
+                    if ((bool)successValue["success"])
                     {
                         success = true;
                     }
