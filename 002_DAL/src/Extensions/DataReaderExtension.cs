@@ -28,7 +28,8 @@ namespace DAL.Extensions
             }
         }
 
-        private static string Field(string value, string delimiter)
+        /// <summary>The value as one CSV field: quoted, its quotes doubled, when it holds the delimiter, a quote or a line break.</summary>
+        public static string Field(string value, string delimiter)
         {
             if (value.Contains(delimiter) || value.Contains("\"") || value.Contains("\n") || value.Contains("\r"))
             {

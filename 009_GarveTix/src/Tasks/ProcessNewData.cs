@@ -58,17 +58,17 @@ namespace GarveTix.Tasks
           File.AppendAllText(exportFolder + "FileLastImported.txt", maxDate.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
         }
 
-        string relURI = $"/api/getdata?username={username}&password={password}&company={company}&featclass={featClass}&startdate={maxDate.ToString("dd/MMM/yyyy HH:mm:ss.fffffff")}";
+        string relURI = $"/api/getdata?username={username}&password={Uri.EscapeDataString(password)}&company={company}&featclass={featClass}&startdate={maxDate.ToString("dd/MMM/yyyy HH:mm:ss.fffffff")}";
         string absURI = integrationServer + relURI;
 
         // The password travels in the query string; only the logged copy is masked.
-        Log.Info("Attempting to connect to: " + absURI.Replace("password=" + password, "password=***"));
+        Log.Info("Attempting to connect to: " + absURI.Replace("password=" + Uri.EscapeDataString(password), "password=***"));
 
         WebRequest request = WebRequest.Create(absURI);
         request.Method = "POST";
         request.ContentLength = 0;
 
-        using (StreamReader responseReader = new StreamReader(request.GetResponse().GetResponseStream(), Encoding.ASCII))
+        using (StreamReader responseReader = new StreamReader(request.GetResponse().GetResponseStream(), Encoding.UTF8))
         {
           string Response = responseReader.ReadToEnd();
           if (Response != "")
@@ -84,7 +84,7 @@ namespace GarveTix.Tasks
                 foreach (JProperty prop in item.Children<JProperty>())
                 {
                   if (dictionary.ContainsKey(prop.Name))
-                    dictionary["prop.Name"] = (object)prop.Value;
+                    dictionary[prop.Name] = (object)prop.Value;
                   else
                     dictionary.Add(prop.Name, (object)prop.Value);
 
@@ -99,10 +99,10 @@ namespace GarveTix.Tasks
                 }
                 var guid = Guid.NewGuid().ToString().Substring(1, 6);
                 System.IO.Directory.CreateDirectory(exportFolder);
-                // Each file holds the whole response object, not the single item, so a batch of N
-                // items writes N copies of it; the timestamp plus six GUID characters keeps the
-                // names from colliding within one millisecond.
-                File.AppendAllText(exportFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + guid + ".json", jsonObject.ToString());
+                // Each file holds its own item's dictionary: the item's fields with the attributes
+                // of its "json" beside them under lower-case names; the timestamp plus six GUID
+                // characters keeps the names from colliding within one millisecond.
+                File.AppendAllText(exportFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + guid + ".json", JsonConvert.SerializeObject(dictionary));
               }
 
               var test = itemObjects.LastOrDefault();

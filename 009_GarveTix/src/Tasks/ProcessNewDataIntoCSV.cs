@@ -11,6 +11,7 @@ using System.Linq;
 using GarveTix;
 using DAL;
 using DAL.Models;
+using DAL.Extensions;
 using System.Security.Cryptography;
 using GarveTix.Models;
 using pelritoMXD;
@@ -72,9 +73,9 @@ namespace GarveTix.Tasks
                     File.AppendAllText(exportFolder + "CSVLastImported.txt", lastimported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
 
                 string srid = ConfigurationManager.AppSettings["SRID"];
-                string LargeDataSet = "/api/getdata?username=" + username + "&password=" + password + "&company=" + company + "&featclass=" + featClass + "&startdate=" + lastimported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff") + "&srid=" + srid;
+                string LargeDataSet = "/api/getdata?username=" + username + "&password=" + Uri.EscapeDataString(password) + "&company=" + company + "&featclass=" + featClass + "&startdate=" + lastimported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff") + "&srid=" + srid;
                 String url = integrationServer + LargeDataSet;
-                string loggedUrl = url.Replace("&password=" + password + "&", "&password=****&");
+                string loggedUrl = url.Replace("&password=" + Uri.EscapeDataString(password) + "&", "&password=****&");
 
                 this.Log.Info("  Attempting to connect to: " + loggedUrl);
 
@@ -82,7 +83,7 @@ namespace GarveTix.Tasks
                 request.Method = "POST";
                 request.ContentLength = 0;
                 WebResponse response = request.GetResponse();
-                using (var streamReader = new StreamReader(response.GetResponseStream(), Encoding.ASCII))
+                using (var streamReader = new StreamReader(response.GetResponseStream(), Encoding.UTF8))
                 {
                     string str = streamReader.ReadToEnd();
                     if (str != "")
@@ -98,7 +99,7 @@ namespace GarveTix.Tasks
                                 this.Log.Info("  Processing foid " + asset["foid"]?.ToString() + " into CSV");
                                 string guid = Guid.NewGuid().ToString().Substring(1, 6);
                                 string fileName = exportFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + guid + ".csv";
-                                WriteHeaders(fileName, ((JToken)jsonResults).First);
+                                WriteHeaders(fileName, asset);
 
                                 Dictionary<string, object> Columns = new Dictionary<string, object>();
                                 var Results = "";
@@ -113,12 +114,12 @@ namespace GarveTix.Tasks
                                         columns = (JObject)JsonConvert.DeserializeObject(header.Value.ToString());
                                         foreach (var column in columns)
                                         {
-                                            Results += column.Value?.ToString() + ",";
+                                            Results += DataReaderExtension.Field(column.Value?.ToString(), ",") + ",";
                                         }
                                     }
                                     else
                                     {
-                                        Results += header.Value?.ToString() + ",";
+                                        Results += DataReaderExtension.Field(header.Value?.ToString(), ",") + ",";
                                     }
                                 }
 
@@ -142,7 +143,7 @@ namespace GarveTix.Tasks
                                             }
 
                                             string q = ConfigSettings.GetSetting<string>("DownloaderQueue", null);
-                                            string f = DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + guid + ".drf";
+                                            string f = DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + Guid.NewGuid().ToString().Substring(1, 6) + ".drf";
                                             File.WriteAllText(q + f, JsonConvert.SerializeObject(request2));
                                         }
                                     }

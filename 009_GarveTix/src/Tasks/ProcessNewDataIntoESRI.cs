@@ -71,7 +71,7 @@ namespace GarveTix.Tasks
                 
 
                 // Create REST Request
-                var requestContent = $"/api/getdata?username={username}&password={password}&company={company}&featclass={featClass}&startdate={lastImportDate.ToString("dd/MMM/yyyy HH:mm:ss.fffffff")}";
+                var requestContent = $"/api/getdata?username={username}&password={Uri.EscapeDataString(password)}&company={company}&featclass={featClass}&startdate={lastImportDate.ToString("dd/MMM/yyyy HH:mm:ss.fffffff")}";
                 var requestUrl = integrationServer + requestContent;
                 Log.Info($"Attempting to connect to: {integrationServer}/api/getdata");
                 WebRequest request = WebRequest.Create(requestUrl);
@@ -83,7 +83,7 @@ namespace GarveTix.Tasks
                 // Get the response.
                 WebResponse response = request.GetResponse();
 
-                using (StreamReader streamReader = new StreamReader(response.GetResponseStream(), Encoding.ASCII))
+                using (StreamReader streamReader = new StreamReader(response.GetResponseStream(), Encoding.UTF8))
                 {
                     string responseContent = streamReader.ReadToEnd();
                     
@@ -125,7 +125,7 @@ namespace GarveTix.Tasks
                                 clsJFLtoMXD aConvertor = new clsJFLtoMXD();
                                 int iResult = aConvertor.ConvertJFLtoMXD(path, shapeFileMXD, feature["featclass"].ToString(), feature["featclass"].ToString());
 
-                                DateTime lastDate = features.LastOrDefault()["modified"].Value<DateTime>();
+                                DateTime lastDate = feature["modified"].Value<DateTime>();
                                 File.WriteAllText(this.exportFolder + "ESRILastImported.txt", lastDate.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
 
                             }

@@ -71,9 +71,9 @@ namespace GarveTix.Tasks
                 else
                     File.AppendAllText(exportFolder + "JFLLastImported.txt", lastimported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
 
-                string LargeDataSet = "/api/getdata?username=" + username + "&password=" + password + "&company=" + company + "&featclass=" + featClass + "&startdate=" + lastimported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff");
+                string LargeDataSet = "/api/getdata?username=" + username + "&password=" + Uri.EscapeDataString(password) + "&company=" + company + "&featclass=" + featClass + "&startdate=" + lastimported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff");
                 String url = integrationServer + LargeDataSet;
-                string loggedUrl = url.Replace("&password=" + password + "&", "&password=****&");
+                string loggedUrl = url.Replace("&password=" + Uri.EscapeDataString(password) + "&", "&password=****&");
 
                 this.Log.Info("  connecting to: " + loggedUrl);
 
@@ -81,7 +81,7 @@ namespace GarveTix.Tasks
                 request.Method = "POST";
                 request.ContentLength = 0;
                 WebResponse response = request.GetResponse();
-                using (var streamReader = new StreamReader(response.GetResponseStream(), Encoding.ASCII))
+                using (var streamReader = new StreamReader(response.GetResponseStream(), Encoding.UTF8))
                 {
                     string str = streamReader.ReadToEnd();
                     if (str != "")

@@ -62,7 +62,7 @@ namespace GarveTix.Tasks
 
 
                 //Building the url to fetch data from the GeoEvent server
-                string parameters = string.Format("/api/getdata?username={0}&password={1}&company={2}&featclass={3}&startdate={4}", this.username, this.password, this.company, this.featClass, lastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
+                string parameters = string.Format("/api/getdata?username={0}&password={1}&company={2}&featclass={3}&startdate={4}", this.username, Uri.EscapeDataString(this.password), this.company, this.featClass, lastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
 
                 //Connecting to the GeoEvent server
                 string completeURL = this.integrationServer + parameters;
@@ -77,7 +77,7 @@ namespace GarveTix.Tasks
                 WebResponse response = request.GetResponse();
 
                 //Reading the response of the geo event server
-                using (StreamReader sr = new StreamReader(response.GetResponseStream(), Encoding.ASCII))
+                using (StreamReader sr = new StreamReader(response.GetResponseStream(), Encoding.UTF8))
                 {
                     string responseResult = sr.ReadToEnd();
 
