@@ -121,11 +121,10 @@ namespace DAL
                 using (SqlCommand cm = new SqlCommand()
                 {
                     Connection = cn,
-                    CommandText = $"SELECT * FROM {table} WHERE Id = 1"
+                    CommandText = $"SELECT LastUpdated FROM {table} WHERE Id = 1"
                 })
                 {
-                    // ExecuteScalar returns only the first column of the first row. Which column
-                    // that is depends on the column order of the table.
+                    // ExecuteScalar returns the first row's LastUpdated.
                     var result = cm.ExecuteScalar();
 
                     if (result != null)
@@ -377,7 +376,7 @@ namespace DAL
             return returnValue;
         }
 
-        public int UpdateSched(string schema, string table)
+        public int UpdateSched(string schema, string table, string company)
         {
             SqlConnection cn = new SqlConnection(this.ConnectionString);
             int returnValue = 0;
@@ -388,9 +387,10 @@ namespace DAL
                 using (SqlCommand cm = new SqlCommand()
                 {
                     Connection = cn,
-                    CommandText = $"update {table} set assigned = 0"
+                    CommandText = $"update {table} set assigned = 0 where company = @company"
                 })
                 {
+                    cm.Parameters.AddWithValue("@company", (object)company ?? string.Empty);
                     cm.ExecuteScalar();
                 }
             }

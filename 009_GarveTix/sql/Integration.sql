@@ -1,6 +1,6 @@
 -- Tables of the integration database (IntergrationDatabase) that the GarveTix tasks read.
 
--- AssignJobsFromDatabase: the company's assigned rows go to a CSV, then assigned is cleared.
+-- AssignJobsFromDatabase: the company's assigned rows go to a CSV; once it is uploaded, their assigned is cleared.
 CREATE TABLE [dbo].[NewMeterReading] (
     [id] [int] IDENTITY(1, 1) NOT NULL,
     [company] [nvarchar](50) NULL,

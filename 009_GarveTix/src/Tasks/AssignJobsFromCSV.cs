@@ -133,10 +133,9 @@ namespace GarveTix.Tasks
                     if (File.Exists(sTempJFL))
                     {
                         File.WriteAllText(sMarkerFile, "Done!");
+                        string sJFLToAssign = assignFolder + sAssigneeName + "\\" + sAssetType + ".JFL";
+                        ConsumeJFLs(sJFLToAssign, sTempJFL);
                     }
-
-                    string sJFLToAssign = assignFolder + sAssigneeName + "\\" + sAssetType + ".JFL";
-                    ConsumeJFLs(sJFLToAssign, sTempJFL);
                 }
             }
         }
@@ -214,11 +213,10 @@ namespace GarveTix.Tasks
                         {
                             string requestContent = $"/Tracker/ixvetorSchedAssignTaskTordavel?msgId={Guid.NewGuid()}&sTaskType=Generic&sTaskName={Path.GetFileNameWithoutExtension(file) + "-" + uniqueId}&sFieldUser={fieldUser}&sQuery=tblasset&sFilter=LL%7CLat:Lng&sExtra=%20,,&sfiles={Path.GetFileName(file)},&sSpecifiedCompany={sCompany}";
                             string requestUrl = ConfigurationManager.AppSettings["PortalServer"] + "/development-mvclocation" + requestContent;
-                            this.Log.Info($"  Sending Assignment Instruction: {requestUrl}");
-                            string responseString = client.DownloadString(requestUrl);
-
                             if (task.Result)
                             {
+                                this.Log.Info($"  Sending Assignment Instruction: {requestUrl}");
+                                string responseString = client.DownloadString(requestUrl);
                                 System.IO.Directory.CreateDirectory(folder + "\\Processed\\");
                                 string archivedFile = folder + "\\Processed\\" + fileName;
                                 if (File.Exists(archivedFile)) archivedFile = folder + "\\Processed\\" + Path.GetFileNameWithoutExtension(file)+ "-" + uniqueId + ".csv";

@@ -58,13 +58,12 @@ namespace GarveTix.Tasks
                     if (task.Result)
                     {
                         Log.Info("CSV file uploaded successfully.");
+                        aSQLHandler.UpdateSched("", "NewMeterReading", this.company);
                     }
                     else
                     {
                         Log.Info("CSV file upload failed.");
                     }
-
-                    aSQLHandler.UpdateSched("", "NewMeterReading");
                 }
             }
             catch (Exception e)

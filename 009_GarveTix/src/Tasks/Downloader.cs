@@ -54,7 +54,8 @@ namespace GarveTix.Tasks
                             break;
                         }
 
-                        DownloadRequest dr = new DownloadRequest();
+                        // Stays null while the file holds no request it can read; that file is then left as it is.
+                        DownloadRequest dr = null;
                         try
                         {
                             bool checkimages = false;
@@ -83,21 +84,24 @@ namespace GarveTix.Tasks
                         }
                         catch (Exception ex)
                         {
-                            dr.LastError = ex.Message;
-                            File.WriteAllText(queue + f, JsonConvert.SerializeObject(dr));
-
-                            if (dr.DownloadAttempts >= 10)
+                            if (dr != null)
                             {
-                                this.Log.Info("  Download attempts exceded.");
-                                dr.DownloadAttempts = 0;
+                                dr.LastError = ex.Message;
                                 File.WriteAllText(queue + f, JsonConvert.SerializeObject(dr));
-                                this.Log.Info("  Moving file to failed folder");
 
-                                Directory.CreateDirectory(queue + "Failed");
-                                if (File.Exists(queue + "Failed\\" + f))
-                                    File.Delete(queue + "Failed\\" + f);
-                                File.Move(queue + f, queue + "Failed\\" + f);
-                                this.Log.Info("Move succeeded.");
+                                if (dr.DownloadAttempts >= 10)
+                                {
+                                    this.Log.Info("  Download attempts exceded.");
+                                    dr.DownloadAttempts = 0;
+                                    File.WriteAllText(queue + f, JsonConvert.SerializeObject(dr));
+                                    this.Log.Info("  Moving file to failed folder");
+
+                                    Directory.CreateDirectory(queue + "Failed");
+                                    if (File.Exists(queue + "Failed\\" + f))
+                                        File.Delete(queue + "Failed\\" + f);
+                                    File.Move(queue + f, queue + "Failed\\" + f);
+                                    this.Log.Info("Move succeeded.");
+                                }
                             }
                             this.Log.Error("Error " + ex);
                         }

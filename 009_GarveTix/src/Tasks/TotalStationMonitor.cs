@@ -1,5 +1,6 @@
 using System;
 using System.Configuration;
+using System.Data.SqlClient;
 using System.Diagnostics;
 using System.IO;
 using System.Net;
@@ -58,10 +59,11 @@ namespace GarveTix.Tasks
                     //Creating the SQL Server handler
                     SQLServerHandler sqlHandler = new SQLServerHandler();
 
-                    Log.Info("Connection string to use " + intergrationDatabase);
+                    SqlConnectionStringBuilder connection = new SqlConnectionStringBuilder(intergrationDatabase);
+                    Log.Info("Connection to use: server " + connection.DataSource + ", database " + connection.InitialCatalog);
 
                     // The IntergrationDatabase setting is used directly as the connection string.
-                    // The line above it writes that string to the log.
+                    // The line above logs its server and database, not its credentials.
                     sqlHandler.ConnectionString = intergrationDatabase;
                     String jsonResult = sqlHandler.ExecuteSQLReturnJson(query);
 
@@ -119,9 +121,8 @@ namespace GarveTix.Tasks
                         //Uploading json results to the GeoEvent server
                         Log.Info("Uploading jfl file");
 
-                        // ASCII encoding turns any non-ASCII character, such as in a site name,
-                        // into '?' in the uploaded copy but not in the local file.
-                        var keyValueParams = Encoding.ASCII.GetBytes(mem_table);
+                        // The uploaded copy holds the same UTF-8 text as the local file.
+                        var keyValueParams = Encoding.UTF8.GetBytes(mem_table);
 
                         WebClient client = new WebClient();
 

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Configuration;
 using System.Diagnostics;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using Newtonsoft.Json;
@@ -59,144 +60,150 @@ namespace GarveTix.Tasks
 
                     foreach (string file in files)
                     {
-
-                        // Each file gets a fresh header, so readings never carry over from one
-                        // file to the next.
-                        GKAHeader gkaHeader = new GKAHeader();
-
-                        // The pause file is checked again before each file, so creating it stops
-                        // the run between files. Files not yet processed wait for a later run.
-                        if (System.IO.File.Exists(gkdFileLocation + "~pause.txt"))
-                        {
-                            break;
-                        }
-
-                        foreach (string line in File.ReadLines(gkdFileLocation + file))
+                        try
                         {
 
-                            // The "#gnv11" and "#end11" marker lines are skipped before the comma
-                            // split. Any other line is sorted only by how many fields it has.
-                            if (line.ToLower().Contains("#gnv11") || line.ToLower().Contains("#end11"))
+                            // Each file gets a fresh header, so readings never carry over from one
+                            // file to the next.
+                            GKAHeader gkaHeader = new GKAHeader();
+
+                            // The pause file is checked again before each file, so creating it stops
+                            // the run between files. Files not yet processed wait for a later run.
+                            if (System.IO.File.Exists(gkdFileLocation + "~pause.txt"))
                             {
-                                continue;
+                                break;
                             }
 
-                            string[] row = line.Split(',');
-
-                            // A line with 15 fields overwrites the header fields. If a file has
-                            // several such lines, the last one wins, and its StationName is used
-                            // for the site part of every asset.
-                            if (row.Count() == 15)
-                            {
-                                // int.Parse, double.Parse and decimal.Parse use the current
-                                // culture. A field that does not parse throws, which aborts this
-                                // file and every file after it in this run.
-                                gkaHeader.StationId = int.Parse(row[0]);
-                                gkaHeader.StationName = row[1];
-                                gkaHeader.GPSWeeks = double.Parse(row[2]);
-                                gkaHeader.GPSDays = double.Parse(row[3]);
-                                gkaHeader.GPSSeconds = double.Parse(row[4]);
-                                gkaHeader.Unknown5 = decimal.Parse(row[5]);
-                                gkaHeader.Face = int.Parse(row[6]);
-                                gkaHeader.SD = decimal.Parse(row[7]);
-                                gkaHeader.DSD = decimal.Parse(row[8]);
-                                gkaHeader.Unknown9 = decimal.Parse(row[9]);
-                                gkaHeader.HA = decimal.Parse(row[10]);
-                                gkaHeader.DHA = decimal.Parse(row[11]);
-                                gkaHeader.VA = decimal.Parse(row[12]);
-                                gkaHeader.DVA = decimal.Parse(row[13]);
-                                gkaHeader.Unknown14 = decimal.Parse(row[14]);
-                            }
-                            else if (row.Count() == 32)
+                            foreach (string line in File.ReadLines(gkdFileLocation + file))
                             {
 
-                                GKAReading reading = new GKAReading();
+                                // The "#gnv11" and "#end11" marker lines are skipped before the comma
+                                // split. Any other line is sorted only by how many fields it has.
+                                if (line.ToLower().Contains("#gnv11") || line.ToLower().Contains("#end11"))
+                                {
+                                    continue;
+                                }
 
-                                reading.StationId = int.Parse(row[0]);
-                                reading.StationName = row[1];
-                                reading.GPSWeeks = double.Parse(row[2]);
-                                reading.GPSDays = double.Parse(row[3]);
-                                reading.GPSSeconds = double.Parse(row[4]);
-                                reading.Unknown5 = decimal.Parse(row[5]);
-                                reading.Face = int.Parse(row[6]);
-                                reading.SD = decimal.Parse(row[7]);
-                                reading.DSD = decimal.Parse(row[8]);
-                                reading.Unknown9 = decimal.Parse(row[9]);
-                                reading.HA = decimal.Parse(row[10]);
-                                reading.DHA = decimal.Parse(row[11]);
-                                reading.VA = decimal.Parse(row[12]);
-                                reading.DVA = decimal.Parse(row[13]);
-                                reading.Unknown14 = decimal.Parse(row[14]);
-                                reading.Unknown15 = decimal.Parse(row[15]);
-                                reading.Unknown16 = decimal.Parse(row[16]);
-                                reading.Unknown17 = decimal.Parse(row[17]);
-                                reading.Unknown18 = decimal.Parse(row[18]);
-                                reading.X = decimal.Parse(row[19]);
-                                reading.Y = decimal.Parse(row[20]);
-                                reading.Z = decimal.Parse(row[21]);
-                                reading.DE = decimal.Parse(row[22]);
-                                reading.DN = decimal.Parse(row[23]);
-                                reading.Unknown24 = decimal.Parse(row[24]);
-                                reading.Unknown25 = decimal.Parse(row[25]);
-                                reading.Unknown26 = decimal.Parse(row[26]);
-                                reading.Unknown27 = row[27];
-                                reading.Unknown28 = decimal.Parse(row[28]);
-                                reading.Unknown29 = row[29];
-                                reading.Unknown30 = row[30];
-                                reading.Unknown31 = decimal.Parse(row[31]);
+                                string[] row = line.Split(',');
 
-                                gkaHeader.Readings.Add(reading);
+                                // A line with 15 fields overwrites the header fields. If a file has
+                                // several such lines, the last one wins, and its StationName is used
+                                // for the site part of every asset.
+                                if (row.Count() == 15)
+                                {
+                                    // The fields are read with dot decimals whatever the culture. A
+                                    // field that does not parse throws, which aborts this file only.
+                                    gkaHeader.StationId = int.Parse(row[0], CultureInfo.InvariantCulture);
+                                    gkaHeader.StationName = row[1];
+                                    gkaHeader.GPSWeeks = double.Parse(row[2], CultureInfo.InvariantCulture);
+                                    gkaHeader.GPSDays = double.Parse(row[3], CultureInfo.InvariantCulture);
+                                    gkaHeader.GPSSeconds = double.Parse(row[4], CultureInfo.InvariantCulture);
+                                    gkaHeader.Unknown5 = decimal.Parse(row[5], CultureInfo.InvariantCulture);
+                                    gkaHeader.Face = int.Parse(row[6], CultureInfo.InvariantCulture);
+                                    gkaHeader.SD = decimal.Parse(row[7], CultureInfo.InvariantCulture);
+                                    gkaHeader.DSD = decimal.Parse(row[8], CultureInfo.InvariantCulture);
+                                    gkaHeader.Unknown9 = decimal.Parse(row[9], CultureInfo.InvariantCulture);
+                                    gkaHeader.HA = decimal.Parse(row[10], CultureInfo.InvariantCulture);
+                                    gkaHeader.DHA = decimal.Parse(row[11], CultureInfo.InvariantCulture);
+                                    gkaHeader.VA = decimal.Parse(row[12], CultureInfo.InvariantCulture);
+                                    gkaHeader.DVA = decimal.Parse(row[13], CultureInfo.InvariantCulture);
+                                    gkaHeader.Unknown14 = decimal.Parse(row[14], CultureInfo.InvariantCulture);
+                                }
+                                else if (row.Count() == 32)
+                                {
+
+                                    GKAReading reading = new GKAReading();
+
+                                    reading.StationId = int.Parse(row[0], CultureInfo.InvariantCulture);
+                                    reading.StationName = row[1];
+                                    reading.GPSWeeks = double.Parse(row[2], CultureInfo.InvariantCulture);
+                                    reading.GPSDays = double.Parse(row[3], CultureInfo.InvariantCulture);
+                                    reading.GPSSeconds = double.Parse(row[4], CultureInfo.InvariantCulture);
+                                    reading.Unknown5 = decimal.Parse(row[5], CultureInfo.InvariantCulture);
+                                    reading.Face = int.Parse(row[6], CultureInfo.InvariantCulture);
+                                    reading.SD = decimal.Parse(row[7], CultureInfo.InvariantCulture);
+                                    reading.DSD = decimal.Parse(row[8], CultureInfo.InvariantCulture);
+                                    reading.Unknown9 = decimal.Parse(row[9], CultureInfo.InvariantCulture);
+                                    reading.HA = decimal.Parse(row[10], CultureInfo.InvariantCulture);
+                                    reading.DHA = decimal.Parse(row[11], CultureInfo.InvariantCulture);
+                                    reading.VA = decimal.Parse(row[12], CultureInfo.InvariantCulture);
+                                    reading.DVA = decimal.Parse(row[13], CultureInfo.InvariantCulture);
+                                    reading.Unknown14 = decimal.Parse(row[14], CultureInfo.InvariantCulture);
+                                    reading.Unknown15 = decimal.Parse(row[15], CultureInfo.InvariantCulture);
+                                    reading.Unknown16 = decimal.Parse(row[16], CultureInfo.InvariantCulture);
+                                    reading.Unknown17 = decimal.Parse(row[17], CultureInfo.InvariantCulture);
+                                    reading.Unknown18 = decimal.Parse(row[18], CultureInfo.InvariantCulture);
+                                    reading.X = decimal.Parse(row[19], CultureInfo.InvariantCulture);
+                                    reading.Y = decimal.Parse(row[20], CultureInfo.InvariantCulture);
+                                    reading.Z = decimal.Parse(row[21], CultureInfo.InvariantCulture);
+                                    reading.DE = decimal.Parse(row[22], CultureInfo.InvariantCulture);
+                                    reading.DN = decimal.Parse(row[23], CultureInfo.InvariantCulture);
+                                    reading.Unknown24 = decimal.Parse(row[24], CultureInfo.InvariantCulture);
+                                    reading.Unknown25 = decimal.Parse(row[25], CultureInfo.InvariantCulture);
+                                    reading.Unknown26 = decimal.Parse(row[26], CultureInfo.InvariantCulture);
+                                    reading.Unknown27 = row[27];
+                                    reading.Unknown28 = decimal.Parse(row[28], CultureInfo.InvariantCulture);
+                                    reading.Unknown29 = row[29];
+                                    reading.Unknown30 = row[30];
+                                    reading.Unknown31 = decimal.Parse(row[31], CultureInfo.InvariantCulture);
+
+                                    gkaHeader.Readings.Add(reading);
+                                }
+
                             }
+
+                            //Fetching the company of the geoevent server
+                            string company = ConfigurationManager.AppSettings["Company"];
+
+                            Log.Info("Creating jfl in memory");
+
+                            //Creating the header of the json
+                            Log.Info("Creating jfl header");
+                            string mem_table = CreateHeader(company);
+                            Log.Info("Finished creating jfl header");
+
+                            //Creating the assets of the json
+                            Log.Info("Creating jfl assets");
+                            // Distinct keeps the first-seen order of station names, so assets appear
+                            // in the order the stations first occur in the file.
+                            List<string> stationNames = gkaHeader.Readings.Select(x => x.StationName).Distinct().ToList();
+
+                            foreach (string station in stationNames)
+                            {
+                                mem_table += CreateAsset(gkaHeader, station);
+                            }
+                            Log.Info("Finished creating jfl assets");
+
+                            Log.Info("Finished creating jfl in memory");
+
+                            //Writing the jfl to a file
+                            Log.Info("Creating jfl file");
+                            string exportFolder = ConfigurationManager.AppSettings["JFLExportFolder"];
+
+                            // Substring(1, 6) takes six characters of the GUID after its first
+                            // character. Combined with the millisecond timestamp, this keeps two files
+                            // from the same millisecond from clashing.
+                            string guid = Guid.NewGuid().ToString().Substring(1, 6);
+                            string fileName = "TotalStation Monitor - " + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + guid + ".jfl";
+
+                            Directory.CreateDirectory(exportFolder);
+                            // JFLExportFolder must end with a separator. The source .gka file is
+                            // neither moved nor deleted here, so it is read again on every run until
+                            // something else removes it.
+                            File.WriteAllText(exportFolder + fileName, mem_table);
 
                         }
-
-                        //Fetching the company of the geoevent server
-                        string company = ConfigurationManager.AppSettings["Company"];
-
-                        Log.Info("Creating jfl in memory");
-
-                        //Creating the header of the json
-                        Log.Info("Creating jfl header");
-                        string mem_table = CreateHeader(company);
-                        Log.Info("Finished creating jfl header");
-
-                        //Creating the assets of the json
-                        Log.Info("Creating jfl assets");
-                        // Distinct keeps the first-seen order of station names, so assets appear
-                        // in the order the stations first occur in the file.
-                        List<string> stationNames = gkaHeader.Readings.Select(x => x.StationName).Distinct().ToList();
-
-                        foreach (string station in stationNames)
+                        catch (Exception ex)
                         {
-                            mem_table += CreateAsset(gkaHeader, station);
+                            // A file that does not read stays where it is, and the files after it go on.
+                            Log.Error("Error in " + file + " " + ex);
                         }
-                        Log.Info("Finished creating jfl assets");
-
-                        Log.Info("Finished creating jfl in memory");
-
-                        //Writing the jfl to a file
-                        Log.Info("Creating jfl file");
-                        string exportFolder = ConfigurationManager.AppSettings["JFLExportFolder"];
-
-                        // Substring(1, 6) takes six characters of the GUID after its first
-                        // character. Combined with the millisecond timestamp, this keeps two files
-                        // from the same millisecond from clashing.
-                        string guid = Guid.NewGuid().ToString().Substring(1, 6);
-                        string fileName = "TotalStation Monitor - " + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + guid + ".jfl";
-
-                        Directory.CreateDirectory(exportFolder);
-                        // JFLExportFolder must end with a separator. The source .gka file is
-                        // neither moved nor deleted here, so it is read again on every run until
-                        // something else removes it.
-                        File.WriteAllText(exportFolder + fileName, mem_table);
-
                     }
                 }
             }
             catch (Exception ex)
             {
-                // One error stops the remaining files. Any .jfl files already written stay on
-                // disk.
+                // Any .jfl files already written stay on disk.
                 Log.Error("Error " + ex);
             }
             finally
@@ -263,7 +270,7 @@ namespace GarveTix.Tasks
                     Console.WriteLine(maxLogTime.StationName);
 
                     // Write the foid.
-                    string elem = "{" + string.Format("_CLASS:\"TotalStationReading\",_FOID:\"{0}\", _STYLE:\"Green,4,0\", _GEOM:\"POINT({10} {11} {12})\",kcapdate:\"{1}\", _EDITTED: \"{2}\", StationID:\"{3}\", m_SiteName:\"{4}\", m_StationId:\"{5}\", m_StationName:\"{6}\", Face:\"{7}\", DE:\"{8}\", DN:\"{9}\", X:\"{10}\", Y:\"{11}\", Z:\"{12}\", MinLogTime:\"{13}\", MaxLogTime:\"{14}\"", string.Format("{0}-{1}-{2}-{3}", gkdHeader.StationName, maxLogTime.StationId, maxLogTime.StationName, DateTime.Now.ToString("yyyyMMdd")), maxLogTime.EdittedDate.ToString("dd/MMM/yyyy HH:mm:ss"), maxLogTime.EdittedDate.ToString("dd/MMM/yyyy HH:mm:ss"), maxLogTime.StationId, gkdHeader.StationName, maxLogTime.StationId, maxLogTime.StationName, maxLogTime.Face, de, dn, averageX, averageY, averageZ, minLogTime.EdittedDate.ToString("dd/MMM/yyyy HH:mm:ss"), maxLogTime.EdittedDate.ToString("dd/MMM/yyyy HH:mm:ss")) + "},\r\n";
+                    string elem = "{" + string.Format(CultureInfo.InvariantCulture, "_CLASS:\"TotalStationReading\",_FOID:\"{0}\", _STYLE:\"Green,4,0\", _GEOM:\"POINT({10} {11} {12})\",kcapdate:\"{1}\", _EDITTED: \"{2}\", StationID:\"{3}\", m_SiteName:\"{4}\", m_StationId:\"{5}\", m_StationName:\"{6}\", Face:\"{7}\", DE:\"{8}\", DN:\"{9}\", X:\"{10}\", Y:\"{11}\", Z:\"{12}\", MinLogTime:\"{13}\", MaxLogTime:\"{14}\"", string.Format("{0}-{1}-{2}-{3}", gkdHeader.StationName, maxLogTime.StationId, maxLogTime.StationName, DateTime.Now.ToString("yyyyMMdd")), maxLogTime.EdittedDate.ToString("dd/MMM/yyyy HH:mm:ss"), maxLogTime.EdittedDate.ToString("dd/MMM/yyyy HH:mm:ss"), maxLogTime.StationId, gkdHeader.StationName, maxLogTime.StationId, maxLogTime.StationName, maxLogTime.Face, de, dn, averageX, averageY, averageZ, minLogTime.EdittedDate.ToString("dd/MMM/yyyy HH:mm:ss"), maxLogTime.EdittedDate.ToString("dd/MMM/yyyy HH:mm:ss")) + "},\r\n";
 
                     return elem;
                 }
