@@ -2,7 +2,6 @@ using System;
 using System.IO;
 using System.Linq;
 using System.Text;
-using System.Xml.Linq;
 using GarveTix.Tasks;
 using Mono.Data.Sqlite;
 using NetTopologySuite.Features;
@@ -14,15 +13,6 @@ using static GarveTix.Tests.GarveTixTaskTests;
 
 namespace GarveTix.Tests
 {
-    /// <summary>Runs ProcessNewDataIntoSqlLite in a domain of its own, under the configuration given to it.</summary>
-    public class SqlLiteDeployment : MarshalByRefObject
-    {
-        public void Run()
-        {
-            Run<ProcessNewDataIntoSqlLite>();
-        }
-    }
-
     /// <summary>The tasks that hand features to the desktop data classes, the ArcGIS stand-in and the portal stand-in.</summary>
     public class DesktopDataTaskTests
     {
@@ -66,32 +56,45 @@ namespace GarveTix.Tests
         }
 
         [Fact]
+        public void ProcessNewDataIntoESRIKeepsAccentsAndMovesTheWatermarkOnlyPastTheFeaturesDone()
+        {
+            string folder = Empty("ESRIExportFolder", "ESRILastImported.txt");
+            var feature = Give(new { Street = "Église Noël" });
+            // A feature without attributes does not convert; it and the one after it wait for the next run.
+            Give(null);
+            Give(new { Height = "12" });
+
+            Run<ProcessNewDataIntoESRI>();
+
+            Assert.Contains("Street:\"Église Noël\"", File.ReadAllText(Directory.GetFiles(folder, "*.jfl").Single()));
+            Assert.Equal(DateTime.Parse(feature["modified"].ToString()), DateTime.Parse(File.ReadAllText(folder + "ESRILastImported.txt")));
+        }
+
+        [Fact]
         public void ProcessNewDataIntoSqlLiteLoadsTheFeatureIntoTheDatabaseItsSettingNames()
         {
             // In this deployment IntergrationDatabase names the SQLite file; the SQL Server tasks read it as a connection string.
-            string database = "/var/tmp/backend-tests/garvetix/desktop.db", config = "/var/tmp/backend-tests/garvetix/sqllite.config";
-            Empty("ESRIExportFolder", "SqlLiteLastImported.txt");
+            string database = "/var/tmp/backend-tests/garvetix/desktop.db", folder = Empty("ESRIExportFolder", "SqlLiteLastImported.txt");
             File.Delete(database);
-            var xml = XDocument.Load(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile);
-            xml.Descendants("add").Single(e => (string)e.Attribute("key") == "IntergrationDatabase").SetAttributeValue("value", database);
-            xml.Save(config);
-            var feature = Give(new { Height = "12" });
+            var feature = Give(new { Height = "12", Street = "Église Noël" });
+            // A feature without attributes does not load; it and the one after it wait for the next run.
+            Give(null);
+            Give(new { Height = "14" });
 
-            var domain = AppDomain.CreateDomain("SqlLite", null, new AppDomainSetup { ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, ConfigurationFile = config });
-            try { ((SqlLiteDeployment)domain.CreateInstanceAndUnwrap(typeof(SqlLiteDeployment).Assembly.FullName, typeof(SqlLiteDeployment).FullName)).Run(); }
-            finally { AppDomain.Unload(domain); }
+            Deployment.In(typeof(ProcessNewDataIntoSqlLite), "IntergrationDatabase", database);
 
             using (var db = new SqliteConnection("Data Source=" + database))
             {
                 db.Open();
-                var select = new SqliteCommand("SELECT \"_GEOM\", \"Height\" FROM \"GarveTixPole\" WHERE \"_FOID\" = @foid", db);
+                var select = new SqliteCommand("SELECT \"_GEOM\", \"Height\", \"Street\" FROM \"GarveTixPole\" WHERE \"_FOID\" = @foid", db);
                 select.Parameters.AddWithValue("@foid", feature["foid"].ToString());
                 using (var row = select.ExecuteReader())
                 {
                     Assert.True(row.Read());
-                    Assert.Equal(new object[] { "POINT(-1.5 53.8)", "12" }, new object[] { row[0], row[1] });
+                    Assert.Equal(new object[] { "POINT(-1.5 53.8)", "12", "Église Noël" }, new object[] { row[0], row[1], row[2] });
                 }
             }
+            Assert.Equal(DateTime.Parse(feature["modified"].ToString()), DateTime.Parse(File.ReadAllText(folder + "SqlLiteLastImported.txt")));
         }
 
         [Fact]
@@ -121,6 +124,28 @@ namespace GarveTix.Tests
             var assignment = JObject.Parse(File.ReadLines("/var/tmp/backend/portal/assignments.jsonl").Last());
             Assert.Equal(new[] { "alice", "Poles.JFL,", "garvetixtest" }, new[] { "sfielduser", "sfiles", "sspecifiedcompany" }.Select(k => assignment[k].ToString()));
             Assert.Equal("15", Shapefile.ReadAllFeatures(Shapes + "Poles.shp").Single().Attributes["HEIGHT"]);
+        }
+
+        [Fact]
+        public void AssignJobsFromCSVAssignsNoJobWhoseUploadFailed()
+        {
+            string assign = Empty("AssignJobsFolder"), job = Guid.NewGuid().ToString("N") + ".csv", assignments = "/var/tmp/backend/portal/assignments.jsonl";
+            Directory.CreateDirectory(Empty("JFLExportFolder"));
+            Directory.CreateDirectory(assign + "bob");
+            File.WriteAllText(assign + "bob/" + job, "meter\r\nM1\r\n");
+            // The file store cannot keep the job: a folder there already has its name.
+            Directory.CreateDirectory(PortalStore + "shared/" + job);
+            try
+            {
+                Run<AssignJobsFromCSV>();
+            }
+            finally
+            {
+                Directory.Delete(PortalStore + "shared/" + job);
+            }
+
+            Assert.DoesNotContain(job, File.Exists(assignments) ? File.ReadAllText(assignments) : "");
+            Assert.True(File.Exists(assign + "bob/" + job));
         }
     }
 }

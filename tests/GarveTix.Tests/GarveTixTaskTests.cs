@@ -2,10 +2,14 @@ using System;
 using System.Collections.Generic;
 using System.Configuration;
 using System.Data.SqlClient;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Net.Http;
 using System.Text;
+using System.Threading;
+using System.Xml.Linq;
+using DAL;
 using GarveTix.Models;
 using GarveTix.Tasks;
 using Newtonsoft.Json;
@@ -17,6 +21,32 @@ using Xunit;
 
 namespace GarveTix.Tests
 {
+    /// <summary>Runs a task in a domain of its own, under this configuration with one setting changed.</summary>
+    public class Deployment : MarshalByRefObject
+    {
+        public void Run(Type task)
+        {
+            ((TaskBase)Activator.CreateInstance(task, Trigger.WhenServiceStarts(), new FileInfo("/var/tmp/backend-tests/garvetix/logs/" + task.Name + ".log"))).Execute();
+        }
+
+        internal static void In(Type task, string key, string value)
+        {
+            string config = "/var/tmp/backend-tests/garvetix/" + task.Name + ".config";
+            var xml = XDocument.Load(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile);
+            xml.Descendants("add").Single(e => (string)e.Attribute("key") == key).SetAttributeValue("value", value);
+            xml.Save(config);
+            var domain = AppDomain.CreateDomain(task.Name, null, new AppDomainSetup { ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, ConfigurationFile = config });
+            try
+            {
+                ((Deployment)domain.CreateInstanceAndUnwrap(typeof(Deployment).Assembly.FullName, typeof(Deployment).FullName)).Run(task);
+            }
+            finally
+            {
+                AppDomain.Unload(domain);
+            }
+        }
+    }
+
     /// <summary>
     /// Each task as the service runs it, with this assembly's App.config, against the portal
     /// stand-in on 127.0.0.1:8103 (.ci/servers.d/50-portal.sh) and the SQL Server stand-in.
@@ -57,14 +87,14 @@ namespace GarveTix.Tests
             return folder;
         }
 
-        /// <summary>Gives the portal stand-in one new feature of the configured company and class, modified now.</summary>
+        /// <summary>Gives the portal stand-in one new feature of the configured company and class, modified now (json null: no attributes).</summary>
         internal static JObject Give(object json, string foid = null)
         {
             var feature = new JObject
             {
                 ["company"] = Company, ["featclass"] = ConfigurationManager.AppSettings["FeatClass"], ["foid"] = foid ?? Guid.NewGuid().ToString("N"),
                 ["geom"] = "POINT(-1.5 53.8)", ["jobname"] = "Job1",
-                ["modified"] = DateTime.Now.AddMilliseconds(++_features).ToString("yyyy-MM-ddTHH:mm:ss.fffffff"), ["json"] = JObject.FromObject(json)
+                ["modified"] = DateTime.Now.AddMilliseconds(++_features).ToString("yyyy-MM-ddTHH:mm:ss.fffffff"), ["json"] = json == null ? JValue.CreateNull() : (JToken)JObject.FromObject(json)
             };
             Http.PostAsync("http://127.0.0.1:8103/features", new StringContent(feature.ToString(), Encoding.UTF8, "application/json")).Result.EnsureSuccessStatusCode();
             return feature;
@@ -130,6 +160,18 @@ namespace GarveTix.Tests
         }
 
         [Fact]
+        public void DownloaderLeavesAFileWithoutAReadableRequestAsItIs()
+        {
+            string queue = Empty("DownloaderQueue"), text = "{\"Company\":\"" + Company + "\",\"Source\":\"http://127.0.0.1:8103/store/x.jpg\"";
+            Directory.CreateDirectory(queue);
+            File.WriteAllText(queue + "r.drf", text);
+
+            Run<Downloader>();
+
+            Assert.Equal(text, File.ReadAllText(queue + "r.drf"));
+        }
+
+        [Fact]
         public void ProcessNewDataIntoJsonWritesEachNewFeatureAndMovesTheWatermark()
         {
             string folder = Empty("JSONExportFolder", "FileLastImported.txt");
@@ -159,6 +201,57 @@ namespace GarveTix.Tests
             var added = Directory.GetFiles(folder, "*.json").Except(before).Select(f => JObject.Parse(File.ReadAllText(f))["foid"].ToString());
             Assert.Equal(new[] { second["foid"].ToString() }, added);
             Assert.Equal(DateTime.Parse(second["modified"].ToString()), DateTime.Parse(File.ReadAllText(folder + "FileLastImported.txt")));
+        }
+
+        [Fact]
+        public void AccentedTextReachesTheJsonJflAndDatabaseExportsUnchanged()
+        {
+            string json = Empty("JSONExportFolder", "FileLastImported.txt"), jfl = Empty("JFLExportFolder", "JFLLastImported.txt");
+            Empty("ExportFolder", "DatabaseLastImported.txt");
+            Sql("DROP TABLE IF EXISTS dbo.GarveTixPole; DROP TABLE IF EXISTS dbo.GarveTixPole_LastUpdated").Dispose();
+            Give(new { Street = "Église Noël" });
+
+            Run<ProcessNewDataIntoJson>();
+            Run<ProcessNewDataIntoJFL>();
+            Run<ProcessNewDataIntoDatabase>();
+
+            Assert.Equal("Église Noël", (string)JObject.Parse(File.ReadAllText(Directory.GetFiles(json, "*.json").Single()))["json"]["Street"]);
+            Assert.Contains("Street:\"Église Noël\"", File.ReadAllText(Directory.GetFiles(jfl, "*.jfl").Single()));
+            using (var connection = Sql(null))
+            {
+                Assert.Equal("Église Noël", new SqlCommand("SELECT street FROM dbo.GarveTixPole", connection).ExecuteScalar());
+            }
+        }
+
+        [Fact]
+        public void ProcessNewDataWritesEachItemIntoAFileOfItsOwn()
+        {
+            string folder = Empty("JSONExportFolder", "FileLastImported.txt");
+            var first = Give(new { Height = "12" });
+            var second = Give(new { Street = "Église Noël" });
+
+            // Its task name is ProcessNewDataIntoJson's, so it runs in a domain of its own.
+            Deployment.In(typeof(ProcessNewData), "Company", Company);
+
+            var written = Directory.GetFiles(folder, "*.json").Select(f => JObject.Parse(File.ReadAllText(f))).ToList();
+            Assert.Equal(new[] { first, second }.Select(f => (string)f["foid"]).OrderBy(f => f), written.Select(o => (string)o["foid"]).OrderBy(f => f));
+            Assert.Equal("Église Noël", (string)written.Single(o => (string)o["foid"] == (string)second["foid"])["street"]);
+        }
+
+        [Fact]
+        public void ProcessNewDataIntoCSVGivesEachFeatureItsHeadersQuotedValuesAndEveryImageRequest()
+        {
+            string folder = Empty("CSVExportFolder", "CSVLastImported.txt"), queue = Empty("DownloaderQueue");
+            Directory.CreateDirectory(queue);
+            Give(new { Height = "12" });
+            var feature = Give(new { Note = "Église, north", P1 = "a.jpg", P2 = "b.jpg", P3 = "c.jpg", P4 = "d.jpg" });
+
+            Run<ProcessNewDataIntoCSV>();
+
+            var lines = Directory.GetFiles(folder, "*.csv").Select(File.ReadAllLines).Single(l => l[1].Contains((string)feature["foid"]));
+            Assert.Equal("company,featclass,foid,geom,jobname,modified,Note,P1,P2,P3,P4", lines[0]);
+            Assert.EndsWith(",\"Église, north\",a.jpg,b.jpg,c.jpg,d.jpg", lines[1]);
+            Assert.Equal(4, Directory.GetFiles(queue, "*.drf").Length);
         }
 
         [Fact]
@@ -213,21 +306,46 @@ namespace GarveTix.Tests
         }
 
         [Fact]
+        public void GetLastUpdatedReadsTheTimeFromTheTableCreateLastUpdateTableMakes()
+        {
+            Sql("DROP TABLE IF EXISTS dbo.GarveTixRead_LastUpdated").Dispose();
+            var handler = new SQLServerHandler { ConnectionString = ConfigurationManager.AppSettings["IntergrationDatabase"] };
+            handler.CreateLastUpdateTable("", "GarveTixRead");
+            Sql("INSERT INTO dbo.GarveTixRead_LastUpdated (LastUpdated) VALUES (@p0)", new DateTime(2026, 12, 1, 8, 30, 0)).Dispose();
+
+            Assert.Equal(new DateTime(2026, 12, 1, 8, 30, 0), handler.GetLastUpdated("", "GarveTixRead_LastUpdated"));
+        }
+
+        [Fact]
         public void TotalStationMonitorWritesAndUploadsTheQueryRowsAsJFL()
         {
             string folder = Empty("JFLExportFolder");
             Sql("DELETE FROM dbo.TotalStationReading; " +
-                "INSERT INTO dbo.TotalStationReading VALUES (7, 'Bridge', 3, 'P3', 0.001, 0.002, 0.003, 430000.5, 433000.25, 12.5, '2026-12-01T08:00:00', '2026-12-01T09:30:00')").Dispose();
+                "INSERT INTO dbo.TotalStationReading VALUES (7, 'Brücke', 3, 'P3', 0.001, 0.002, 0.003, 430000.5, 433000.25, 12.5, '2026-12-01T08:00:00', '2026-12-01T09:30:00')").Dispose();
+            string log = "/var/tmp/backend-tests/garvetix/logs/TotalStationMonitor.log";
+            long logged = File.Exists(log) ? new FileInfo(log).Length : 0;
 
             Run<TotalStationMonitor>();
+
+            // The run logs the database it reads, not the credentials of its connection string.
+            byte[] run = File.ReadAllBytes(log);
+            Assert.DoesNotContain("Password=", Encoding.UTF8.GetString(run, (int)logged, run.Length - (int)logged));
 
             string file = Directory.GetFiles(folder, "TotalStation Monitor - *.jfl").Single();
             string jfl = File.ReadAllText(file);
             Assert.StartsWith("{Company:\"" + Company + "\", Name:\"TotalStationReading\"", jfl);
             Assert.Contains("_GEOM:\"POINT(433000.25 430000.5 12.5)\"", jfl);
-            Assert.Contains("m_SiteName:\"Bridge\"", jfl);
+            Assert.Contains("m_SiteName:\"Brücke\"", jfl);
             Assert.Contains("MinLogTime:\"01/Dec/2026 08:00:00\", MaxLogTime:\"01/Dec/2026 09:30:00\"", jfl);
             Assert.Equal(jfl, File.ReadAllText(PortalStore + "shared/" + Path.GetFileName(file)));
+        }
+
+        /// <summary>A .gka file of one station: face one readings at X 10.0 and lastX, a face two reading between them.</summary>
+        private static string[] Gka(string lastX)
+        {
+            string reading = "3,P3,2400,2,36000,0.0002,{0},10.5,0.001,0.00003,45.1,0.01,90.2,0.01,0,0,0,0,0,{1},200.0,5.0,0.002,0.004,0,0,9.0,12/5/2015 10:25:01,8.5,0529,12/5/2015 10:25:25,0.11";
+            return new[] { "#GNV11", "1,Bridge,2400,2,36000,0.0002,1,10.5,0.001,0.00003,45.1,0.01,90.2,0.01,0",
+                string.Format(reading, 1, "10.0"), string.Format(reading, 2, "50.0"), string.Format(reading, 1, lastX), "#END11" };
         }
 
         [Fact]
@@ -235,9 +353,7 @@ namespace GarveTix.Tests
         {
             string gka = Empty("GKDFolder"), folder = Empty("JFLExportFolder");
             Directory.CreateDirectory(gka);
-            string reading = "3,P3,2400,2,36000,0.0002,{0},10.5,0.001,0.00003,45.1,0.01,90.2,0.01,0,0,0,0,0,{1},200.0,5.0,0.002,0.004,0,0,9.0,12/5/2015 10:25:01,8.5,0529,12/5/2015 10:25:25,0.11";
-            File.WriteAllLines(gka + "site.gka", new[] { "#GNV11", "1,Bridge,2400,2,36000,0.0002,1,10.5,0.001,0.00003,45.1,0.01,90.2,0.01,0",
-                string.Format(reading, 1, "10.0"), string.Format(reading, 2, "50.0"), string.Format(reading, 1, "10.2"), "#END11" });
+            File.WriteAllLines(gka + "site.gka", Gka("10.2"));
 
             Run<TotalStationMonitorFromGKA>();
 
@@ -245,6 +361,29 @@ namespace GarveTix.Tests
             Assert.Contains("_FOID:\"Bridge-3-P3-" + DateTime.Now.ToString("yyyyMMdd") + "\"", jfl);
             Assert.Contains("X:\"10.1\", Y:\"200.0\", Z:\"5.0\"", jfl);
             Assert.Contains("MinLogTime:\"" + new DateTime(1980, 1, 6).AddDays(2400 * 7).AddSeconds(36000).ToString("dd/MMM/yyyy HH:mm:ss") + "\"", jfl);
+        }
+
+        [Fact]
+        public void TotalStationMonitorFromGKAReadsDotDecimalsUnderACommaCultureAndGoesOnPastAFileThatDoesNotRead()
+        {
+            string gka = Empty("GKDFolder"), folder = Empty("JFLExportFolder");
+            Directory.CreateDirectory(gka);
+            File.WriteAllLines(gka + "a.gka", Gka("10.2"));
+            File.WriteAllLines(gka + "b.gka", Gka("10.2"));
+            // The file the task reads first holds a field that does not read.
+            File.WriteAllLines(Directory.EnumerateFiles(gka).First(), Gka("1O.2"));
+            var culture = Thread.CurrentThread.CurrentCulture;
+            Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
+            try
+            {
+                Run<TotalStationMonitorFromGKA>();
+            }
+            finally
+            {
+                Thread.CurrentThread.CurrentCulture = culture;
+            }
+
+            Assert.Contains("X:\"10.1\", Y:\"200.0\", Z:\"5.0\"", File.ReadAllText(Directory.GetFiles(folder, "TotalStation Monitor - *.jfl").Single()));
         }
 
         [Fact]
@@ -260,8 +399,30 @@ namespace GarveTix.Tests
             // The id goes on from earlier runs: each line is compared from its second column.
             Assert.Equal(new[] { "company,meter,assigned", Company + ",\"M1, west\",True" }, File.ReadAllLines(file).Select(line => line.Substring(line.IndexOf(',') + 1)));
             Assert.Equal(File.ReadAllText(file), File.ReadAllText(PortalStore + Company + "/" + Path.GetFileName(file)));
+            // The other company's assignment stays; so does a new one whose upload fails.
+            Sql("INSERT INTO dbo.NewMeterReading (company, meter, assigned) VALUES (@p0, 'M4', 1)", Company).Dispose();
+            Deployment.In(typeof(AssignJobsFromDatabase), "PortalServer", "http://127.0.0.1:9");
+            var assigned = new List<string>();
             using (var connection = Sql(null))
-                Assert.Equal(0, (int)new SqlCommand("SELECT COUNT(*) FROM dbo.NewMeterReading WHERE assigned = 1", connection).ExecuteScalar());
+            using (var reader = new SqlCommand("SELECT meter FROM dbo.NewMeterReading WHERE assigned = 1 ORDER BY meter", connection).ExecuteReader())
+            {
+                while (reader.Read())
+                {
+                    assigned.Add(reader.GetString(0));
+                }
+            }
+            Assert.Equal(new[] { "M3", "M4" }, assigned);
+        }
+
+        [Fact]
+        public void EveryUploaderReportsTheServicesSuccess()
+        {
+            string file = "/var/tmp/backend-tests/garvetix/upload.txt", host = "http://127.0.0.1:8103/tracker/uploadfile";
+            File.WriteAllText(file, "x");
+
+            Assert.True(new FileUploaderHandler.FileUploader { Host = host, Company = Company, File = file }.SendFile().Result);
+            Assert.True(new FileHandler.FileUploader { Host = host, Company = Company, File = file }.SendFile().Result);
+            Assert.True(new FileHandler.FileDownloader { Host = host, Company = Company, File = file }.SendFile().Result);
         }
     }
 }
