@@ -73,8 +73,9 @@ namespace Digitiser.Tests
             Env.Run<BackLogQueue>();
 
             Assert.Contains("formname=PS-Pole", File.ReadAllText(Env.Queue + Env.Files(Env.Queue, "*.dac").Single()));
-            Assert.Contains("formname=PS-Duct", File.ReadAllText(QueueLocations.Locations.BackLogQueue + Env.Files(QueueLocations.Locations.BackLogQueue, "*.dac").Single()));
-            File.Delete(QueueLocations.Locations.BackLogQueue + Env.Files(QueueLocations.Locations.BackLogQueue, "*.dac").Single());
+            string copy = Directory.GetFiles(QueueLocations.Locations.BackLogQueue, "*.dac").Single(x => File.ReadAllText(x).Contains(company));
+            Assert.Contains("formname=PS-Duct", File.ReadAllText(copy));
+            File.Delete(copy);
         }
 
         [Fact]

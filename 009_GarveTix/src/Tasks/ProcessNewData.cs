@@ -107,11 +107,13 @@ namespace GarveTix.Tasks
 
               var test = itemObjects.LastOrDefault();
               // The last item's "modified" becomes the next run's start date, so this relies on
-              // the service returning items in ascending change order; an empty array makes
-              // LastOrDefault return null and this line throws into the catch, leaving the old
-              // date in place.
-              DateTime newMaxDate = (test["modified"]).Value<DateTime>();
-              File.WriteAllText(exportFolder + "FileLastImported.txt", newMaxDate.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
+              // the service returning items in ascending change order; an empty array leaves the
+              // old date in place.
+              if (test != null)
+              {
+                DateTime newMaxDate = (test["modified"]).Value<DateTime>();
+                File.WriteAllText(exportFolder + "FileLastImported.txt", newMaxDate.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
+              }
             }
           }
         }

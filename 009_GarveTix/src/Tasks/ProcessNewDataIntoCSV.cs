@@ -149,8 +149,11 @@ namespace GarveTix.Tasks
                                     }
                                 }
                             }
-                            DateTime lastImported = (DateTime)jsonResults.LastOrDefault()["modified"].Value<DateTime>();
-                            System.IO.File.WriteAllText(exportFolder + "CSVLastImported.txt", lastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
+                            if (jsonResults.Count > 0)
+                            {
+                                DateTime lastImported = (DateTime)jsonResults.LastOrDefault()["modified"].Value<DateTime>();
+                                System.IO.File.WriteAllText(exportFolder + "CSVLastImported.txt", lastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
+                            }
                         }
                     }
                 }

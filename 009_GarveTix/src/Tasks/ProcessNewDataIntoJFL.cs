@@ -116,8 +116,11 @@ namespace GarveTix.Tasks
                                     System.IO.File.AppendAllText(fileName, row + ",\r\n");
                             }
 
-                            DateTime lastImported = (DateTime)jsonResults.LastOrDefault()["modified"].Value<DateTime>();
-                            System.IO.File.WriteAllText(exportFolder + "JFLLastImported.txt", lastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
+                            if (jsonResults.Count > 0)
+                            {
+                                DateTime lastImported = (DateTime)jsonResults.LastOrDefault()["modified"].Value<DateTime>();
+                                System.IO.File.WriteAllText(exportFolder + "JFLLastImported.txt", lastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
+                            }
                         }
                     }
                 }

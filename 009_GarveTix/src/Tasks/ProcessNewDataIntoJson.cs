@@ -117,10 +117,12 @@ namespace GarveTix.Tasks
 
                             // The new watermark is the "modified" value of the last element, which
                             // assumes the server returns records in ascending order. If the array
-                            // is empty, LastOrDefault returns null and the indexer throws, so the
-                            // watermark is left unchanged.
-                            DateTime newLastImported = jsonResult.LastOrDefault()["modified"].Value<DateTime>();
-                            File.WriteAllText(exportFolder + "FileLastImported.txt", newLastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
+                            // is empty, the watermark is left unchanged.
+                            if (jsonResult.Count > 0)
+                            {
+                                DateTime newLastImported = jsonResult.LastOrDefault()["modified"].Value<DateTime>();
+                                File.WriteAllText(exportFolder + "FileLastImported.txt", newLastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
+                            }
                         }
                     }
                 }
