@@ -144,12 +144,8 @@ namespace Postgres
                     NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
                     cmd.Parameters.AddWithValue("company", company);
                     cmd.Parameters.AddWithValue("foid", foid);
-                    cmd.Parameters.AddWithValue("value", dataType.ToLower() == "json" ? (object)newValue.AsJson() : newValue);
-                    // Any other value is sent untyped, so the column's type reads it as it read a literal.
-                    if (dataType.ToLower() != "json")
-                    {
-                        cmd.Parameters["value"].NpgsqlDbType = NpgsqlDbType.Unknown;
-                    }
+                    // The value is sent untyped, so the column's type (or ::jsonb) reads it as it read a literal.
+                    cmd.Parameters.Add(new NpgsqlParameter("value", NpgsqlDbType.Unknown) { Value = dataType.ToLower() == "json" ? newValue.AsJson() : newValue });
                     var result = cmd.ExecuteScalar();
                     return true;
                 }
