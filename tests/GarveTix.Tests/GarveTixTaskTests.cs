@@ -54,8 +54,7 @@ namespace GarveTix.Tests
     public class GarveTixTaskTests
     {
         internal const string PortalStore = "/var/tmp/backend/portal/store/";
-        // The stand-in answers in HTTP/1.0 and closes each connection: none is kept for the next request.
-        private static readonly HttpClient Http = new HttpClient { DefaultRequestHeaders = { ConnectionClose = true } };
+        private static readonly HttpClient Http = new HttpClient();
         private static readonly Dictionary<Type, TaskBase> Tasks = new Dictionary<Type, TaskBase>();
         private static readonly string Company = ConfigurationManager.AppSettings["Company"];
         private static int _features;
