@@ -80,6 +80,9 @@ class Handler(BaseHTTPRequestHandler):
         self.send_response(code)
         self.send_header("Content-Type", "application/json; charset=utf-8")
         self.send_header("Content-Length", str(len(data)))
+        # Each connection ends after its reply (HTTP/1.0); saying so keeps a client from sending its
+        # next request on it.
+        self.send_header("Connection", "close")
         self.end_headers()
         self.wfile.write(data)
 

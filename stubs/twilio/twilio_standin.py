@@ -20,6 +20,9 @@ class Handler(BaseHTTPRequestHandler):
         self.send_response(status)
         self.send_header("Content-Type", "application/json")
         self.send_header("Content-Length", str(len(data)))
+        # Each connection ends after its reply (HTTP/1.0); saying so keeps a client from sending its
+        # next request on it.
+        self.send_header("Connection", "close")
         self.end_headers()
         self.wfile.write(data)
 
