@@ -57,7 +57,7 @@ namespace GarveTix.Tests
         private static readonly HttpClient Http = new HttpClient();
         private static readonly Dictionary<Type, TaskBase> Tasks = new Dictionary<Type, TaskBase>();
         private static readonly string Company = ConfigurationManager.AppSettings["Company"];
-        private static int _features;
+        private static DateTime _lastTime;
 
         /// <summary>A task's logger can be made once a process, so each task is built once.</summary>
         internal static T Run<T>() where T : TaskBase
@@ -82,9 +82,17 @@ namespace GarveTix.Tests
             }
             if (watermark != null)
             {
-                File.WriteAllText(folder + watermark, DateTime.Now.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
+                File.WriteAllText(folder + watermark, Now().ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
             }
             return folder;
+        }
+
+        /// <summary>Now, or a tick past the last time given if that is not yet past: features and watermarks keep the order they are given in.</summary>
+        private static DateTime Now()
+        {
+            DateTime now = DateTime.Now;
+            _lastTime = now > _lastTime ? now : _lastTime.AddTicks(1);
+            return _lastTime;
         }
 
         /// <summary>Gives the portal stand-in one new feature of the configured company and class, modified now (json null: no attributes).</summary>
@@ -94,7 +102,7 @@ namespace GarveTix.Tests
             {
                 ["company"] = Company, ["featclass"] = ConfigurationManager.AppSettings["FeatClass"], ["foid"] = foid ?? Guid.NewGuid().ToString("N"),
                 ["geom"] = "POINT(-1.5 53.8)", ["jobname"] = "Job1",
-                ["modified"] = DateTime.Now.AddMilliseconds(++_features).ToString("yyyy-MM-ddTHH:mm:ss.fffffff"), ["json"] = json == null ? JValue.CreateNull() : (JToken)JObject.FromObject(json)
+                ["modified"] = Now().ToString("yyyy-MM-ddTHH:mm:ss.fffffff"), ["json"] = json == null ? JValue.CreateNull() : (JToken)JObject.FromObject(json)
             };
             Http.PostAsync("http://127.0.0.1:8103/features", new StringContent(feature.ToString(), Encoding.UTF8, "application/json")).Result.EnsureSuccessStatusCode();
             return feature;
