@@ -97,8 +97,12 @@ namespace Digitiser.Tests
                 [users] = Env.Put(Env.Queue, Env.Dac(users, "CT-Pole", "Point", "{}", Env.Point(1, 2)), ".dac"),
                 [summary] = Env.Put(Env.Queue, Env.Dac(summary, "JobSummary", "Point", "{}", Env.Point(1, 2)), ".dac"),
             };
+            // A field user is a name in K-Users, not a path to another .txt.
+            string outside = Env.Put(Env.Queue, Env.Dac(users, "CT-Pole", "Point", "{}", Env.Point(1, 2)).Replace("fieldUser=u1", "fieldUser=..\\k-config"), ".dac");
 
             Env.Run<DigitiserQueue>();
+
+            Assert.Contains("fielduser doesn't exist", File.ReadAllText(QueueLocations.Locations.Digitiser + "Failed/" + Path.GetFileNameWithoutExtension(outside) + ".err"));
 
             foreach (var dac in dacs)
             {
@@ -121,6 +125,12 @@ namespace Digitiser.Tests
             Assert.True(File.Exists(Env.Queue + "Processed/" + company + "/" + dac));
             Assert.Equal("red", Env.Scalar(Env.Pg, "select color from kglobal.tblasset where company = @p0", company));
             Assert.False(new Asset { CallJson = Env.Dac(company, "CT-Pole", "Point", "{\"SyncStatus\":\"pending\"}", Env.Point(1, 2)) }.ProcessCall());
+            // Nor is an inspection whose update of its source line fails: k-sources names a column that tblasset_line lacks.
+            File.WriteAllText(kmatic + "/K-Periods.txt", "{\"Frequencies\":[{\"Name\":\"12 Months\",\"Period\":\"12\"}]}");
+            string sources = System.Configuration.ConfigurationManager.AppSettings["MasterConsoleDataPath"] + company + " K-matic/DesktopData";
+            Directory.CreateDirectory(sources);
+            File.WriteAllText(sources + "/k-sources.txt", "{class:\"ES_Inspection\",sourcetable:\"kglobal.tblasset\",sourcefoid:\"foid\",cartopointtable:\"tblasset\",sourceinspection:\"tblasset_line,foid,inspectionid\"}");
+            Assert.False(new Asset { CallJson = Env.Dac(company, "ES_Inspection", "Point", "{\"formname\":\"ES_Inspection\"}", Env.Point(1, 2)) }.ProcessCall());
         }
 
         [Fact]

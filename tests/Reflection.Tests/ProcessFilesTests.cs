@@ -97,9 +97,11 @@ namespace Reflection.Tests
             string longSql = $"update tblasset set colour = '{new string('x', 1600)}' where company = '{Company}'";
             Run("job.djc", "ExecuteSQL", new JObject { ["PostgresSQL"] = "[]", ["CartoSQL"] = new JArray(longSql) }, "broken.djc");
             File.WriteAllText(Queue + "broken.djc", "{\"Command\": \"ExecuteSQL\", \"Parameters\": [{");
+            File.WriteAllText(Queue + "empty.djc", "");
             Execute();
 
             Assert.Equal("{\"Command\": \"ExecuteSQL\", \"Parameters\": [{", File.ReadAllText(Queue + "~Failed/broken.djc"));
+            Assert.Equal("", File.ReadAllText(Queue + "~Failed/empty.djc"));
             Assert.Contains("did not finish", LastError("~Failed/job.djc"));
         }
 

@@ -1150,7 +1150,11 @@ namespace Postgres
                         if (needXY != "")
                         {
                             columns = $@"update {AssetData["postgresschema"].ToString()}.{sourceInspection[0]} set x=@x, y=@y where gid = {lineFoid} ";
-                            executed = this.ExecuteUpdate(columns, new NpgsqlParameter("x", NpgsqlDbType.Unknown) { Value = data["x"].ToString() }, new NpgsqlParameter("y", NpgsqlDbType.Unknown) { Value = data["y"].ToString() });
+                            executed &= this.ExecuteUpdate(columns, new NpgsqlParameter("x", NpgsqlDbType.Unknown) { Value = data["x"].ToString() }, new NpgsqlParameter("y", NpgsqlDbType.Unknown) { Value = data["y"].ToString() });
+                        }
+                        if (!executed)
+                        {
+                            return false;
                         }
 
                     }

@@ -658,7 +658,8 @@ namespace Digitiser.Models
                 if (CheckFieldUser)
                 {
                     string FieldUserFile = string.Format(ConfigurationManager.AppSettings["KPortalDataPath"] + "\\{0}\\K-Users\\{1}", data["company"], data["fielduser"]);
-                    if (File.Exists(FieldUserFile + ".txt"))
+                    // The field user names a file in K-Users; a name holding a path reaches no user.
+                    if (data["fielduser"]?.ToString().IndexOfAny(new[] { '\\', '/' }) < 0 && File.Exists(FieldUserFile + ".txt"))
                         isValidFieldUser = true;
                     else
                         throw new Exception("Error fielduser doesn't exist in K-Users");

@@ -93,7 +93,7 @@ namespace SQLExecuter.Tasks
                         // the saved file records the value used. A file that holds no command with
                         // a parameter object is moved as it is.
                         bool moveOnFail = true;
-                        if (command.Parameters != null && command.Parameters.Count > 0)
+                        if (command?.Parameters != null && command.Parameters.Count > 0)
                         {
                             if (command.Parameters[0]["MoveOnFail"]!=null)  moveOnFail = (bool) command.Parameters[0]["MoveOnFail"];
 
