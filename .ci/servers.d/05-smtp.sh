@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# SMTP server for every e-mail the program sends (TaskLog, 004 Email, 010 Messaging): Debian's postfix
+# SMTP server for every e-mail the program sends (TaskLog, Email, Messaging): Debian's postfix
 # on 127.0.0.1:25, offering STARTTLS with a self-signed certificate that Mono trusts. It asks for no
 # login and delivers every message, for any address, into one Maildir: /var/mail/backend/mailbox/new.
 # May be run again: what already runs is left alone.

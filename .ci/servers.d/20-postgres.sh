@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # PostgreSQL 15 + PostGIS from Debian on 127.0.0.1:5432: database "backend" (user backend, password
-# backend) holding 011_Postgres/sql/schema.sql, and database "carto" for the CARTO stand-in. May be run again.
+# backend) holding Postgres/sql/schema.sql, and database "carto" for the CARTO stand-in. May be run again.
 set -euo pipefail
 cd "$(dirname "$0")/../.."
 dpkg -s postgresql-15-postgis-3 >/dev/null 2>&1 || apt-get install -y -qq postgresql postgresql-15-postgis-3 >/dev/null
@@ -19,5 +19,5 @@ create_db() {
 }
 create_db backend
 create_db carto  # the CARTO stand-in's own database (stubs/carto)
-PGPASSWORD=backend PGOPTIONS="-c client_min_messages=warning" psql -X -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U backend -d backend -f 011_Postgres/sql/schema.sql
+PGPASSWORD=backend PGOPTIONS="-c client_min_messages=warning" psql -X -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U backend -d backend -f Postgres/sql/schema.sql
 echo "PostgreSQL ready on 127.0.0.1:5432"

@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# FTP server for the BRIRERA image tasks (005_Tasks): Debian's vsftpd on 127.0.0.1:21 with the local
+# FTP server for the BRIRERA image tasks (BRIRERA): Debian's vsftpd on 127.0.0.1:21 with the local
 # user and image folder that App.config names (ESBFTPServer, BRIRERAUsername/Password, ESBFTPPath).
 # May be run again: what already runs is left alone.
 set -euo pipefail

@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Twilio REST API stand-in (stubs/twilio) for 010 Messaging's SendWhatsappMessage: Python 3 on
+# Twilio REST API stand-in (stubs/twilio) for Messaging's SendWhatsappMessage: Python 3 on
 # 127.0.0.1:8102, keeping each message as JSON in /var/tmp/backend/twilio/messages.
 # May be run again: what already runs is left alone.
 set -euo pipefail

@@ -1,4 +1,4 @@
-// Stand-in for Spire.Xls (not served here): the members that 007_pelrito's clsJFLtoIceXLSX calls,
+// Stand-in for Spire.Xls (not served here): the members that pelrito's clsJFLtoIceXLSX calls,
 // written from those callers and handing on to ClosedXML. Sheet indexes are 0-based, rows and
 // columns 1-based, as the callers use them.
 using System.Collections;

@@ -12,7 +12,7 @@ using Xunit;
 namespace Messaging.Tests
 {
     /// <summary>
-    /// EmailQueue (004) and MessageQueue (010) run as the service runs them, with the settings of this
+    /// EmailQueue (Email) and MessageQueue (Messaging) run as the service runs them, with the settings of this
     /// project's App.config, against the SMTP server and the Twilio stand-in on 127.0.0.1.
     /// </summary>
     public class QueueTests
