@@ -115,11 +115,11 @@ namespace Digitiser.Helper_Classes
                 if (!asset["_CLASS"].ToLower().Contains("duct")) continue;
 
                 var assetType = "";
-                if (asset.TryGetValue("assettype", out assetType))
+                if (asset.TryGetValue(AssetTypeFieldName, out assetType))
                 {
                     // Only "DUCTS-4" (any case) sets DuctClass. Other types keep whatever
                     // DuctClass they already had.
-                    if (assetType.ToUpper() == "DUCTS-4") asset["DuctClass"] = "Multi-Duct";
+                    if (assetType.ToUpper() == "DUCTS-4") asset[DuctClassTypeFieldName] = "Multi-Duct";
                 }
 
             }
@@ -171,10 +171,10 @@ namespace Digitiser.Helper_Classes
             }
         }
 
-        public static string GetTrenchLength(Dictionary<string, string> Asset)
+        public static string GetTrenchLength(Dictionary<string, string> asset)
         {
             var geomLine = "";
-            if (Asset.TryGetValue("_GEOM", out geomLine))
+            if (asset.TryGetValue("_GEOM", out geomLine))
             {
                 var lines = GenerateLinesFromGEOM(geomLine).ToList();
                 // Every segment is measured. A geometry with one point yields no segments, so its
@@ -213,36 +213,36 @@ namespace Digitiser.Helper_Classes
             if (asset.TryGetValue("_GEOM", out geom))
             {
                 //get single "line" from trench asset geom -- trench can only be a Line
-                var geomLines = new List<Point>();
+                var trenchPoints = new List<Point>();
                 var trenchLines = GenerateLinesFromGEOM(geom);
                 //get the punch points of the trench line
                 foreach (var line in trenchLines)
                 {
-                    geomLines.Add(line.FirstPoint);
-                    geomLines.Add(line.LastPoint);
+                    trenchPoints.Add(line.FirstPoint);
+                    trenchPoints.Add(line.LastPoint);
                 }
 
                 foreach (var assetToCheck in assetsToCheckForLink)
                 {
-                    var assetToCheckLines = new List<Point>();
+                    var assetToCheckPoints = new List<Point>();
                     // This writes into the caller's dictionary. Such a candidate then links only
                     // to a trench whose every end is within 0.01 of the origin.
                     if (!assetToCheck.ContainsKey("_GEOM")) assetToCheck["_GEOM"] = "POINT(0 0)";
 
                     foreach (var line in GenerateLinesFromGEOM(assetToCheck["_GEOM"]))
                     {
-                        assetToCheckLines.Add(line.FirstPoint);
-                        assetToCheckLines.Add(line.LastPoint);
+                        assetToCheckPoints.Add(line.FirstPoint);
+                        assetToCheckPoints.Add(line.LastPoint);
                     }
 
                     // A candidate links only when every end of every trench segment lies within
                     // 0.01 of some segment end of the candidate. The candidate may have extra
                     // points. A duct from (0 0) to (10 0) matches a trench from (0.005 0) to (10
                     // 0), but not one from (0 0) to (5 0).
-                    bool overLoopPointIntersects = true;
-                    foreach (var trenchNode in geomLines)
+                    bool allTrenchPointsFound = true;
+                    foreach (var trenchNode in trenchPoints)
                     {
-                        var trenchPointFound = assetToCheckLines.Any(ductNode =>
+                        var trenchPointFound = assetToCheckPoints.Any(ductNode =>
                         {
                             var dist = GetDistance(ductNode, trenchNode);
                             if (dist < 0.01) return true;
@@ -251,11 +251,11 @@ namespace Digitiser.Helper_Classes
 
                         if(!trenchPointFound)
                         {
-                            overLoopPointIntersects = false;
+                            allTrenchPointsFound = false;
                         }
                     }
 
-                    if (overLoopPointIntersects)
+                    if (allTrenchPointsFound)
                     {
                         linkedAssets.Add(assetToCheck);
                     }
@@ -270,11 +270,9 @@ namespace Digitiser.Helper_Classes
 
         private static double GetDistance(Point point1, Point point2)
         {
-            double result = Math.Sqrt(
+            return Math.Sqrt(
                             Math.Pow((double)(point2.X - point1.X), 2) +
                             Math.Pow((double)(point2.Y - point1.Y), 2) * 1.0);
-
-            return result;
         }
 
         private static IEnumerable<Line> GenerateLinesFromGEOM(string geom)
@@ -315,9 +313,7 @@ namespace Digitiser.Helper_Classes
             var firstPoint = points[firstPointIndex];
             var lastPoint = points[lastPointIndex];
 
-            var singlePair = new Line(firstPoint, lastPoint);
-
-            return singlePair;
+            return new Line(firstPoint, lastPoint);
         }
 
         public static string getCoords(string geomLine)
@@ -366,8 +362,7 @@ namespace Digitiser.Helper_Classes
             {
                 return source;
             }
-            string result = source.Remove(ix, find.Length).Insert(ix, replace);
-            return result;
+            return source.Remove(ix, find.Length).Insert(ix, replace);
         }
 
         public static KeyValuePair<string, string>? FormatFeatClass(ref string featClass)

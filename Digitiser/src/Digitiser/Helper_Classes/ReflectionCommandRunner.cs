@@ -14,10 +14,12 @@ namespace Digitiser.Helper_Classes
         {
             Type type = Type.GetType(command.Command);
             if (type == null)
+            {
                 throw new InvalidOperationException("Unknown command handler: " + command.Command);
+            }
             MethodInfo method = type.GetMethod("Execute", BindingFlags.Public | BindingFlags.Static);
             object[] parameters = method.GetParameters().Length > 0 ? new object[] { command.Parameters.ToDictionary() } : null;
-            return (T)method.Invoke(type, parameters);
+            return (T)method.Invoke(null, parameters);
         }
     }
 }

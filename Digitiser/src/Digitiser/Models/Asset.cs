@@ -1,6 +1,5 @@
 namespace Digitiser.Models
 {
-    using Digitiser.Models;
     using Newtonsoft.Json;
     using Newtonsoft.Json.Converters;
     using Newtonsoft.Json.Linq;
@@ -55,17 +54,17 @@ namespace Digitiser.Models
                 if (attribute.ToString() == "\"points\": []")
                     throw new Exception("No points defined");
 
-                var jsonArray = this.ParseJArray(attribute);
+                var parsedValues = this.ParseJArray(attribute);
 
 
 
                 if (attribute.Name == "data")
                 {
                     data.Add("json", attribute.Value);
-                    if (jsonArray.ContainsKey("jobname")) data["jobname"] = jsonArray["jobname"];
+                    if (parsedValues.ContainsKey("jobname")) data["jobname"] = parsedValues["jobname"];
                     if ((bool)this.assetData["parsedigitiserjson"])
                     {
-                        foreach (KeyValuePair<string, object> kvp in jsonArray)
+                        foreach (KeyValuePair<string, object> kvp in parsedValues)
                         {
                             string key = kvp.Key.ToLower();
                             string value = kvp.Value.ToString().Split('|')[0];
@@ -78,7 +77,7 @@ namespace Digitiser.Models
                 }
                 else
                 {
-                    data.Add(attribute.Name.ToLower(), jsonArray);
+                    data.Add(attribute.Name.ToLower(), parsedValues);
                     this.assetData["data"] = data;
                 }
             }
@@ -167,21 +166,19 @@ namespace Digitiser.Models
 
 
             var jobname = nameValueCollection["jobname"];
-            bool continueNew = Convert.ToBoolean(KPortal.GetConfigSetting(company, "MultipleJobAssignments"));
+            bool multipleJobAssignments = Convert.ToBoolean(KPortal.GetConfigSetting(company, "MultipleJobAssignments"));
 
-            if (continueNew)
+            if (multipleJobAssignments)
             {
-                var newPlace = jobname?.Split('~').FirstOrDefault();
-                data.Add("jobname", newPlace);
+                var firstJobName = jobname?.Split('~').FirstOrDefault();
+                data.Add("jobname", firstJobName);
             }
             else
                 data.Add("jobname", jobname);
 
 
             DateTime kcapdate;
-            bool DateTryParse = DateTime.TryParse(nameValueCollection["kcapdate"], out kcapdate);
-
-            if (DateTryParse)
+            if (DateTime.TryParse(nameValueCollection["kcapdate"], out kcapdate))
             {
                 data.Add("date", kcapdate.Date);
                 data.Add("time", kcapdate.TimeOfDay);
@@ -222,13 +219,13 @@ namespace Digitiser.Models
                     this.assetData["srid"] = konfig["SRID"];
             }
 
-            this.assetData.Add("data", (object)data);
-            var stupidJson = nameValueCollection["digitiserjson"].Trim();
-            stupidJson = stupidJson.TrimStart('[').TrimEnd(']');
+            this.assetData.Add("data", data);
+            var digitiserJson = nameValueCollection["digitiserjson"].Trim();
+            digitiserJson = digitiserJson.TrimStart('[').TrimEnd(']');
 
-            dynamic stuff = JsonConvert.DeserializeObject(stupidJson);
+            dynamic digitiserObject = JsonConvert.DeserializeObject(digitiserJson);
 
-            foreach (JProperty attribute in (JToken)stuff)
+            foreach (JProperty attribute in (JToken)digitiserObject)
             {
                 this.addAttribute(attribute);
             }
@@ -279,12 +276,12 @@ namespace Digitiser.Models
         {
             if (data.Contains("!NEXTCOMPANYID"))
             {
-                ReflectionCommand r = new ReflectionCommand();
-                r.Command = "Next" + company + "CompanyId";
-                JObject newid = new JObject();
-                newid.Add(new JProperty("jsontext", data));
-                r.Parameters = new JArray(newid);
-                data = ReflectionCommandRunner.RunCommandWithParameters<string>(r);
+                ReflectionCommand command = new ReflectionCommand();
+                command.Command = "Next" + company + "CompanyId";
+                JObject parameters = new JObject();
+                parameters.Add(new JProperty("jsontext", data));
+                command.Parameters = new JArray(parameters);
+                data = ReflectionCommandRunner.RunCommandWithParameters<string>(command);
             }
             return JsonConvert.DeserializeObject<JObject>(data);
         }
@@ -298,7 +295,7 @@ namespace Digitiser.Models
             var projectvalue = data["project"].ToString();
             if (projectvalue != null)
             {
-                projectname = projectvalue.ToString();
+                projectname = projectvalue;
             }
             return projectname;
         }
@@ -453,10 +450,10 @@ namespace Digitiser.Models
             if (updating != "")
             {
                 var values = updating.Split(',');
-                foreach (var v in values)
+                foreach (var mapping in values)
                 {
-                    var sp = v.Split('=');
-                    data.Add(sp[1], eastnorth[sp[0]]);
+                    var names = mapping.Split('=');
+                    data.Add(names[1], eastnorth[names[0]]);
                 }
             }
         }
@@ -492,9 +489,7 @@ namespace Digitiser.Models
             if (File.Exists(PeriodsFile))
             {
                 string fileContent = System.IO.File.ReadAllText(PeriodsFile);
-                Periods registration = JsonConvert.DeserializeObject<Periods>(fileContent);
-
-                return registration;
+                return JsonConvert.DeserializeObject<Periods>(fileContent);
             }
             else
                 return new Periods();
@@ -520,10 +515,10 @@ namespace Digitiser.Models
                     Dictionary<string, string> kfield = new Dictionary<string, string>();
                     foreach (string line in linedata)
                     {
-                        string[] fl = line.Replace("\r\n", "").Split(':');
-                        if (fl[0].Length > 3)
+                        string[] keyValue = line.Replace("\r\n", "").Split(':');
+                        if (keyValue[0].Length > 3)
                         {
-                            kfield.Add(fl[0].ToLower(), fl[1].ToLower().Replace("\"", ""));
+                            kfield.Add(keyValue[0].ToLower(), keyValue[1].ToLower().Replace("\"", ""));
                         }
                     }
                     if (kfield.Count > 0)
@@ -532,9 +527,9 @@ namespace Digitiser.Models
                         {
                             if (kfield["class"].ToLower() == data["formname"].ToString().ToLower())
                             {
-                                string[] ss = kfield["sourcetable"].ToString().Split('.');
-                                this.assetData["postgresschema"] = ss[0];
-                                this.assetData["postgrestable"] = ss[1];
+                                string[] schemaAndTable = kfield["sourcetable"].Split('.');
+                                this.assetData["postgresschema"] = schemaAndTable[0];
+                                this.assetData["postgrestable"] = schemaAndTable[1];
                                 this.assetData["postgresfoidfield"] = kfield["sourcefoid"];
                                 this.assetData["cartotable"] = kfield["cartopointtable"];
                                 this.assetData["cartofoidfield"] = kfield["sourcefoid"];
@@ -553,12 +548,11 @@ namespace Digitiser.Models
         private void FindPeriod()
         {
             Dictionary<string, object> data = (Dictionary<string, object>)assetData["data"];
-            string Company = data["company"].ToString();
-            Periods Periods = new Periods();
-            Periods = GetFrequencies(Company);
-            PeriodDetails pf = Periods.FindPeriod(Periods, "12 Months");
+            string company = data["company"].ToString();
+            Periods periods = GetFrequencies(company);
+            PeriodDetails period = Periods.FindPeriod(periods, "12 Months");
 
-            data.Add("period", pf.Period);
+            data.Add("period", period.Period);
             assetData["data"] = data;
         }
 
@@ -611,12 +605,12 @@ namespace Digitiser.Models
                 this.ParseCall();
                 Dictionary<string, object> data = (Dictionary<string, object>)this.assetData["data"];
 
-                string featureClassFileName = data["featclass"].ToString();
+                string featureClass = data["featclass"].ToString();
 
                 bool isValidFieldUser = CheckFieldUserIsValid(data);
                 bool processCall = true;
 
-                if (featureClassFileName == "JobSummary")
+                if (featureClass == "JobSummary")
                 {
                     string filePath = string.Format(ConfigurationManager.AppSettings["MasterConsoleDataPath"] + @"{0} K-matic\k-config.txt", data["company"]);
                     if (File.Exists(filePath))
@@ -651,8 +645,7 @@ namespace Digitiser.Models
             if (File.Exists(filePath))
             {
                 string fileContent = System.IO.File.ReadAllText(filePath);
-                string actualFileContent = fileContent;
-                dynamic jsonObject = JsonConvert.DeserializeObject(actualFileContent);
+                dynamic jsonObject = JsonConvert.DeserializeObject(fileContent);
                 bool CheckFieldUser = Convert.ToBoolean(jsonObject["DigitiseCheckFieldUser"]);
 
                 if (CheckFieldUser)

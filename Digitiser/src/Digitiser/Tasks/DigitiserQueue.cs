@@ -45,10 +45,10 @@ namespace Digitiser.Tasks
             string guid = System.Guid.NewGuid().ToString().Substring(1, 6);
 
             //Setup path
-            string _miningFolder = QueueLocations.Locations.DigitiserQueue;
+            string queueFolder = QueueLocations.Locations.DigitiserQueue;
             // The separators are non-breaking spaces (U+00A0), unlike the plain spaces in the .dac
             // names below.
-            string path = _miningFolder + System.DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "\u00A0-\u00A0" + guid + ".djc";
+            string path = queueFolder + System.DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "\u00A0-\u00A0" + guid + ".djc";
 
             System.IO.File.WriteAllText(path, djc);
 
@@ -60,7 +60,6 @@ namespace Digitiser.Tasks
 
             var digitiserFolder = QueueLocations.Locations.Digitiser;
             var queueFolder = QueueLocations.Locations.DigitiserQueue;
-            var portalFolder = QueueLocations.Locations.PortalFolder;
             var sendAlertEmails = Convert.ToBoolean(ConfigurationManager.AppSettings["DigitiserNotifications"]);
 
             Directory.CreateDirectory(digitiserFolder);
@@ -135,15 +134,15 @@ namespace Digitiser.Tasks
                             //New CheckShiftEndTrigger
                             Triggers.CheckShiftEndTrigger(dacCallData);
 
-                            //Email stufff
+                            //Email stuff
                             string sendEmailTrigger = KPortal.GetConfigSetting(company, "SENDEMAILTRIGGER");
                             if (sendEmailTrigger != null && sendEmailTrigger.Contains(featClass))
                             {
                                 //SENDEMAILTRIGGER=CT_BTemplate|userid,sales_LT_Report|userid,MC_LTemplate|userid,MC_PTemplate|userid
 
-                                var arrays = sendEmailTrigger.Split(new char[] { ',' });
-                                var UsersQueryString = arrays.Where(x => x.Contains(featClass)).FirstOrDefault();
-                                var userNameField = UsersQueryString.Split(new char[] { '|' }).LastOrDefault();
+                                var triggerEntries = sendEmailTrigger.Split(new char[] { ',' });
+                                var triggerEntry = triggerEntries.Where(x => x.Contains(featClass)).FirstOrDefault();
+                                var userNameField = triggerEntry.Split(new char[] { '|' }).LastOrDefault();
 
                                 // Plain substring test on the serialised JSON; the field name
                                 // appearing anywhere triggers the email.
@@ -187,15 +186,15 @@ namespace Digitiser.Tasks
                                 // Only the form name, FOID and form field are renamed, in any case
                                 // as the check above, and a "Foid=" key comes out as lower-case
                                 // "foid=".
-                                string dacString2 = Regex.Replace(Regex.Replace(Regex.Replace(dacString, "formname=PM-", "formname=PS-", RegexOptions.IgnoreCase), "Foid=PM-", "foid=PS-", RegexOptions.IgnoreCase), "\"form\"=\"PM-", "\"form\"=\"PS-", RegexOptions.IgnoreCase);
+                                string copyDacString = Regex.Replace(Regex.Replace(Regex.Replace(dacString, "formname=PM-", "formname=PS-", RegexOptions.IgnoreCase), "Foid=PM-", "foid=PS-", RegexOptions.IgnoreCase), "\"form\"=\"PM-", "\"form\"=\"PS-", RegexOptions.IgnoreCase);
 
-                                File.AppendAllText(path, dacString2);
+                                File.AppendAllText(path, copyDacString);
 
                                 Log.Error("Finished creating progress dac");
 
                                 // Throws if taskstatus is missing, after the progress copy has
                                 // already been queued.
-                                if (jsonDataToPost["taskstatus"].ToString().ToLower().ToString() == "completed")
+                                if (jsonDataToPost["taskstatus"].ToString().ToLower() == "completed")
                                 {
                                     Log.Error("Creating asbuilt dac");
 
@@ -203,9 +202,9 @@ namespace Digitiser.Tasks
                                     path = queueFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + guid + ".dac";
 
 
-                                    dacString2 = Regex.Replace(Regex.Replace(Regex.Replace(dacString, "formname=PM-", "formname=AB-", RegexOptions.IgnoreCase), "Foid=PM-", "foid=AB-", RegexOptions.IgnoreCase), "\"form\"=\"PM-", "\"form\"=\"AB-", RegexOptions.IgnoreCase);
+                                    copyDacString = Regex.Replace(Regex.Replace(Regex.Replace(dacString, "formname=PM-", "formname=AB-", RegexOptions.IgnoreCase), "Foid=PM-", "foid=AB-", RegexOptions.IgnoreCase), "\"form\"=\"PM-", "\"form\"=\"AB-", RegexOptions.IgnoreCase);
 
-                                    File.AppendAllText(path, dacString2);
+                                    File.AppendAllText(path, copyDacString);
 
                                     Log.Error("Finished creating asbuilt dac");
                                 }

@@ -53,8 +53,7 @@ namespace Digitiser.Tasks
                     var dacCall = new Asset { CallJson = File.ReadAllText(digitiserQueue + @"\Processed\" + dacFile) };
                     // Only parses the record and does not run it again; a record that fails to
                     // parse is left where it is.
-                    var success = dacCall.ParseCall();
-                    if (success)
+                    if (dacCall.ParseCall())
                     {
                         var dacCallData = (Dictionary<string, object>)dacCall.Data["data"];
                         var processedRoot = Path.GetFullPath(digitiserQueue + @"\Processed\");

@@ -26,9 +26,9 @@ namespace Reflection.Commands
                 // Throws KeyNotFoundException if Company is absent from parameters.
                 string company = parameters["Company"];
 
-                PostgresHandler GDC = new PostgresHandler();
+                PostgresHandler postgres = new PostgresHandler();
                 CartoHandler hCarto = new CartoHandler();
-                DataTable DayShiftPolys = GDC.GetDayShifts(company);
+                DataTable DayShiftPolys = postgres.GetDayShifts(company);
                 if (DayShiftPolys != null && DayShiftPolys.Rows.Count > 0)
                 {
                     foreach (DataRow DayShift in DayShiftPolys.Rows)
@@ -40,11 +40,11 @@ namespace Reflection.Commands
                         {
                             // As AssignWorkPackages: stamped here in PostgreSQL, and the CARTO twin
                             // of the SQL goes as an ExecuteSQL command to the SQL executer queue.
-                            bool Assigned = GDC.AddAttributeInsidePolygon(Table, company, polygon, "shiftnum", shiftnum);
+                            bool Assigned = postgres.AddAttributeInsidePolygon(Table, company, polygon, "shiftnum", shiftnum);
                             List<string> SQLCarto = new List<string> { hCarto.AddAttributeInsidePolygon(Table, company, polygon, "shiftnum", shiftnum) };
                             if (Table == "tblasset_line")
                             {
-                                bool AssignedMiddles = GDC.AddAttributeMiddleInsidePolygon(Table, company, polygon, "shiftnum", shiftnum);
+                                bool AssignedMiddles = postgres.AddAttributeMiddleInsidePolygon(Table, company, polygon, "shiftnum", shiftnum);
                                 SQLCarto.Add(hCarto.AddAttributeMiddleInsidePolygon(Table, company, polygon, "shiftnum", shiftnum));
                             }
 

@@ -34,8 +34,8 @@ namespace Reflection.Commands
 
                 CartoHandler hCarto = new CartoHandler();
 
-                PostgresHandler GDC = new PostgresHandler();
-                DataTable WorkPackagePolys = GDC.GetWorkPackagesByProject(company, project);
+                PostgresHandler postgres = new PostgresHandler();
+                DataTable WorkPackagePolys = postgres.GetWorkPackagesByProject(company, project);
                 if (WorkPackagePolys != null && WorkPackagePolys.Rows.Count > 0)
                 {
                     foreach (DataRow WorkPackage in WorkPackagePolys.Rows)
@@ -48,13 +48,13 @@ namespace Reflection.Commands
                             // A new list per table keeps each file to that table's Carto
                             // statements only.
                             List<string> SQLCarto = new List<string>();
-                            bool Assigned = GDC.AddAttributeInsidePolygon(Table, company, polygon, "worksid", worksid);
+                            bool Assigned = postgres.AddAttributeInsidePolygon(Table, company, polygon, "worksid", worksid);
 							
                             bool AssignedMiddles = true;
                             // Only line assets get the extra middle-point assignment, and the same
                             // check gates the Carto version below.
                             if(Table == "tblasset_line")
-                                AssignedMiddles = GDC.AddAttributeMiddleInsidePolygon(Table, company, polygon, "worksid", worksid);
+                                AssignedMiddles = postgres.AddAttributeMiddleInsidePolygon(Table, company, polygon, "worksid", worksid);
 
                             //  Update the Carto Version
                             string CartoAssigned = hCarto.AddAttributeInsidePolygon(Table, company, polygon, "worksid", worksid);
@@ -90,7 +90,7 @@ namespace Reflection.Commands
                 }
 
                 //  Assign cables based on where they end
-                DataTable GLCables = GDC.GetGLCables(company, project);
+                DataTable GLCables = postgres.GetGLCables(company, project);
                 if(GLCables != null && GLCables.Rows.Count > 0)
                 {
                     foreach (DataRow GLCable in GLCables.Rows)
@@ -99,12 +99,12 @@ namespace Reflection.Commands
                         string toEpId = GLCable["to_endpoint_id"].ToString();
 
                         //  Get Works ID of cabinet
-                        string CabinetWorksId = GDC.GetCabinetWorksId(company, toEpId);
+                        string CabinetWorksId = postgres.GetCabinetWorksId(company, toEpId);
                         // An empty result leaves the cable's works ID unchanged in both databases.
                         if (CabinetWorksId != "")
                         {
-                            //  Asssign the cable to the works id
-                            bool AssignedWorkId = GDC.UpdateCableWorksId(company, foid, CabinetWorksId);
+                            //  Assign the cable to the works id
+                            bool AssignedWorkId = postgres.UpdateCableWorksId(company, foid, CabinetWorksId);
 
                             // Update Carto
                             bool CartoWorkIdUpdated = hCarto.UpdateCableWorksId(company, foid, CabinetWorksId);

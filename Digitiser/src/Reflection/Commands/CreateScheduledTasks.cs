@@ -25,20 +25,20 @@ namespace Reflection.Commands
             {
                 string company = parameters["Company"];
 
-                PostgresHandler GDC = new PostgresHandler();
+                PostgresHandler postgres = new PostgresHandler();
 
-                DataTable WorkPackages = GDC.GetWorkPackages(company);
+                DataTable WorkPackages = postgres.GetWorkPackages(company);
                 if (WorkPackages != null && WorkPackages.Rows.Count > 0)
                 {
                     foreach (DataRow WorkPackage in WorkPackages.Rows)
                     {
                         string jobname = WorkPackage["jobname"].ToString();
-                        string workspackageid = WorkPackage["worksId"].ToString();
+                        string worksId = WorkPackage["worksId"].ToString();
                         string polygon = WorkPackage["polygon"].ToString();
 
                         // With jobname J1 and worksId 7 this gives
                         // "Civils,J1-7,J1,jobname|PM-J1/PM-%,WorksID:7".
-                        string newEntry = string.Format("Civils,{0}-{1},{0},jobname|PM-{0}/PM-%,WorksID:{1}", jobname, workspackageid);
+                        string newEntry = string.Format("Civils,{0}-{1},{0},jobname|PM-{0}/PM-%,WorksID:{1}", jobname, worksId);
                         
                         string ScheduledTasksForAssetCollectionPath = String.Format(System.Configuration.ConfigurationManager.AppSettings["KPortalDataPath"] + @"\{0}\K-ScheduledTasks.csv", company);
                         // The file is read again on every row, so entries added earlier in this

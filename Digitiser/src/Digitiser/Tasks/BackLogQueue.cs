@@ -35,7 +35,6 @@ namespace Digitiser.Tasks
 
             var digitiserFolder = QueueLocations.Locations.Digitiser;
             var queueFolder = QueueLocations.Locations.BackLogQueue;
-            var portalFolder = QueueLocations.Locations.PortalFolder;
             var sendAlertEmails = Convert.ToBoolean(ConfigurationManager.AppSettings["DigitiserNotifications"]);
 
             Directory.CreateDirectory(digitiserFolder);
@@ -113,7 +112,7 @@ namespace Digitiser.Tasks
                             //New CheckShiftEndTrigger
                             Triggers.CheckShiftEndTrigger(dacCallData);
 
-                            //Email stufff
+                            //Email stuff
                             string sendEmailTrigger = KPortal.GetConfigSetting(company, "SENDEMAILTRIGGER");
                             // Contains on the whole setting is only a coarse test; the matching
                             // comma entry is picked below. An entry has the form featclass|field,
@@ -122,9 +121,9 @@ namespace Digitiser.Tasks
                             {
                                 //SENDEMAILTRIGGER=CT_BTemplate|userid,sales_LT_Report|userid,MC_LTemplate|userid,MC_PTemplate|userid
 
-                                var arrays = sendEmailTrigger.Split(new char[] { ',' });
-                                var UsersQueryString = arrays.Where(x => x.Contains(featClass)).FirstOrDefault();
-                                var userNameField = UsersQueryString.Split(new char[] { '|' }).LastOrDefault();
+                                var triggerEntries = sendEmailTrigger.Split(new char[] { ',' });
+                                var triggerEntry = triggerEntries.Where(x => x.Contains(featClass)).FirstOrDefault();
+                                var userNameField = triggerEntry.Split(new char[] { '|' }).LastOrDefault();
 
                                 // This is a plain substring test on the serialised JSON, so the
                                 // field name matching anywhere in the record, including inside a
@@ -156,22 +155,22 @@ namespace Digitiser.Tasks
                                 // ddMMyyyyHHmmssfff, then " - ", then the short GUID.
                                 string path = queueFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + guid + ".dac";
 
-                                string dacString2 = Regex.Replace(dacString, "PM-", "PS-", RegexOptions.IgnoreCase);
-                                File.AppendAllText(path, dacString2);
+                                string copyDacString = Regex.Replace(dacString, "PM-", "PS-", RegexOptions.IgnoreCase);
+                                File.AppendAllText(path, copyDacString);
 
                                 Log.Error("Finished creating progress dac");
 
                                 // Throws if taskstatus is missing, which sends the original file
                                 // to Failed even though the progress copy has already been queued.
-                                if (jsonDataToPost["taskstatus"].ToString().ToLower().ToString() == "completed")
+                                if (jsonDataToPost["taskstatus"].ToString().ToLower() == "completed")
                                 {
                                     Log.Error("Creating asbuilt dac");
 
                                     guid = System.Guid.NewGuid().ToString().Substring(1, 6);
                                     path = queueFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + guid + ".dac";
 
-                                    dacString2 = Regex.Replace(dacString, "PM-", "AB-", RegexOptions.IgnoreCase);
-                                    File.AppendAllText(path, dacString2);
+                                    copyDacString = Regex.Replace(dacString, "PM-", "AB-", RegexOptions.IgnoreCase);
+                                    File.AppendAllText(path, copyDacString);
 
                                     Log.Error("Finished creating asbuilt dac");
                                 }
