@@ -237,14 +237,14 @@ Public Class ExportHelper
         Return sInitJobTemplate
     End Function
     Public Shared Function GetExportFolder() As String
-        Dim sTargetFile As String = GetConfigSetting("EXPORTSPECIFIEDFOLDER")
-        If sTargetFile = "" Then
-            sTargetFile = GetMyDaldarixDesktopDataFolder() & "\Exports"
+        Dim sExportFolder As String = GetConfigSetting("EXPORTSPECIFIEDFOLDER")
+        If sExportFolder = "" Then
+            sExportFolder = GetMyDaldarixDesktopDataFolder() & "\Exports"
         End If
         ' This also runs when the folder already exists, so the returned path can be written
         ' to.
-        Directory.CreateDirectory(sTargetFile)
-        Return sTargetFile
+        Directory.CreateDirectory(sExportFolder)
+        Return sExportFolder
     End Function
     Public Shared Function FindAppropiateStyle(ByVal sClass As String, Optional ByRef sStyledOnAttribute As String = "NA") As String
         ' These static values are shared by all callers. The whole form file of the last class

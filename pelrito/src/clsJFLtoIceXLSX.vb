@@ -132,7 +132,6 @@ Public Class clsJFLtoIceXLSX
             'JSON not a simple select field copy operation... 
             'add in some BRIRERA conversion rules here:
             If _bISESB Then
-                If sField = "UniqueQRCode" Then sField = sField
                 ' An empty UniqueQRCode falls back to UniqueQRCodeNumber.
                 If sField = "UniqueQRCode" And ConvertSingleLineJSONtoSingleCell = "" Then
                     ConvertSingleLineJSONtoSingleCell = pelritoUtils.ExtractJSONfield("UniqueQRCodeNumber", sJSONLine)

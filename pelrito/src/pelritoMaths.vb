@@ -354,9 +354,7 @@ Public Class pelritoMaths
         ' get MidPoint
         '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         Dim nLen As Double = CalcTotalLength(pts, False)
-        Dim MidPoint As New dPT3d(0, 0, 0)
-        MidPoint = CalcXYDownLine(pts, nLen / 2, 0)
-        Return MidPoint
+        Return CalcXYDownLine(pts, nLen / 2, 0)
     End Function
 
     ''' <summary>
@@ -421,7 +419,7 @@ Public Class pelritoMaths
         '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
         ' is this point in this poly ?
         '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
-        Dim pl1a As New dPT3d(dPT) : Dim pl1b As New dPT3d(dPT.X, dPT.Y + 10000000, dPT.Z) : Dim pl2a As New dPT3d, pl2b As New dPT3d : Dim ptIntersct As New dPT3d
+        Dim pl1a As New dPT3d(dPT) : Dim pl1b As New dPT3d(dPT.X, dPT.Y + 10000000, dPT.Z) : Dim pl2a As New dPT3d, pl2b As New dPT3d : Dim ptIntersect As New dPT3d
         Dim bRet As Boolean = False : Dim nNumCrosses As Integer = 0
         Dim rect1 As dRECT3d = GetNodeListRectangle(pts)
         ' Points outside the bounding box are rejected before any edge is tested.
@@ -429,10 +427,10 @@ Public Class pelritoMaths
         For iVertexCount As Integer = 1 To pts.Count - 1
             'FOR EVERY POLYGON SEGMENT (pl2)
             pl2a = pts(iVertexCount - 1) : pl2b = pts(iVertexCount)
-            If (real_intersect(pl1a, pl1b, pl2a, pl2b, ptIntersct)) Then nNumCrosses += 1
+            If (real_intersect(pl1a, pl1b, pl2a, pl2b, ptIntersect)) Then nNumCrosses += 1
         Next
         pl2a = pts(pts.Count - 1) : pl2b = pts(0)
-        If (real_intersect(pl1a, pl1b, pl2a, pl2b, ptIntersct)) Then nNumCrosses += 1
+        If (real_intersect(pl1a, pl1b, pl2a, pl2b, ptIntersect)) Then nNumCrosses += 1
         If (pelritoUtils.isOdd(nNumCrosses)) Then bRet = True
         Return bRet
     End Function
@@ -486,8 +484,8 @@ Public Class pelritoMaths
             If (dPT.X > dPT1.X And dPT.X < dPT2.X) Then
                 If (dPT.Y > dPT2.Y And dPT.Y < dPT1.Y) Then
                     Dim sJFLPath As String = Path.GetDirectoryName(sINX) & "\" & sJFL & ".JFL"
-                    Dim bRes As String = PointInPolygon(sJFLPath, dPT)
-                    If (bRes <> "") Then sOut &= bRes & System.Environment.NewLine
+                    Dim sRes As String = PointInPolygon(sJFLPath, dPT)
+                    If (sRes <> "") Then sOut &= sRes & System.Environment.NewLine
                 End If
             End If
         Next
@@ -587,9 +585,9 @@ Public Class pelritoMaths
     Public Shared Function FindClosestNode(ByVal pts As List(Of dPT3d), ByVal pt As dPT3d) As dPT3d
         Dim nDist As Double = 99999999, node As New dPT3d(0, 0, 0)
         For i As Integer = 0 To pts.Count - 1
-            Dim x = GetDist(pt.X, pt.Y, pts(i).X, pts(i).Y)
-            If (x < nDist) Then
-                nDist = x : node = pts(i)
+            Dim dDist = GetDist(pt.X, pt.Y, pts(i).X, pts(i).Y)
+            If (dDist < nDist) Then
+                nDist = dDist : node = pts(i)
             End If
         Next
         Return node

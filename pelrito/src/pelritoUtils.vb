@@ -259,7 +259,7 @@ Public Class pelritoUtils
     End Function
 
     Public Shared Function ToLong(sVal As String) As Long
-        Dim j As Long = CLng(0)
+        Dim j As Long = 0
         Try
             If sVal = "" Then Return 0
             j = Convert.ToInt64(sVal)
@@ -696,8 +696,8 @@ Public Class pelritoUtils
     End Function
 
     Public Shared Function GetConfigSettingSafe(sSetting As String) As String
-        Dim x As String = GetConfigSetting(sSetting)
-        Return x.Replace("''", Chr(34))
+        Dim sValue As String = GetConfigSetting(sSetting)
+        Return sValue.Replace("''", Chr(34))
 
     End Function
 
@@ -722,8 +722,8 @@ Public Class pelritoUtils
 
     Public Shared Function GetFileCount(sFolder As String, sWild As String) As Integer
         Try
-            Dim iCount() As String = IO.Directory.GetFiles(sFolder, sWild)
-            Return iCount.Length
+            Dim sFiles() As String = IO.Directory.GetFiles(sFolder, sWild)
+            Return sFiles.Length
 
         Catch ex As Exception
             Return 0
@@ -756,8 +756,8 @@ Public Class pelritoUtils
 
         Try
 
-            Dim iCount() As String = IO.Directory.GetFiles(sFolder, sWild)
-            For Each myFile As String In iCount
+            Dim sFiles() As String = IO.Directory.GetFiles(sFolder, sWild)
+            For Each myFile As String In sFiles
                 MoveFile(myFile, sMoveToFolder)
             Next
 
@@ -774,8 +774,8 @@ Public Class pelritoUtils
         Try
 
             IO.Directory.CreateDirectory(sTargetFolder)
-            Dim iCount() As String = IO.Directory.GetFiles(sSourceFolder, sWild)
-            For Each f In iCount
+            Dim sFiles() As String = IO.Directory.GetFiles(sSourceFolder, sWild)
+            For Each f In sFiles
                 Dim fdest As String = sTargetFolder & "\" & IO.Path.GetFileName(f)
                 IO.File.Copy(f, fdest, True)
             Next
@@ -958,7 +958,6 @@ Public Class pelritoUtils
         For i = 0 To s.Length - 1
             cval = (i Mod 5) + 2
             c = CChar(s.Substring(i, 1))
-            Dim b As Integer = Convert.ToByte(c)
             j = j + cval * Convert.ToByte(c)
         Next
         Do While j > 9999
