@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # SQL Server stand-in (stubs/sqlserver/tds_server.py, Python 3 stdlib) on 127.0.0.1:1433 for TaskLog,
-# ErrorLogger's AdoNetAppender and DAL.SQLServerHander. Databases are SQLite files, one per catalog:
+# ErrorLogger's AdoNetAppender and DAL.SQLServerHandler. Databases are SQLite files, one per catalog:
 # /var/tmp/backend/sqlserver/<catalog>.db; each is given Tasks/sql/Tasks.sql and GarveTix/sql/Integration.sql
 # when first opened.
 # May be run again: what already runs is left alone.
