@@ -37,7 +37,7 @@ namespace FileHandler
             {
                 // The whole file is held in memory and then again as Base64. For example, 3000
                 // bytes become 4000 characters.
-                var arr = System.IO.File.ReadAllBytes(File);
+                var fileBytes = System.IO.File.ReadAllBytes(File);
                 using(var content = new MultipartFormDataContent())
                 {
                     KeyValuePair<string, string>[] values = 
@@ -45,8 +45,8 @@ namespace FileHandler
                         new KeyValuePair<string, string>("company", Company), 
                         new KeyValuePair<string, string>("msgId", new Random().Next().ToString()),
                         new KeyValuePair<string, string>("fileName", Path.GetFileName(File)), 
-                        new KeyValuePair<string, string>("filesize", arr.Length.ToString()),
-                        new KeyValuePair<string, string>("file", Convert.ToBase64String(arr))                    
+                        new KeyValuePair<string, string>("filesize", fileBytes.Length.ToString()),
+                        new KeyValuePair<string, string>("file", Convert.ToBase64String(fileBytes))                    
                     };
 
                     foreach(var keyValuePair in values)

@@ -42,10 +42,10 @@ namespace FileUploaderHandler
                     }
 
                     var response = await client.PostAsync(Host, content);
-                    var successValue = JsonConvert.DeserializeObject<Newtonsoft.Json.Linq.JToken>(response.Content.ReadAsStringAsync().Result);
+                    var parsedJson = JsonConvert.DeserializeObject<Newtonsoft.Json.Linq.JToken>(response.Content.ReadAsStringAsync().Result);
                     // Any exception here, such as a body that is not JSON or has no "success"
                     // field, is swallowed below, so the call reports false.
-                    if ((bool)successValue["success"])
+                    if ((bool)parsedJson["success"])
                     {
                         success = true;
                     }
