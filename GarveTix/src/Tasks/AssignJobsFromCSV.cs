@@ -29,7 +29,7 @@ namespace GarveTix.Tasks
         public AssignJobsFromCSV(Trigger trigger, FileInfo logFile)
             : base("Assign Jobs From CSV", "Performs the processing of assigning jobs.", trigger, logFile)
         {
-            this.Log.Info($"Performs the processing of assigning jobs.");
+            this.Log.Info("Performs the processing of assigning jobs.");
             this.Log.Debug($"Parameter 'trigger' is '{trigger.ToString()}'");
         }
 
@@ -128,8 +128,8 @@ namespace GarveTix.Tasks
                 if (File.Exists(sMarkerFile)) { }
                 else
                 {
-                    DesktopExternalDataSource aExternalDataSouce = new DesktopExternalDataSource();
-                    aExternalDataSouce.GenericConversion(targetFile, sTempJFL);
+                    DesktopExternalDataSource aExternalDataSource = new DesktopExternalDataSource();
+                    aExternalDataSource.GenericConversion(targetFile, sTempJFL);
                     if (File.Exists(sTempJFL))
                     {
                         File.WriteAllText(sMarkerFile, "Done!");
@@ -173,8 +173,8 @@ namespace GarveTix.Tasks
                 string sAssigneeName = assetInfo[1];
                 string sAssetType = assetInfo[2];
 
-                DesktopExternalDataSource aExternalDataSouce = new DesktopExternalDataSource();
-                aExternalDataSouce.GenericConversion(Path.Combine(sJFLExportFolder, "*.jfl"), targetFile);
+                DesktopExternalDataSource aExternalDataSource = new DesktopExternalDataSource();
+                aExternalDataSource.GenericConversion(Path.Combine(sJFLExportFolder, "*.jfl"), targetFile);
                 this.Log.Info("  Sync updated applied");
             }
         }
@@ -216,7 +216,7 @@ namespace GarveTix.Tasks
                             if (task.Result)
                             {
                                 this.Log.Info($"  Sending Assignment Instruction: {requestUrl}");
-                                string responseString = client.DownloadString(requestUrl);
+                                client.DownloadString(requestUrl);
                                 System.IO.Directory.CreateDirectory(folder + "\\Processed\\");
                                 string archivedFile = folder + "\\Processed\\" + fileName;
                                 if (File.Exists(archivedFile)) archivedFile = folder + "\\Processed\\" + Path.GetFileNameWithoutExtension(file)+ "-" + uniqueId + ".csv";
@@ -239,9 +239,7 @@ namespace GarveTix.Tasks
             finally
             {
                 stopWatch.Stop();
-                // Get the elapsed time as a TimeSpan value.
-                TimeSpan ts = stopWatch.Elapsed;
-                this.Log.Info($"  Assignment Checks Complete" + stopWatch.Elapsed);
+                this.Log.Info("  Assignment Checks Complete" + stopWatch.Elapsed);
             }
 
             Log.Info("ASSIGNMENT - Finished.");

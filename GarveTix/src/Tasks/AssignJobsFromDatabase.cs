@@ -23,7 +23,7 @@ namespace GarveTix.Tasks
         public AssignJobsFromDatabase(Trigger trigger, FileInfo logFile)
             : base("Assign Jobs From Database", "Performs the processing of assigning jobs.", trigger, logFile)
         {
-            this.Log.Info($"Performs the processing of assigning jobs.");
+            this.Log.Info("Performs the processing of assigning jobs.");
             this.Log.Debug($"Parameter 'trigger' is '{trigger.ToString()}'");
         }
 
@@ -73,8 +73,6 @@ namespace GarveTix.Tasks
             finally
             {
                 stopWatch.Stop();
-                // Get the elapsed time as a TimeSpan value.
-                TimeSpan ts = stopWatch.Elapsed;
                 Log.Info("Completed the sending of the email in " + stopWatch.Elapsed);
             }
 

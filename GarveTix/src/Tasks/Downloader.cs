@@ -58,7 +58,6 @@ namespace GarveTix.Tasks
                         DownloadRequest dr = null;
                         try
                         {
-                            bool checkimages = false;
                             var contents = File.ReadAllText(queue + f);
                             dr = JsonConvert.DeserializeObject<DownloadRequest>(contents);
                             dr.LastExecution = DateTime.Now.ToString();
@@ -108,7 +107,6 @@ namespace GarveTix.Tasks
                         finally
                         {
                             stopwatch.Stop();
-                            var ts = stopwatch.Elapsed;
                             this.Log.Info("  Completed processing of file " + f + " in " + stopwatch.Elapsed.ToString());
                         }
                     }
@@ -122,8 +120,6 @@ namespace GarveTix.Tasks
             {
                 // log the time taken for the process
                 stopwatch.Stop();
-                var ts = stopwatch.Elapsed;
-                // format and display the TimeSpan value.
                 this.Log.Info("  Download Check completed in " + stopwatch.Elapsed.ToString());
             }
 

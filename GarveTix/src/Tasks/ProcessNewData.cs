@@ -70,31 +70,31 @@ namespace GarveTix.Tasks
 
         using (StreamReader responseReader = new StreamReader(request.GetResponse().GetResponseStream(), Encoding.UTF8))
         {
-          string Response = responseReader.ReadToEnd();
-          if (Response != "")
+          string responseContent = responseReader.ReadToEnd();
+          if (responseContent != "")
           {
-            JObject jsonObject = (JObject)JsonConvert.DeserializeObject(Response);
+            JObject jsonObject = (JObject)JsonConvert.DeserializeObject(responseContent);
             string data = jsonObject["jsonData"].ToString();
             if (data != "")
             {
-              JArray itemObjects = (JArray)JsonConvert.DeserializeObject(data.ToString());
+              JArray itemObjects = (JArray)JsonConvert.DeserializeObject(data);
               foreach (JToken item in itemObjects)
               {
                 Dictionary<string, object> dictionary = new Dictionary<string, object>();
                 foreach (JProperty prop in item.Children<JProperty>())
                 {
                   if (dictionary.ContainsKey(prop.Name))
-                    dictionary[prop.Name] = (object)prop.Value;
+                    dictionary[prop.Name] = prop.Value;
                   else
-                    dictionary.Add(prop.Name, (object)prop.Value);
+                    dictionary.Add(prop.Name, prop.Value);
 
                   if (prop.Name == "json")
-                    foreach (JProperty innerProp in (IEnumerable<JToken>)prop.Value)
+                    foreach (JProperty innerProp in prop.Value)
                     {
                       if (dictionary.ContainsKey(innerProp.Name.ToLower()))
-                        dictionary[innerProp.Name.ToLower()] = (object)innerProp.Value;
+                        dictionary[innerProp.Name.ToLower()] = innerProp.Value;
                       else
-                        dictionary.Add(innerProp.Name.ToLower(), (object)innerProp.Value);
+                        dictionary.Add(innerProp.Name.ToLower(), innerProp.Value);
                     }
                 }
                 var guid = Guid.NewGuid().ToString().Substring(1, 6);
@@ -105,13 +105,13 @@ namespace GarveTix.Tasks
                 File.AppendAllText(exportFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + guid + ".json", JsonConvert.SerializeObject(dictionary));
               }
 
-              var test = itemObjects.LastOrDefault();
+              var lastItem = itemObjects.LastOrDefault();
               // The last item's "modified" becomes the next run's start date, so this relies on
               // the service returning items in ascending change order; an empty array leaves the
               // old date in place.
-              if (test != null)
+              if (lastItem != null)
               {
-                DateTime newMaxDate = (test["modified"]).Value<DateTime>();
+                DateTime newMaxDate = (lastItem["modified"]).Value<DateTime>();
                 File.WriteAllText(exportFolder + "FileLastImported.txt", newMaxDate.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
               }
             }

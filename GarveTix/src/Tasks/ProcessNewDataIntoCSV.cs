@@ -73,8 +73,8 @@ namespace GarveTix.Tasks
                     File.AppendAllText(exportFolder + "CSVLastImported.txt", lastimported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
 
                 string srid = ConfigurationManager.AppSettings["SRID"];
-                string LargeDataSet = "/api/getdata?username=" + username + "&password=" + Uri.EscapeDataString(password) + "&company=" + company + "&featclass=" + featClass + "&startdate=" + lastimported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff") + "&srid=" + srid;
-                String url = integrationServer + LargeDataSet;
+                string requestContent = "/api/getdata?username=" + username + "&password=" + Uri.EscapeDataString(password) + "&company=" + company + "&featclass=" + featClass + "&startdate=" + lastimported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff") + "&srid=" + srid;
+                String url = integrationServer + requestContent;
                 string loggedUrl = url.Replace("&password=" + Uri.EscapeDataString(password) + "&", "&password=****&");
 
                 this.Log.Info("  Attempting to connect to: " + loggedUrl);
@@ -85,15 +85,15 @@ namespace GarveTix.Tasks
                 WebResponse response = request.GetResponse();
                 using (var streamReader = new StreamReader(response.GetResponseStream(), Encoding.UTF8))
                 {
-                    string str = streamReader.ReadToEnd();
-                    if (str != "")
+                    string responseContent = streamReader.ReadToEnd();
+                    if (responseContent != "")
                     {
-                        JObject result = (JObject)JsonConvert.DeserializeObject(str);
+                        JObject result = (JObject)JsonConvert.DeserializeObject(responseContent);
                         string jsonData = result["jsonData"].ToString();
                         if (jsonData != "")
                         {
                             Directory.CreateDirectory(exportFolder);
-                            JArray jsonResults = (JArray)JsonConvert.DeserializeObject(jsonData.ToString());
+                            JArray jsonResults = (JArray)JsonConvert.DeserializeObject(jsonData);
                             foreach (var asset in jsonResults)
                             {
                                 this.Log.Info("  Processing foid " + asset["foid"]?.ToString() + " into CSV");
@@ -101,11 +101,9 @@ namespace GarveTix.Tasks
                                 string fileName = exportFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + guid + ".csv";
                                 WriteHeaders(fileName, asset);
 
-                                Dictionary<string, object> Columns = new Dictionary<string, object>();
                                 var Results = "";
                                 var feature = asset["foid"].ToString();
 
-                                var jn = asset.Children<JProperty>();
                                 JObject columns = new JObject();
                                 foreach (var header in asset.Children<JProperty>())
                                 {
@@ -133,25 +131,25 @@ namespace GarveTix.Tasks
                                     {
                                         if (column.Value.ToString().ToLower().Contains(".jpg"))
                                         {
-                                            DownloadRequest request2 = new DownloadRequest();
-                                            request2.Company = company;
-                                            request2.Source = String.Format(ConfigurationManager.AppSettings["FileServer"] + "/store/{0}/{1}", company, column.Value);
-                                            request2.Destination = String.Format("{0}/", asset["jobname"]);
+                                            DownloadRequest downloadRequest = new DownloadRequest();
+                                            downloadRequest.Company = company;
+                                            downloadRequest.Source = String.Format(ConfigurationManager.AppSettings["FileServer"] + "/store/{0}/{1}", company, column.Value);
+                                            downloadRequest.Destination = String.Format("{0}/", asset["jobname"]);
                                             if (!jobnameisfolder)
                                             {
-                                                request2.Destination = "/"; //only download to the parent. 
+                                                downloadRequest.Destination = "/"; //only download to the parent. 
                                             }
 
-                                            string q = ConfigSettings.GetSetting<string>("DownloaderQueue", null);
-                                            string f = DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + Guid.NewGuid().ToString().Substring(1, 6) + ".drf";
-                                            File.WriteAllText(q + f, JsonConvert.SerializeObject(request2));
+                                            string queue = ConfigSettings.GetSetting<string>("DownloaderQueue", null);
+                                            string requestFile = DateTime.Now.ToString("ddMMyyyyHHmmssfff") + "-" + Guid.NewGuid().ToString().Substring(1, 6) + ".drf";
+                                            File.WriteAllText(queue + requestFile, JsonConvert.SerializeObject(downloadRequest));
                                         }
                                     }
                                 }
                             }
                             if (jsonResults.Count > 0)
                             {
-                                DateTime lastImported = (DateTime)jsonResults.LastOrDefault()["modified"].Value<DateTime>();
+                                DateTime lastImported = jsonResults.LastOrDefault()["modified"].Value<DateTime>();
                                 System.IO.File.WriteAllText(exportFolder + "CSVLastImported.txt", lastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
                             }
                         }
@@ -166,8 +164,6 @@ namespace GarveTix.Tasks
             {
                 // log the time taken for the process
                 stopwatch.Stop();
-                var ts = stopwatch.Elapsed;
-                // format and display the TimeSpan value.
                 this.Log.Info("  Completed the process in " + stopwatch.Elapsed.ToString());
             }
 

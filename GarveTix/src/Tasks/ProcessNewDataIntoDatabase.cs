@@ -49,8 +49,8 @@ namespace GarveTix.Tasks
                 else
                     File.AppendAllText(exportFolder + "DatabaseLastImported.txt", lastimported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
 
-                string LargeDataSet = "/api/getdata?username=" + username + "&password=" + Uri.EscapeDataString(password) + "&company=" + company + "&featclass=" + featClass + "&startdate=" + lastimported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff");
-                String url = integrationServer + LargeDataSet;
+                string requestContent = "/api/getdata?username=" + username + "&password=" + Uri.EscapeDataString(password) + "&company=" + company + "&featclass=" + featClass + "&startdate=" + lastimported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff");
+                String url = integrationServer + requestContent;
                 string loggedUrl = url.Replace("&password=" + Uri.EscapeDataString(password) + "&", "&password=****&");
 
                 this.Log.Info("Attempting to connect to: " + loggedUrl);
@@ -61,29 +61,28 @@ namespace GarveTix.Tasks
                 WebResponse response = request.GetResponse();
                 using (var streamReader = new StreamReader(response.GetResponseStream(), Encoding.UTF8))
                 {
-                    string str = streamReader.ReadToEnd();
-                    if (str != "")
+                    string responseContent = streamReader.ReadToEnd();
+                    if (responseContent != "")
                     {
-                        JObject result = (JObject)JsonConvert.DeserializeObject(str);
+                        JObject result = (JObject)JsonConvert.DeserializeObject(responseContent);
                         string jsonData = result["jsonData"].ToString();
                         if (jsonData != "")
                         {
-                            JArray jsonResults = (JArray)JsonConvert.DeserializeObject(jsonData.ToString());
+                            JArray jsonResults = (JArray)JsonConvert.DeserializeObject(jsonData);
                             foreach (var asset in jsonResults)
                             {
                                 Dictionary<string, object> Columns = new Dictionary<string, object>();
-                                var jarjs = asset.Children<JProperty>();
                                 foreach (var header in asset.Children<JProperty>())
                                 {
                                     if (header.Name == "json")
                                     {
                                         foreach (JToken columnobj in header.Value)
                                         {
-                                            var columns = (JProperty)columnobj;
-                                            if (Columns.ContainsKey(columns.Name.ToLower()))
-                                                Columns[columns.Name.ToLower()] = columns.Value;
+                                            var column = (JProperty)columnobj;
+                                            if (Columns.ContainsKey(column.Name.ToLower()))
+                                                Columns[column.Name.ToLower()] = column.Value;
                                             else
-                                                Columns.Add(columns.Name.ToLower(), columns.Value);
+                                                Columns.Add(column.Name.ToLower(), column.Value);
                                         }
                                     }
                                     else
@@ -111,11 +110,11 @@ namespace GarveTix.Tasks
                                         if (success)
                                         {
                                             this.Log.Info("Adding created field.");
-                                            string sql3 = ts.AddTimestampToColumn(schema, table, "created");
-                                            success = sqlHandler.ExecuteSQLReturnBool(sql3);
+                                            string createdSql = ts.AddTimestampToColumn(schema, table, "created");
+                                            sqlHandler.ExecuteSQLReturnBool(createdSql);
                                             this.Log.Info("Adding modified field.");
-                                            string sqlmod = ts.AddTimestampToColumn(schema, table, "modified");
-                                            success = sqlHandler.ExecuteSQLReturnBool(sqlmod);
+                                            string modifiedSql = ts.AddTimestampToColumn(schema, table, "modified");
+                                            sqlHandler.ExecuteSQLReturnBool(modifiedSql);
                                         }
                                         sqlHandler.CreateLastUpdateTable(schema, table);
                                     }
@@ -124,19 +123,19 @@ namespace GarveTix.Tasks
                                     ts = sqlHandler.GetTableDefinition(schema, table);
 
                                     this.Log.Info("Checking if foid " + Columns["foid"].ToString() + " exists.");
-                                    int oidExits = sqlHandler.FindFoid(schema, table, company, Columns["foid"].ToString());
-                                    if (oidExits == 0)
+                                    int existingId = sqlHandler.FindFoid(schema, table, company, Columns["foid"].ToString());
+                                    if (existingId == 0)
                                     {
                                         this.Log.Info("Inserting data into sql.");
-                                        string sql2 = ts.ColumnsAsInsert(Columns);
-                                        int inserted = sqlHandler.ExecuteSQLReturnId(sql2);
+                                        string insertSql = ts.ColumnsAsInsert(Columns);
+                                        sqlHandler.ExecuteSQLReturnId(insertSql);
                                     }
                                     else
                                     {
                                         this.Log.Info("Updating existing data in sql.");
-                                        Columns.Add("id", oidExits);
-                                        string sql4 = ts.ColumnsAsUpdate(Columns);
-                                        int updated = sqlHandler.ExecuteSQLReturnId(sql4);
+                                        Columns.Add("id", existingId);
+                                        string updateSql = ts.ColumnsAsUpdate(Columns);
+                                        sqlHandler.ExecuteSQLReturnId(updateSql);
                                     }
 
 
@@ -145,7 +144,7 @@ namespace GarveTix.Tasks
 
                             if (jsonResults.Count > 0)
                             {
-                                DateTime lastImported = (DateTime)jsonResults.LastOrDefault()["modified"].Value<DateTime>();
+                                DateTime lastImported = jsonResults.LastOrDefault()["modified"].Value<DateTime>();
                                 System.IO.File.WriteAllText(exportFolder + "DatabaseLastImported.txt", lastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
                             }
                         }
@@ -160,8 +159,6 @@ namespace GarveTix.Tasks
             {
                 // log the time taken for the process
                 stopwatch.Stop();
-                var ts = stopwatch.Elapsed;
-                // format and display the TimeSpan value.
                 this.Log.Info("Completed the process in " + stopwatch.Elapsed.ToString());
             }
 

@@ -28,7 +28,7 @@ namespace GarveTix.Tasks
         public ProcessNewDataIntoESRI(Trigger trigger, FileInfo logFile)
             : base("Process New Data Into ESRI", "Performs the processing of new data.", trigger, logFile)
         {
-            this.Log.Info($"Performs the processing of new data.");
+            this.Log.Info("Performs the processing of new data.");
             this.Log.Debug($"Parameter 'trigger' is '{trigger.ToString()}'");
         }
 
@@ -98,7 +98,7 @@ namespace GarveTix.Tasks
                             
                             
                             // Deserialize JSON data into an array of features.
-                            var features = (JArray)JsonConvert.DeserializeObject(jsonData.ToString());
+                            var features = (JArray)JsonConvert.DeserializeObject(jsonData);
 
                             foreach (var feature in features)
                             {
@@ -106,24 +106,22 @@ namespace GarveTix.Tasks
 
                                 string uniqueId = Guid.NewGuid().ToString().Substring(1, 6);
                                 string path = this.exportFolder + (DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + uniqueId) + ".jfl";
-                                Dictionary<string, object> arguments = new Dictionary<string, object>();
 
                                 string dataString = "";
                                 var data = (JObject)JsonConvert.DeserializeObject(feature["json"].ToString());
                                 foreach (KeyValuePair<string, JToken> arg in data)
                                 {
-                                    dataString = dataString + arg.Key.ToString() + ":\"" + arg.Value.ToString() + "\",";
+                                    dataString = dataString + arg.Key + ":\"" + arg.Value.ToString() + "\",";
 
                                 }
 
-                                string content = "";
-                                content = $"{{_CLASS:\"{feature["featclass"]}\",_FOID:\"{feature["foid"]}\",_GEOM:\"{feature["geom"]}\",{dataString.TrimEnd(',')}}}";
+                                string content = $"{{_CLASS:\"{feature["featclass"]}\",_FOID:\"{feature["foid"]}\",_GEOM:\"{feature["geom"]}\",{dataString.TrimEnd(',')}}}";
 
                                 if (feature == features.Last()) File.AppendAllText(path, content); 
                                 else File.AppendAllText(path, content + ",\r\n");
                                 string shapeFileMXD = System.Configuration.ConfigurationManager.AppSettings["ESRIMXD"];
                                 clsJFLtoMXD aConvertor = new clsJFLtoMXD();
-                                int iResult = aConvertor.ConvertJFLtoMXD(path, shapeFileMXD, feature["featclass"].ToString(), feature["featclass"].ToString());
+                                aConvertor.ConvertJFLtoMXD(path, shapeFileMXD, feature["featclass"].ToString(), feature["featclass"].ToString());
 
                                 DateTime lastDate = feature["modified"].Value<DateTime>();
                                 File.WriteAllText(this.exportFolder + "ESRILastImported.txt", lastDate.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
@@ -143,8 +141,6 @@ namespace GarveTix.Tasks
             finally
             {
                 stopWatch.Stop();
-                // Get the elapsed time as a TimeSpan value.
-                TimeSpan ts = stopWatch.Elapsed;
                 Log.Info("Completed the process in " + stopWatch.Elapsed);
             }
 

@@ -71,8 +71,8 @@ namespace GarveTix.Tasks
                 else
                     File.AppendAllText(exportFolder + "JFLLastImported.txt", lastimported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
 
-                string LargeDataSet = "/api/getdata?username=" + username + "&password=" + Uri.EscapeDataString(password) + "&company=" + company + "&featclass=" + featClass + "&startdate=" + lastimported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff");
-                String url = integrationServer + LargeDataSet;
+                string requestContent = "/api/getdata?username=" + username + "&password=" + Uri.EscapeDataString(password) + "&company=" + company + "&featclass=" + featClass + "&startdate=" + lastimported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff");
+                String url = integrationServer + requestContent;
                 string loggedUrl = url.Replace("&password=" + Uri.EscapeDataString(password) + "&", "&password=****&");
 
                 this.Log.Info("  connecting to: " + loggedUrl);
@@ -83,32 +83,30 @@ namespace GarveTix.Tasks
                 WebResponse response = request.GetResponse();
                 using (var streamReader = new StreamReader(response.GetResponseStream(), Encoding.UTF8))
                 {
-                    string str = streamReader.ReadToEnd();
-                    if (str != "")
+                    string responseContent = streamReader.ReadToEnd();
+                    if (responseContent != "")
                     {
-                        JObject result = (JObject)JsonConvert.DeserializeObject(str);
+                        JObject result = (JObject)JsonConvert.DeserializeObject(responseContent);
                         string jsonData = result["jsonData"].ToString();
                         if (jsonData != "")
                         {
                             Directory.CreateDirectory(exportFolder);
-                            JArray jsonResults = (JArray)JsonConvert.DeserializeObject(jsonData.ToString());
+                            JArray jsonResults = (JArray)JsonConvert.DeserializeObject(jsonData);
                             foreach (var asset in jsonResults)
                             {
                                 this.Log.Info("  Storing CoU foid " +  asset["foid"]?.ToString() + " into JFL");
                                 string guid = Guid.NewGuid().ToString().Substring(1, 6);
                                 string fileName = exportFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + guid + ".jfl";
 
-                                Dictionary<string, object> Columns = new Dictionary<string, object>();
                                 var Results = "";
 
                                 JObject columns = (JObject)JsonConvert.DeserializeObject(asset["json"].ToString());
                                 foreach (var column in columns)
                                 {
-                                    Results += column.Key.ToString() + ":\"" + column.Value.ToString() + "\",";
+                                    Results += column.Key + ":\"" + column.Value.ToString() + "\",";
                                 }
 
-                                var row = "";
-                                row = $"{{_CLASS:\"{asset["featclass"]}\",_FOID:\"{asset["foid"]}\",_GEOM:\"{asset["geom"]}\",{Results.TrimEnd(',')}}}";
+                                var row = $"{{_CLASS:\"{asset["featclass"]}\",_FOID:\"{asset["foid"]}\",_GEOM:\"{asset["geom"]}\",{Results.TrimEnd(',')}}}";
 
                                 if (asset == jsonResults.Last())
                                     System.IO.File.AppendAllText(fileName, row);
@@ -118,7 +116,7 @@ namespace GarveTix.Tasks
 
                             if (jsonResults.Count > 0)
                             {
-                                DateTime lastImported = (DateTime)jsonResults.LastOrDefault()["modified"].Value<DateTime>();
+                                DateTime lastImported = jsonResults.LastOrDefault()["modified"].Value<DateTime>();
                                 System.IO.File.WriteAllText(exportFolder + "JFLLastImported.txt", lastImported.ToString("dd/MMM/yyyy HH:mm:ss.fffffff"));
                             }
                         }
@@ -133,8 +131,6 @@ namespace GarveTix.Tasks
             {
                 // log the time taken for the process
                 stopwatch.Stop();
-                var ts = stopwatch.Elapsed;
-                // format and display the TimeSpan value.
                 this.Log.Info("  Completed the process in " + stopwatch.Elapsed.ToString());
             }
 

@@ -95,7 +95,7 @@ namespace GarveTix.Tasks
                             Directory.CreateDirectory(exportFolder);
 
                             //Deserializing the feature layer gotten from the geo event server
-                            JArray jsonResult = (JArray)JsonConvert.DeserializeObject(jsonData.ToString());
+                            JArray jsonResult = (JArray)JsonConvert.DeserializeObject(jsonData);
 
                             //Export every result individually
                             foreach (JToken row in jsonResult)
@@ -106,11 +106,11 @@ namespace GarveTix.Tasks
 
                                 //Creating a unique id to be attached to the file export
                                 string guid = Guid.NewGuid().ToString().Substring(1, 6);
-                                string fileDirectory = exportFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + guid + ".json";
+                                string filePath = exportFolder + DateTime.Now.ToString("ddMMyyyyHHmmssfff") + " - " + guid + ".json";
 
                                 // Each file name is unique through its timestamp and GUID slice,
                                 // so AppendAllText always creates a new file.
-                                File.AppendAllText(fileDirectory, JsonConvert.SerializeObject(row));
+                                File.AppendAllText(filePath, JsonConvert.SerializeObject(row));
 
                             }
 

@@ -59,8 +59,8 @@ namespace GarveTix.Tasks
                     //Creating the SQL Server handler
                     SQLServerHandler sqlHandler = new SQLServerHandler();
 
-                    SqlConnectionStringBuilder connection = new SqlConnectionStringBuilder(intergrationDatabase);
-                    Log.Info("Connection to use: server " + connection.DataSource + ", database " + connection.InitialCatalog);
+                    SqlConnectionStringBuilder connectionBuilder = new SqlConnectionStringBuilder(intergrationDatabase);
+                    Log.Info("Connection to use: server " + connectionBuilder.DataSource + ", database " + connectionBuilder.InitialCatalog);
 
                     // The IntergrationDatabase setting is used directly as the connection string.
                     // The line above logs its server and database, not its credentials.
@@ -122,20 +122,20 @@ namespace GarveTix.Tasks
                         Log.Info("Uploading jfl file");
 
                         // The uploaded copy holds the same UTF-8 text as the local file.
-                        var keyValueParams = Encoding.UTF8.GetBytes(mem_table);
+                        var fileBytes = Encoding.UTF8.GetBytes(mem_table);
 
                         WebClient client = new WebClient();
 
                         var data = new System.Collections.Specialized.NameValueCollection();
 
                         data.Add("filename", fileName);
-                        data.Add("file", Convert.ToBase64String(keyValueParams));
+                        data.Add("file", Convert.ToBase64String(fileBytes));
 
                         string url = integrationServer + "/tracker/uploadjflfile";
                         // The server's response is not checked. Only an exception from
                         // UploadValues counts as a failure, and it stops all queries that come
                         // after it.
-                        var response = client.UploadValues(url, data);
+                        client.UploadValues(url, data);
 
 
                         Log.Info("Finished uploading jfl file");

@@ -245,13 +245,13 @@ namespace GarveTix.Tasks
         /// Builds one asset line for a station from its face 1 readings only. Returns "" when the
         /// station has no face 1 readings, which leaves no entry for it in the file.
         /// </summary>
-        private string CreateAsset(GKAHeader gkdHeader, string stationName)
+        private string CreateAsset(GKAHeader gkaHeader, string stationName)
         {
             try
             {
                 // The non-short-circuit "&" still gives a correct result here because both
                 // operands are plain bools.
-                List<GKAReading> filteredReadings = gkdHeader.Readings.Where(x => x.StationName == stationName & x.Face == 1).ToList();
+                List<GKAReading> filteredReadings = gkaHeader.Readings.Where(x => x.StationName == stationName & x.Face == 1).ToList();
 
                 if (filteredReadings.Count > 0)
                 {
@@ -265,12 +265,12 @@ namespace GarveTix.Tasks
 
                     // Min and max are simply the first and last face 1 readings in file order.
                     // Their EdittedDate values become MinLogTime and MaxLogTime.
-                    GKAReading minLogTime = filteredReadings.FirstOrDefault();
-                    GKAReading maxLogTime = filteredReadings.LastOrDefault();
-                    Console.WriteLine(maxLogTime.StationName);
+                    GKAReading firstReading = filteredReadings.FirstOrDefault();
+                    GKAReading lastReading = filteredReadings.LastOrDefault();
+                    Console.WriteLine(lastReading.StationName);
 
                     // Write the foid.
-                    string elem = "{" + string.Format(CultureInfo.InvariantCulture, "_CLASS:\"TotalStationReading\",_FOID:\"{0}\", _STYLE:\"Green,4,0\", _GEOM:\"POINT({10} {11} {12})\",kcapdate:\"{1}\", _EDITTED: \"{2}\", StationID:\"{3}\", m_SiteName:\"{4}\", m_StationId:\"{5}\", m_StationName:\"{6}\", Face:\"{7}\", DE:\"{8}\", DN:\"{9}\", X:\"{10}\", Y:\"{11}\", Z:\"{12}\", MinLogTime:\"{13}\", MaxLogTime:\"{14}\"", string.Format("{0}-{1}-{2}-{3}", gkdHeader.StationName, maxLogTime.StationId, maxLogTime.StationName, DateTime.Now.ToString("yyyyMMdd")), maxLogTime.EdittedDate.ToString("dd/MMM/yyyy HH:mm:ss"), maxLogTime.EdittedDate.ToString("dd/MMM/yyyy HH:mm:ss"), maxLogTime.StationId, gkdHeader.StationName, maxLogTime.StationId, maxLogTime.StationName, maxLogTime.Face, de, dn, averageX, averageY, averageZ, minLogTime.EdittedDate.ToString("dd/MMM/yyyy HH:mm:ss"), maxLogTime.EdittedDate.ToString("dd/MMM/yyyy HH:mm:ss")) + "},\r\n";
+                    string elem = "{" + string.Format(CultureInfo.InvariantCulture, "_CLASS:\"TotalStationReading\",_FOID:\"{0}\", _STYLE:\"Green,4,0\", _GEOM:\"POINT({10} {11} {12})\",kcapdate:\"{1}\", _EDITTED: \"{2}\", StationID:\"{3}\", m_SiteName:\"{4}\", m_StationId:\"{5}\", m_StationName:\"{6}\", Face:\"{7}\", DE:\"{8}\", DN:\"{9}\", X:\"{10}\", Y:\"{11}\", Z:\"{12}\", MinLogTime:\"{13}\", MaxLogTime:\"{14}\"", string.Format("{0}-{1}-{2}-{3}", gkaHeader.StationName, lastReading.StationId, lastReading.StationName, DateTime.Now.ToString("yyyyMMdd")), lastReading.EdittedDate.ToString("dd/MMM/yyyy HH:mm:ss"), lastReading.EdittedDate.ToString("dd/MMM/yyyy HH:mm:ss"), lastReading.StationId, gkaHeader.StationName, lastReading.StationId, lastReading.StationName, lastReading.Face, de, dn, averageX, averageY, averageZ, firstReading.EdittedDate.ToString("dd/MMM/yyyy HH:mm:ss"), lastReading.EdittedDate.ToString("dd/MMM/yyyy HH:mm:ss")) + "},\r\n";
 
                     return elem;
                 }
