@@ -146,7 +146,7 @@ namespace Postgres
                     cmd.Parameters.AddWithValue("foid", foid);
                     // The value is sent untyped, so the column's type (or ::jsonb) reads it as it read a literal.
                     cmd.Parameters.Add(new NpgsqlParameter("value", NpgsqlDbType.Unknown) { Value = dataType.ToLower() == "json" ? newValue.AsJson() : newValue });
-                    var result = cmd.ExecuteScalar();
+                    cmd.ExecuteScalar();
                     return true;
                 }
                 catch (Exception e)
@@ -166,7 +166,7 @@ namespace Postgres
                     conn.Open();
                     NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
                     cmd.CommandTimeout = timeOut;
-                    var result = cmd.ExecuteScalar();
+                    cmd.ExecuteScalar();
                     return true;
                 }
                 catch (Exception e)
@@ -186,7 +186,7 @@ namespace Postgres
                     conn.Open();
                     NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
                     cmd.Parameters.AddRange(parameters);
-                    var result = cmd.ExecuteScalar();
+                    cmd.ExecuteScalar();
                     return true;
                 }
                 catch (Exception)
@@ -206,8 +206,7 @@ namespace Postgres
                     conn.Open();
                     string sql = string.Format($@"select {field} from {table} where {primaryKeyField} = {primaryKey}");
                     NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
-                    var val = (string)cmd.ExecuteScalar();
-                    return val;
+                    return (string)cmd.ExecuteScalar();
                 }
                 catch (Exception)
                 {
@@ -227,8 +226,8 @@ namespace Postgres
                     string sql = $@"select gid from {schema}.{table} where {primaryKeyField} = @value order by gid desc limit 1";
                     NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
                     cmd.Parameters.Add(new NpgsqlParameter("value", NpgsqlDbType.Unknown) { Value = value });
-                    var newFoid = cmd.ExecuteScalar();
-                    return newFoid == null ? 0 : (int)newFoid;
+                    var gid = cmd.ExecuteScalar();
+                    return gid == null ? 0 : (int)gid;
                 }
                 catch (Exception e)
                 {
@@ -302,7 +301,7 @@ namespace Postgres
                 try
                 {
                     conn.Open();
-                    // be carefull as it's possible to have the same foid in more than one table
+                    // be careful as it's possible to have the same foid in more than one table
                     string sql = $@"select gid,foid,featclass,'tblasset' as table from kglobal.tblasset where company = @company and foid = @foid " +
                                     @"union select gid,foid,featclass,'tblasset_line' as table from kglobal.tblasset_line where company = @company and foid = @foid " +
                                     @"union select gid,foid,featclass,'tblasset_area' as table from kglobal.tblasset_area where company = @company and foid = @foid";
@@ -383,7 +382,7 @@ namespace Postgres
             }
         }
 
-        public bool UpdateCableWorksId(string company, string foid, string worskId)
+        public bool UpdateCableWorksId(string company, string foid, string worksId)
         {
             using (NpgsqlConnection conn = new NpgsqlConnection(connectionString))
             {
@@ -394,7 +393,7 @@ namespace Postgres
                     NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
                     cmd.Parameters.AddWithValue("company", company);
                     cmd.Parameters.AddWithValue("@foid", foid);
-                    cmd.Parameters.AddWithValue("@worksId", worskId);
+                    cmd.Parameters.AddWithValue("@worksId", worksId);
                     cmd.ExecuteNonQuery();
 
                     return true;
@@ -976,9 +975,9 @@ namespace Postgres
                 try
                 {
                     conn.Open();
-                    DataTable dts = FindFoidInTable(company, foid);
+                    DataTable found = FindFoidInTable(company, foid);
 
-                    dynamic Table = dts.Rows[0]["table"];
+                    dynamic Table = found.Rows[0]["table"];
                     string sql = string.Format($@"update kglobal.{Table} set json = kglobal.jsonaddkey(json, @attribute, @value) where company = @company and foid = @foid");
                     string[] columns = new string[] { "jobname", "project", "foid", "featclass", "color" };
 
@@ -1010,7 +1009,6 @@ namespace Postgres
             {
                 try
                 {
-                    conn.ConnectionString = connectionString;
                     conn.Open();
 
                     JToken json = JsonConvert.DeserializeObject<JToken>(DigitiserJson);
@@ -1061,12 +1059,12 @@ namespace Postgres
         public bool InsertAsset(Dictionary<string, object> AssetData)
         {
             Dictionary<string, object> data = (Dictionary<string, object>)AssetData["data"];
-            int newFoid = this.FindFoid(AssetData["postgresschema"].ToString(), AssetData["postgrestable"].ToString(), AssetData["postgresfoidfield"].ToString(), data["foid"].ToString());
+            int assetGid = this.FindFoid(AssetData["postgresschema"].ToString(), AssetData["postgrestable"].ToString(), AssetData["postgresfoidfield"].ToString(), data["foid"].ToString());
 
-            if (newFoid == 0)
+            if (assetGid == 0)
             {
                 string sql = $@"insert into {AssetData["postgresschema"].ToString()}.{AssetData["postgrestable"].ToString()} ({AssetData["postgresfoidfield"].ToString()}) values (@foid) returning {AssetData["postgresprimarykey"].ToString()}";
-                newFoid = this.ExecuteInsert(sql, new NpgsqlParameter("foid", NpgsqlDbType.Unknown) { Value = data["foid"].ToString() });
+                assetGid = this.ExecuteInsert(sql, new NpgsqlParameter("foid", NpgsqlDbType.Unknown) { Value = data["foid"].ToString() });
             }
 
             if (AssetData["postgrestable"].ToString().Contains("tblasset"))
@@ -1075,7 +1073,7 @@ namespace Postgres
                 string columns = $@"update {AssetData["postgresschema"].ToString()}.{AssetData["postgrestable"].ToString()} set ";
                 List<NpgsqlParameter> values = new List<NpgsqlParameter>();
 
-                foreach (var item in (Dictionary<String, Object>)AssetData["data"])
+                foreach (var item in data)
                 {
                     if (tableColumns.Contains(item.Key))
                     {
@@ -1101,7 +1099,7 @@ namespace Postgres
                 }
 
                 columns = columns.TrimEnd(',');
-                columns += $" where {AssetData["postgresprimarykey"].ToString()} = {newFoid}";
+                columns += $" where {AssetData["postgresprimarykey"].ToString()} = {assetGid}";
                 bool executed = this.ExecuteUpdate(columns, values.ToArray());
                 if (!executed)
                 {
@@ -1110,25 +1108,25 @@ namespace Postgres
             }
             else
             {
-                foreach (var item in (Dictionary<String, Object>)AssetData["data"])
+                foreach (var item in data)
                 {
                     string columns = "";
                     switch (item.Key.ToLower())
                     {
                         case "geom":
-                            columns = $@"update {AssetData["postgresschema"].ToString()}.{AssetData["postgrestable"].ToString()} set {item.Key} = {item.Value} where {AssetData["postgresprimarykey"].ToString()} = {newFoid} ";
+                            columns = $@"update {AssetData["postgresschema"].ToString()}.{AssetData["postgrestable"].ToString()} set {item.Key} = {item.Value} where {AssetData["postgresprimarykey"].ToString()} = {assetGid} ";
                             break;
                         case "date":
                         case "lastedit":
                             DateTime date = DateTime.Parse(item.Value.ToString());
-                            columns = $@"update {AssetData["postgresschema"].ToString()}.{AssetData["postgrestable"].ToString()} set {item.Key} = '{date.ToString("dd/MMM/yyyy")}' where {AssetData["postgresprimarykey"].ToString()} = {newFoid} ";
+                            columns = $@"update {AssetData["postgresschema"].ToString()}.{AssetData["postgrestable"].ToString()} set {item.Key} = '{date.ToString("dd/MMM/yyyy")}' where {AssetData["postgresprimarykey"].ToString()} = {assetGid} ";
                             break;
                         default:
-                            columns = $@"update {AssetData["postgresschema"].ToString()}.{AssetData["postgrestable"].ToString()} set {item.Key} = @value where {AssetData["postgresprimarykey"].ToString()} = {newFoid} ";
+                            columns = $@"update {AssetData["postgresschema"].ToString()}.{AssetData["postgrestable"].ToString()} set {item.Key} = @value where {AssetData["postgresprimarykey"].ToString()} = {assetGid} ";
                             break;
                     }
 
-                    bool executed = this.ExecuteUpdate(columns, new NpgsqlParameter("value", NpgsqlDbType.Unknown) { Value = item.Value?.ToString() ?? "" });
+                    this.ExecuteUpdate(columns, new NpgsqlParameter("value", NpgsqlDbType.Unknown) { Value = item.Value?.ToString() ?? "" });
                 }
             }
 
@@ -1139,17 +1137,17 @@ namespace Postgres
                     if (AssetData["sourceinspection"].ToString() != "")
                     {
                         string[] sourceInspection = AssetData["sourceinspection"].ToString().Split(',');
-                        int lineFoid = FindFoid(AssetData["postgresschema"].ToString(), sourceInspection[0], sourceInspection[1], data[sourceInspection[1]].ToString());
+                        int lineGid = FindFoid(AssetData["postgresschema"].ToString(), sourceInspection[0], sourceInspection[1], data[sourceInspection[1]].ToString());
                         // Need to find the record, 
-                        string lineId = GetFieldValue(AssetData["postgresschema"].ToString() + "." + AssetData["postgrestable"].ToString(), "gid", newFoid.ToString(), "id");
-                        string columns = $@"update {AssetData["postgresschema"].ToString()}.{sourceInspection[0]} set {sourceInspection[2]} = '{lineId}' where gid = {lineFoid} ";
+                        string lineId = GetFieldValue(AssetData["postgresschema"].ToString() + "." + AssetData["postgrestable"].ToString(), "gid", assetGid.ToString(), "id");
+                        string columns = $@"update {AssetData["postgresschema"].ToString()}.{sourceInspection[0]} set {sourceInspection[2]} = '{lineId}' where gid = {lineGid} ";
                         bool executed = this.ExecuteUpdate(columns);
 
                         // if tagged with xyfixed, then need to update xy of source inspection
                         string needXY = AssetData["needsxyupdating"].ToString();
                         if (needXY != "")
                         {
-                            columns = $@"update {AssetData["postgresschema"].ToString()}.{sourceInspection[0]} set x=@x, y=@y where gid = {lineFoid} ";
+                            columns = $@"update {AssetData["postgresschema"].ToString()}.{sourceInspection[0]} set x=@x, y=@y where gid = {lineGid} ";
                             executed &= this.ExecuteUpdate(columns, new NpgsqlParameter("x", NpgsqlDbType.Unknown) { Value = data["x"].ToString() }, new NpgsqlParameter("y", NpgsqlDbType.Unknown) { Value = data["y"].ToString() });
                         }
                         if (!executed)
@@ -1180,7 +1178,7 @@ namespace Postgres
                         cmd.Parameters.AddWithValue("company", Company);
                         cmd.Parameters.AddWithValue("featclass", $"{LayerId}%");
                         cmd.Parameters.AddWithValue("project", Project);
-                        int result = cmd.ExecuteNonQuery();
+                        cmd.ExecuteNonQuery();
                     }
 
                     return true;
@@ -1200,13 +1198,13 @@ namespace Postgres
                 try
                 {
                     conn.Open();
-                    string[] DeleteFromTables = new string[] { "tblasset", "tblasset_line", "tblasset_area" };
+                    string[] DuplicateTables = new string[] { "tblasset", "tblasset_line", "tblasset_area" };
 
-                    foreach (string DeleteFromTable in DeleteFromTables)
+                    foreach (string DuplicateTable in DuplicateTables)
                     {
-                        string sql = $@"insert into kglobal.{DeleteFromTable} (foid, featclass, geom, fielduser, lastedit, json, company, jobName, inspectjson, syncstatus, allowdeletion, kcapdate, created, modified, project, editable, deletable, isdeleted, lastinspectionid)
+                        string sql = $@"insert into kglobal.{DuplicateTable} (foid, featclass, geom, fielduser, lastedit, json, company, jobName, inspectjson, syncstatus, allowdeletion, kcapdate, created, modified, project, editable, deletable, isdeleted, lastinspectionid)
                                             Select @newlayerid || replace(foid, @layerid,'') as foid, replace(featclass, @layerid, @newlayerid) as featclass, geom, fielduser, lastedit, json, company, replace(jobname, @layerid, @newlayerid) as jobname, inspectjson, syncstatus, true, kcapdate, created, modified, 
-                                            project, true, true, isdeleted, lastinspectionid From kglobal.{DeleteFromTable} Where company = @company and featclass like @featclass and project = @project";
+                                            project, true, true, isdeleted, lastinspectionid From kglobal.{DuplicateTable} Where company = @company and featclass like @featclass and project = @project";
                         NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
                         cmd.Parameters.AddWithValue("company", Company);
                         cmd.Parameters.AddWithValue("featclass", $"{LayerId}%");
@@ -1319,10 +1317,10 @@ namespace Postgres
                 try
                 {
                     conn.Open();
-                    DataTable dts = FindFoidInTable(company, foid);
-                    if (dts.Rows.Count > 0)
+                    DataTable found = FindFoidInTable(company, foid);
+                    if (found.Rows.Count > 0)
                     {
-                        dynamic Table = dts.Rows[0]["table"];
+                        dynamic Table = found.Rows[0]["table"];
                         string sql = $@"update kglobal.{Table} set isdeleted = true where company = @company and foid = @foid";
                         NpgsqlCommand cmd = new NpgsqlCommand(sql, conn);
                         cmd.CommandTimeout = 6000;
