@@ -13,8 +13,8 @@ namespace Reflection.Commands
     {
         public static bool Execute(Dictionary<string, string> parameters)
         {
-            bool success = false;
-            bool success1 = false;
+            bool archived = false;
+            bool deleted = false;
             PostgresHandler pgh = new PostgresHandler();
             string schema = parameters["Schema"];
             // The schema is quoted and lowercased for the SQL text, but passed raw to the count
@@ -25,37 +25,37 @@ namespace Reflection.Commands
 
             foreach (string table in tables)
             {
-                long isDeleted = pgh.GetIsDeletedCount(schema, table);
-                if (isDeleted > 0)
+                long deletedCount = pgh.GetIsDeletedCount(schema, table);
+                if (deletedCount > 0)
                 {
                     string insert = string.Format("insert into archived.{1} select * from {0}.{1} where isdeleted = true", quotedSchema, table);
                     int timeout = 240;
                     // TimeOut applies only to the insert; text that does not parse leaves timeout
                     // at 0.
                     if (parameters.ContainsKey("TimeOut")) int.TryParse(parameters["TimeOut"], out timeout);
-                    success = pgh.Execute(insert, timeout);
+                    archived = pgh.Execute(insert, timeout);
 
                     // Local rows are deleted only after the archive copy succeeds, so nothing is
                     // removed unarchived.
-                    if (success)
+                    if (archived)
                     {
                         // write the delete
                         string delete = string.Format("delete from {0}.{1} where isdeleted = true", quotedSchema, table);
-                        success1 = pgh.Execute(delete, 240);
+                        deleted = pgh.Execute(delete, 240);
                     }
 
                     CartoHandler ch = new CartoHandler();
                     string deleteSQL = string.Format("delete from {0} where isdeleted = true", table);
                     string[] sql = { deleteSQL };
-                    CartoJobResponse response = ch.CreateCartoJob(sql);
+                    ch.CreateCartoJob(sql);
 
                     string archiveSQL = string.Format("update {0} set isdeleted=true where company Ilike '%_old' and modified< '2020-jan-01 00:00:00'", table);
                     string[] sql2 = { archiveSQL};
-                    CartoJobResponse response2 = ch.CreateCartoJob(sql2);
+                    ch.CreateCartoJob(sql2);
                 }
             }
             // Only the last table with flagged rows decides the result; false if no table had any.
-            return success & success1;
+            return archived & deleted;
         }
 
         private static string QuoteIdentifier(string name)

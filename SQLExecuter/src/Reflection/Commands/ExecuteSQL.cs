@@ -18,12 +18,11 @@ namespace Reflection.Commands
            
             foreach (string s in sql)
             {
-                int length = s.Length;
                 // Statements under 1600 characters go as a direct request; longer ones run as a
                 // batch job and are waited on; a job that fails or does not finish is an error.
-                if (length < 1600)
+                if (s.Length < 1600)
                 {
-                    long newDate = ch.ExecuteWebRequest(s);
+                    ch.ExecuteWebRequest(s);
                 }
                 else
                 {

@@ -47,8 +47,8 @@ namespace SQLExecuter.Tasks
                     }
 
                     //Stopwatch for how long this takes
-                    Stopwatch s = new Stopwatch();
-                    s.Start();
+                    Stopwatch stopwatch = new Stopwatch();
+                    stopwatch.Start();
                     ReflectionCommand command = new ReflectionCommand();
                     try
                     {
@@ -74,16 +74,16 @@ namespace SQLExecuter.Tasks
                             if (command.Parameters.ToDictionary().ContainsKey("MoveOnCompletion"))
                                 bool.TryParse(command.Parameters.ToDictionary()["MoveOnCompletion"], out moveOnCompletion);
 
-                            // A successful command that returns false stays in the queue and is
-                            // run again on the next cycle.
+                            // With MoveOnCompletion false the file stays in the queue and is run
+                            // again on the next cycle, as does a file whose command returns false.
                             if (moveOnCompletion)
                             {
-                                string failedQueue = queue + @"\~Completed\";
-                                Directory.CreateDirectory(failedQueue);
+                                string completedQueue = queue + @"\~Completed\";
+                                Directory.CreateDirectory(completedQueue);
                                 // An earlier copy with the same name is deleted first, because
                                 // File.Move throws if the target exists.
-                                if (File.Exists(failedQueue + file)) File.Delete(failedQueue + file);
-                                File.Move(queue + file, failedQueue + file);
+                                if (File.Exists(completedQueue + file)) File.Delete(completedQueue + file);
+                                File.Move(queue + file, completedQueue + file);
                             }
                         }
                     }
@@ -116,9 +116,8 @@ namespace SQLExecuter.Tasks
                     }
                     finally
                     {
-                        s.Stop();
-                        TimeSpan ts = s.Elapsed;
-                        Log.Info("Completed processing of file " + file + " in " + s.Elapsed.ToString());
+                        stopwatch.Stop();
+                        Log.Info("Completed processing of file " + file + " in " + stopwatch.Elapsed.ToString());
                     }
                 }
             }
