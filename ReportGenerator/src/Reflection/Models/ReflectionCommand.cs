@@ -9,7 +9,7 @@ namespace Reflection.Models
         {
             get
             {
-                if(commandName.StartsWith("ReportGenerator.Commands.")==true)
+                if(commandName.StartsWith("ReportGenerator.Commands."))
                     return commandName;
                 else
                     return "ReportGenerator.Commands." + commandName;

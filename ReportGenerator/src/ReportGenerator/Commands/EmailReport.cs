@@ -18,12 +18,8 @@ namespace ReportGenerator.Commands
         public static bool Execute(Dictionary<string, string> parameters)
         {
             bool result = false;
-            string timeNow;
-            string lastSent;
             try
             {
-                timeNow = DateTime.Now.ToShortTimeString();
-                lastSent = parameters["LastSent"];
                 if ((parameters["LastSent"] == "") || (parameters["LastSent"] != DateTime.Now.Date.ToShortDateString()))
                 {
                     if (DateTime.Now.DayOfWeek.ToString() == parameters["ScheduledDay"])
@@ -53,21 +49,19 @@ namespace ReportGenerator.Commands
                                             column = 0;
                                             x.ItemArray.ToList().ForEach(y => {
                                                 column += 1;
-                                                var condition = y.ToString();
-                                                if (condition.StartsWith("https"))
+                                                var cellText = y.ToString();
+                                                if (cellText.StartsWith("https"))
                                                 {
                                                     worksheet.Cell(row, column).Value = "Open";
-                                                    worksheet.Cell(row, column).Hyperlink = new XLHyperlink(condition);
+                                                    worksheet.Cell(row, column).Hyperlink = new XLHyperlink(cellText);
                                                 }
                                                 else
                                                 {
-                                                    worksheet.Cell(row, column).Value = condition.ToString();
+                                                    worksheet.Cell(row, column).Value = cellText;
                                                     worksheet.Cell(row, column).DataType = XLDataType.Text;
                                                 }                                                
                                                 worksheet.Column(column).AdjustToContents();
-                                                DateTime parsed = new DateTime();
-                                                var isDate = DateTime.TryParse(condition, out parsed);
-                                                if (isDate)
+                                                if (DateTime.TryParse(cellText, out _))
                                                 {
                                                     worksheet.Cell(row, column).DataType = XLDataType.DateTime;
                                                     worksheet.Column(column).Width = 16;

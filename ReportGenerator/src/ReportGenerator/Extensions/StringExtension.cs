@@ -12,8 +12,7 @@ namespace ReportGenerator.Extensions
             value = value.Replace("GEOMETRYCOLLECTION(", "");
             value = value.Remove(value.Length - 1);
             value = value.Replace("),", ")¬");
-            string[] result = value.Split('¬');
-            return result;
+            return value.Split('¬');
         }
         #endregion
         #region "Hash Values"

@@ -82,7 +82,6 @@ namespace ReportGenerator.Tasks
                     finally
                     {
                         jobTimer.Stop();                        
-                        TimeSpan span = jobTimer.Elapsed;
                         Log.Info("Completed processing of file " + item + " in " + jobTimer.Elapsed.ToString());
                     }
                 }
@@ -96,20 +95,19 @@ namespace ReportGenerator.Tasks
 
         private bool RunCommandWithParameters(ReflectionCommand command)
         {
-            Type ObjType = Type.GetType(command.Command);
+            Type type = Type.GetType(command.Command);
 
-            MethodInfo m = ObjType.GetMethod("Execute", BindingFlags.Static | BindingFlags.Public);
-            var param = m.GetParameters(); // parameters
+            MethodInfo method = type.GetMethod("Execute", BindingFlags.Static | BindingFlags.Public);
+            var methodParameters = method.GetParameters();
             bool sent = false;
-            if (param.Length > 0)
+            if (methodParameters.Length > 0)
             {
                 object[] parameters = new object[1];
-                Dictionary<string, string> dictObj = command.Parameters.ToDictionary();
-                parameters[0] = dictObj;
-                sent = (bool)m.Invoke(ObjType, parameters);
+                parameters[0] = command.Parameters.ToDictionary();
+                sent = (bool)method.Invoke(type, parameters);
             }
             else
-                sent = (bool)m.Invoke(ObjType, null);
+                sent = (bool)method.Invoke(type, null);
             return sent;
         }
         #endregion        
