@@ -63,8 +63,7 @@ namespace Messaging
             {
                 netClient.Send(mailMessage);
             }
-            bool result = true;
-            return result;
+            return true;
         }
 
         /// <summary>

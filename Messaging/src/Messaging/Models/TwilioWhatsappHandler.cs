@@ -18,7 +18,7 @@ namespace Messaging.Models
         {
             TwilioClient.Init(accountSid, authToken);
             TwilioClient.SetRestClient(new TwilioRestClient(accountSid, authToken, httpClient: new SystemNetHttpClient(new System.Net.Http.HttpClient(new TwilioAddressHandler()))));
-            var messageResource = Twilio.Rest.Api.V2010.Account.MessageResource.Create(
+            MessageResource.Create(
                 to: new PhoneNumber("whatsapp:" + recipient),
                 from: new PhoneNumber("WhatsApp:+15555550100"),
                 body: message,

@@ -25,8 +25,7 @@ namespace Messaging.Models
 
         public bool SendMessageToGroup(string groupAdmin, string groupName, string message)
         {
-            bool ret = true;
-            return ret;
+            return true;
         }
     }
 }
