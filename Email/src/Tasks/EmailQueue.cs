@@ -65,13 +65,13 @@ namespace Email.Tasks
                         EmailHandler handler = new EmailHandler();
                         if (handler.SendEmail(message))
                         {
-                            string _movefolder = emailFolder + "\\Sent\\";
-                            Directory.CreateDirectory(_movefolder);
+                            string sentFolder = emailFolder + "\\Sent\\";
+                            Directory.CreateDirectory(sentFolder);
 
-                            if (File.Exists(_movefolder + file))
-                            { File.Delete(_movefolder + file); }
+                            if (File.Exists(sentFolder + file))
+                            { File.Delete(sentFolder + file); }
 
-                            File.Move(emailFolder + file, _movefolder + file);
+                            File.Move(emailFolder + file, sentFolder + file);
                         }
                     }
                     catch (Exception e)
@@ -88,9 +88,7 @@ namespace Email.Tasks
                     finally
                     {
                         watch.Stop();
-                        var Duration = watch.Elapsed;
-
-                        Log.Info("Completed processing of file " + file + " in " + Duration);
+                        Log.Info("Completed processing of file " + file + " in " + watch.Elapsed);
                     }
                 }
             }
