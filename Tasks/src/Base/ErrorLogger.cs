@@ -24,7 +24,7 @@ namespace Tasks.Base
         /// Creating a repository with a name already in use throws in log4net, so each name can be
         /// built only once per process.
         /// </summary>
-        public ErrorLogger(string repository, string name, FileInfo _logFilePath, string conversationPattern)
+        public ErrorLogger(string repository, string name, FileInfo logFilePath, string conversionPattern)
         {
             logName = name;
             // A separate repository per logger keeps one task's appenders out of another task's
@@ -33,10 +33,10 @@ namespace Tasks.Base
             _textfileLog = LogManager.GetLogger(name, name);
 
             AdoNetAppender(repo);
-            FileAppender(_logFilePath, repo, conversationPattern);
+            FileAppender(logFilePath, repo, conversionPattern);
         }
 
-        public void XmlFileAppender(FileInfo _logFilePath, ILoggerRepository thisLoggerRepository)
+        public void XmlFileAppender(FileInfo logFilePath, ILoggerRepository thisLoggerRepository)
         {
             // Level.All on the root with Configured set lets every level reach the appender
             // without an XML config.
@@ -46,7 +46,7 @@ namespace Tasks.Base
 
             FileAppender appender = new FileAppender();
             appender.Name = logName;
-            appender.File = _logFilePath.FullName;
+            appender.File = logFilePath.FullName;
             appender.AppendToFile = true;
 
             PatternLayout patternLayout = new PatternLayout();
@@ -64,9 +64,9 @@ namespace Tasks.Base
         /// Adds a rolling file appender that starts a new file each day, keeping the original
         /// extension after the date.
         /// </summary>
-        public void FileAppender(FileInfo _logFilePath, ILoggerRepository thisLoggerRepository, string conversationPattern)
+        public void FileAppender(FileInfo logFilePath, ILoggerRepository thisLoggerRepository, string conversionPattern)
         {
-            string fileExtension = _logFilePath.Extension;
+            string fileExtension = logFilePath.Extension;
             var sb = new StringBuilder();
             // Each extension character is escaped with a backslash so the date pattern prints it
             // literally instead of reading it as a format letter.
@@ -81,8 +81,8 @@ namespace Tasks.Base
             // MinimalLock opens the file only while writing, so other processes can read or share
             // it between writes.
             rollingFileAppender.LockingModel = new FileAppender.MinimalLock();
-            rollingFileAppender.Name = Path.Combine(_logFilePath.DirectoryName, _logFilePath.Name);
-            rollingFileAppender.File = _logFilePath.FullName;
+            rollingFileAppender.Name = Path.Combine(logFilePath.DirectoryName, logFilePath.Name);
+            rollingFileAppender.File = logFilePath.FullName;
             rollingFileAppender.RollingStyle = RollingFileAppender.RollingMode.Date;
             // Example: for "task.log" the pattern is yyyy-MM-dd\.\l\o\g, so the rolled file is
             // named like task.log2024-01-31.log after the base name.
@@ -92,7 +92,7 @@ namespace Tasks.Base
             // A layout must be activated before it is assigned, or the conversion pattern is not
             // parsed.
             PatternLayout patternLayout = new PatternLayout();
-            patternLayout.ConversionPattern = conversationPattern;
+            patternLayout.ConversionPattern = conversionPattern;
             patternLayout.ActivateOptions();
             rollingFileAppender.Layout = patternLayout;
             // Options take effect only after ActivateOptions; setting properties afterwards

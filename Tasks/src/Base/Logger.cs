@@ -24,10 +24,10 @@ namespace Tasks.Base
         /// The name is used as repository name and logger name, so it must be unique in the
         /// process.
         /// </summary>
-        public Logger(string name, FileInfo logFilePath, string conversationPattern = "%-5level %date{yyyy-MM-dd HH:mm:ss} - %message%newline")
+        public Logger(string name, FileInfo logFilePath, string conversionPattern = "%-5level %date{yyyy-MM-dd HH:mm:ss} - %message%newline")
         {
             _logFilePath = logFilePath;
-            _iLog = new ErrorLogger(name, name, logFilePath, conversationPattern);
+            _iLog = new ErrorLogger(name, name, logFilePath, conversionPattern);
         }
     }
 }

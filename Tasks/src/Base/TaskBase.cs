@@ -79,13 +79,13 @@ namespace Tasks.Base
         /// <param name="name"></param>
         /// <param name="description"></param>
         /// <param name="serviceStartTrigger"></param>
-        /// <param name="logFileName"></param>
+        /// <param name="logFile"></param>
         public TaskBase(
             string name,
             string description,
             Trigger serviceStartTrigger,
-            FileInfo logFileName)
-            : base(name, logFileName, "%-5level %date{yyyy-MM-dd HH:mm:ss} - %message%newline")
+            FileInfo logFile)
+            : base(name, logFile, "%-5level %date{yyyy-MM-dd HH:mm:ss} - %message%newline")
         {
             // The base logger constructor has already run with these arguments before these
             // checks. Empty or whitespace-only values are rejected too, with
@@ -112,15 +112,15 @@ namespace Tasks.Base
         /// <param name="name"></param>
         /// <param name="description"></param>
         /// <param name="serviceStartTrigger"></param>
-        /// <param name="logFileName"></param>
+        /// <param name="logFile"></param>
         /// <param name="logConversionPattern"></param>
         public TaskBase(
             string name,
             string description,
             Trigger serviceStartTrigger,
-            FileInfo logFileName,
+            FileInfo logFile,
             string logConversionPattern)
-            : base(name, logFileName, logConversionPattern)
+            : base(name, logFile, logConversionPattern)
         {
             // The base logger constructor has already run with these arguments before these
             // checks. Empty or whitespace-only values are rejected too, with

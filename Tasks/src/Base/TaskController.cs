@@ -13,17 +13,16 @@ namespace Tasks.Base
     public class TaskController : IDisposable
     {
         public const int STOP_TIMEOUT_SECONDS = 120;
-        private TaskBase _serviceBase;
+        private TaskBase _task;
         private System.Threading.Timer _clock;
         private readonly Object _lockObject = new Object();
         private System.Threading.TimerCallback _timerCallback;
-        private ConcurrentQueue<TaskStatusLogs> _outstandingTaskStatusLogs = new ConcurrentQueue<TaskStatusLogs>();
 
 
 
-        public TaskController(TaskBase serviceBase)//构造函数
+        public TaskController(TaskBase task)//构造函数
         {
-            _serviceBase = serviceBase;
+            _task = task;
             _timerCallback = new System.Threading.TimerCallback(_timerTick);
         }
 
@@ -31,23 +30,23 @@ namespace Tasks.Base
         public void Start()
         {
             // Calling Start twice makes a second timer and the first is no longer referenced here.
-            _clock = _serviceBase.StartTrigger.GetTimer(_timerCallback);
+            _clock = _task.StartTrigger.GetTimer(_timerCallback);
         }
 
         public void Stop()
         {
             // Set before the timer is disposed so a tick already queued returns without executing.
-            _serviceBase._shouldStop = true;
+            _task._shouldStop = true;
             _clock.Dispose();
             // Waits up to STOP_TIMEOUT_SECONDS for a running Execute, and carries on whether or
             // not the lock was taken; a lock taken here is let go, so Dispose does not wait on it.
             if (Monitor.TryEnter(_lockObject, (int)TimeSpan.FromSeconds(STOP_TIMEOUT_SECONDS).TotalMilliseconds))
                 Monitor.Exit(_lockObject);
-            _serviceBase._shouldStop = true;
+            _task._shouldStop = true;
             TaskLog.TaskStatusLogsQueue.Enqueue(new TaskStatusLogs()
             {
                 State = TaskStatusLogs.CurrentState.Completed,
-                TaskName = _serviceBase.Name,
+                TaskName = _task.Name,
                 SendEmail = false
             });
         }
@@ -55,7 +54,7 @@ namespace Tasks.Base
 
         private void _timerTick(object argument)
         {
-            if (_serviceBase.ShouldStop)
+            if (_task.ShouldStop)
             {
                 return;
             }
@@ -68,29 +67,29 @@ namespace Tasks.Base
                     TaskLog.TaskStatusLogsQueue.Enqueue(new TaskStatusLogs()
                     {
                         State = TaskStatusLogs.CurrentState.Runing,//正在运行
-                        TaskName = _serviceBase.Name,
+                        TaskName = _task.Name,
                         SendEmail = false
                     });                        
-                    _serviceBase.Execute();
+                    _task.Execute();
                     TaskLog.TaskStatusLogsQueue.Enqueue(new TaskStatusLogs()
                     {
                         State = TaskStatusLogs.CurrentState.Completed,
-                        TaskName = _serviceBase.Name,
+                        TaskName = _task.Name,
                         SendEmail = false
                     });
                 }
                 catch (Exception exception)
                 {
                     
-                        _serviceBase.Log.Fatal("Unhandled exception encountered", exception);
+                        _task.Log.Fatal("Unhandled exception encountered", exception);
 
                     // Cleared after a failure, so the task still runs on the next tick.
-                    _serviceBase._shouldStop = false;
+                    _task._shouldStop = false;
                     // Only the failure entry asks for an email.
                     TaskLog.TaskStatusLogsQueue.Enqueue(new TaskStatusLogs()
                     {
                         State = TaskStatusLogs.CurrentState.Stopped,//意外停止
-                        TaskName = _serviceBase.Name,
+                        TaskName = _task.Name,
                         SendEmail = true
                     });
                 }
@@ -103,7 +102,7 @@ namespace Tasks.Base
 
         public void Dispose() {
 
-            _serviceBase._shouldStop = true;
+            _task._shouldStop = true;
             _clock.Dispose();
             // Waits for a running Execute like Stop, but adds no final status entry.
             Monitor.TryEnter(_lockObject, (int)TimeSpan.FromSeconds(STOP_TIMEOUT_SECONDS).TotalMilliseconds);

@@ -65,37 +65,33 @@ namespace Tasks.Base
             }
             else if (_start == Start.Daily)
             {
-                DateTime ThisDay = new DateTime(fromWhen.Year, fromWhen.Month, fromWhen.Day, _hour, _minute, 0);
+                DateTime today = new DateTime(fromWhen.Year, fromWhen.Month, fromWhen.Day, _hour, _minute, 0);
                 // A time equal to now gives zero and fires at once.
-                if (ThisDay >= fromWhen)
+                if (today >= fromWhen)
                 {
-                    TimeSpan timeSpanStart = TimeSpan.FromTicks(ThisDay.Ticks - fromWhen.Ticks);
-                    return timeSpanStart;
+                    return TimeSpan.FromTicks(today.Ticks - fromWhen.Ticks);
                 }
                 else
                 {
-                    DateTime TommorrowDay = ThisDay.AddDays(1);
-                    TimeSpan timeSpanStart = TimeSpan.FromTicks(TommorrowDay.Ticks - fromWhen.Ticks);
-                    return timeSpanStart;
+                    DateTime tomorrow = today.AddDays(1);
+                    return TimeSpan.FromTicks(tomorrow.Ticks - fromWhen.Ticks);
                 }
             }
             else if (_start == Start.Weekly)
             {
                 // Next keeps the hour and minute, so this is today or the coming target day at the
                 // set time.
-                DateTime next1 = new DateTime(fromWhen.Year, fromWhen.Month, fromWhen.Day, _hour, _minute, 0).Next(_dayOfWeek);
+                DateTime nextRun = new DateTime(fromWhen.Year, fromWhen.Month, fromWhen.Day, _hour, _minute, 0).Next(_dayOfWeek);
                 // When today is the target day but the time has passed, the run moves a week
                 // ahead.
-                if (next1 >= fromWhen)
+                if (nextRun >= fromWhen)
                 {
-                    TimeSpan timeSpanStart = TimeSpan.FromTicks(next1.Ticks - fromWhen.Ticks);
-                    return timeSpanStart;
+                    return TimeSpan.FromTicks(nextRun.Ticks - fromWhen.Ticks);
                 }
                 else
                 {
-                    DateTime nextWeek = next1.AddDays(7);
-                    TimeSpan timeSpanStart = TimeSpan.FromTicks(nextWeek.Ticks - fromWhen.Ticks);
-                    return timeSpanStart;
+                    DateTime nextWeek = nextRun.AddDays(7);
+                    return TimeSpan.FromTicks(nextWeek.Ticks - fromWhen.Ticks);
                 }
             }
             else
@@ -116,11 +112,10 @@ namespace Tasks.Base
 
         public System.Threading.Timer GetTimer(TimerCallback timerCallback)
         {
-            TimeSpan DueTime = this.DueTime(DateTime.Now);
-            TimeSpan RecurEveryTimeSpan = this.RecurTime();
+            TimeSpan dueTime = this.DueTime(DateTime.Now);
+            TimeSpan recurTime = this.RecurTime();
             // The timer starts counting as soon as it is built.
-            System.Threading.Timer newTimer = new System.Threading.Timer(timerCallback, null, DueTime, RecurEveryTimeSpan);
-            return newTimer;
+            return new System.Threading.Timer(timerCallback, null, dueTime, recurTime);
         }
     }
 }

@@ -30,7 +30,7 @@ namespace Tasks.Base
             // With an exception the class element holds the exception text instead of the logger
             // name.
             if(loggingEvent.ExceptionObject!=null)
-                writer.Write("<class>" + SecurityElement.Escape(loggingEvent.ExceptionObject?.ToString()) + "</class>");
+                writer.Write("<class>" + SecurityElement.Escape(loggingEvent.ExceptionObject.ToString()) + "</class>");
             else
                 writer.Write("<class>" + loggingEvent.LoggerName + "</class>");
             writer.Write("<message>");

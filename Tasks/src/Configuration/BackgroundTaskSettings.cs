@@ -24,16 +24,16 @@ namespace Tasks.Configuration
         /// </summary>
         public static List<BackgroundTaskSetting> Load()
         {
-            var settingz = new List<BackgroundTaskSetting>();
+            var settings = new List<BackgroundTaskSetting>();
 
             // The as cast yields null when the section is missing or of another type, and the loop
             // then throws NullReferenceException.
             var section = ConfigurationManager.GetSection("BackgroundTaskSettingsSection") as BackgroundTaskSettingsSection;
             foreach (var backgroundTaskSetting in section.BackgroundTaskSettings)
             {
-                settingz.Add((BackgroundTaskSetting) backgroundTaskSetting);
+                settings.Add((BackgroundTaskSetting) backgroundTaskSetting);
             }
-            return settingz;
+            return settings;
         }
     }
 }

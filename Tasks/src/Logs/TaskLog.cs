@@ -92,7 +92,7 @@ namespace Tasks.Logs
                 using (SqlCommand sqlCommand = new SqlCommand("CreateTaskStatus", con))
                 {
                     sqlCommand.CommandType = CommandType.StoredProcedure;
-                    sqlCommand.Parameters.Add("@TaskName", SqlDbType.VarChar).Value = (object)taskName;
+                    sqlCommand.Parameters.Add("@TaskName", SqlDbType.VarChar).Value = taskName;
                     sqlCommand.ExecuteNonQuery();
                     return true;
                 }
@@ -117,7 +117,7 @@ namespace Tasks.Logs
                 string cmdText = "Update [dbo].[BackGroundTaskStatus] SET DateStopped=GETDATE() , [CurrentStates]=@CurrentStates WHERE TaskName=@TaskName";
                 SqlCommand cmd = new SqlCommand(cmdText, sqlConnection);
                 cmd.CommandType = CommandType.Text;
-                cmd.Parameters.AddWithValue("@TaskName", (object)taskName);
+                cmd.Parameters.AddWithValue("@TaskName", taskName);
                 // Stored as the enum's integer: Stopped 0, Runing 1, Completed 2.
                 cmd.Parameters.AddWithValue("@CurrentStates", (int)state);
                 cmd.ExecuteScalar();
