@@ -70,7 +70,7 @@ namespace Tools.Network
         /// </summary>
         /// <param name="userName">The name of the user which should be used for impersonation</param>
         /// <param name="domainName">The domain of the corresponding user</param>
-        /// <param name="password">The password for the authantification</param>
+        /// <param name="password">The password for the authentification</param>
         /// <param name="logonType">
         /// Specifies the type of authentification.
         /// LogonType.LOGON32_LOGON_BATCH
@@ -100,7 +100,7 @@ namespace Tools.Network
         /// </summary>
         /// <param name="userName">The name of the user which should be used for impersonation</param>
         /// <param name="domainName">The domain of the corresponding user</param>
-        /// <param name="password">The password for the authantification</param>
+        /// <param name="password">The password for the authentification</param>
         public Impersonator(string userName, string domainName, string password)
         {
             Impersonate(userName, domainName, password, LogonType.LOGON32_LOGON_INTERACTIVE, LogonProvider.LOGON32_PROVIDER_DEFAULT);
@@ -141,7 +141,7 @@ namespace Tools.Network
         /// </summary>
         /// <param name="userName">The name of the user which should be used for impersonation</param>
         /// <param name="domainName">The domain of the corresponding user</param>
-        /// <param name="password">The password for the authantification</param>
+        /// <param name="password">The password for the authentification</param>
         /// <param name="logonType">
         /// Specifies the type of authentification.
         /// LogonType.LOGON32_LOGON_BATCH
@@ -181,7 +181,7 @@ namespace Tools.Network
                     (int)logonType,
                     (int)logonProvider,
                     ref logonTokenHandle) != 0)
-                    if (Win32NativeMethods.DuplicateToken(logonTokenHandle, 2, ref duplicateTokenHandle) != 0)
+                    if (Win32NativeMethods.DuplicateToken(logonTokenHandle, (int)ImpersonationLevel.SecurityImpersonation, ref duplicateTokenHandle) != 0)
                     {
                         // The identity holds its own copy of the token: disposed once the thread
                         // impersonates it.

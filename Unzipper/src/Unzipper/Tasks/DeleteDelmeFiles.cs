@@ -27,9 +27,9 @@ namespace Unzipper.Tasks
 
             using (new Impersonator("serviceuser", "AZURE", "<password>", LogonType.LOGON32_LOGON_NEW_CREDENTIALS, LogonProvider.LOGON32_PROVIDER_WINNT50))
             {
-                var potreeFolder = ConfigurationManager.AppSettings["UnzipPointClouds"];
+                var rootFolders = ConfigurationManager.AppSettings["UnzipPointClouds"];
 
-                var directories = potreeFolder.Split(',').SelectMany(x => Directory.EnumerateDirectories(x)).Where(x => x.Contains("-pc")).ToList();
+                var directories = rootFolders.Split(',').SelectMany(x => Directory.EnumerateDirectories(x)).Where(x => x.Contains("-pc")).ToList();
                 foreach (var itemDir in directories)
                 {
                     if (!File.Exists(itemDir + "\\~pause.txt"))
@@ -56,7 +56,6 @@ namespace Unzipper.Tasks
                             }
 
                             sw.Stop();
-                            var elapsed = sw.Elapsed;
                             Log.Info("Completed processing of file " + itemDir + "\\" + item + " in " + sw.Elapsed);
 
                         }

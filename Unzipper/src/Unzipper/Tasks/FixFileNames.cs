@@ -28,11 +28,11 @@ namespace Unzipper.Tasks
 
             using (new Impersonator("serviceuser", "AZURE", "<password>", LogonType.LOGON32_LOGON_NEW_CREDENTIALS, LogonProvider.LOGON32_PROVIDER_WINNT50))
             {
-                var potreeFolder = ConfigurationManager.AppSettings["UnzipPointClouds"];
+                var rootFolders = ConfigurationManager.AppSettings["UnzipPointClouds"];
 
                 // The match is case sensitive, so only folder paths containing "-PC" in upper case
                 // are renamed here, unlike the other tasks which look for "-pc".
-                var directories = potreeFolder.Split(',').SelectMany(x => Directory.EnumerateDirectories(x)).Where(x => x.Contains("-PC")).ToList();
+                var directories = rootFolders.Split(',').SelectMany(x => Directory.EnumerateDirectories(x)).Where(x => x.Contains("-PC")).ToList();
                 foreach (var itemDir in directories)
                 {
                     // A ~pause.txt file in a folder makes every task skip that folder for this
@@ -49,20 +49,19 @@ namespace Unzipper.Tasks
                             sw.Start();
 
                             // Splits the name 28 characters from the end; names of 28 characters
-                            // or fewer throw here. Example: a 40 character name gives a as the
-                            // first 12 characters and b as the last 28.
-                            var a = item.Substring(0, item.Length - 28);
-                            var b = item.Substring(a.Length);
+                            // or fewer throw here. Example: a 40 character name gives head as the
+                            // first 12 characters and tail as the last 28.
+                            var head = item.Substring(0, item.Length - 28);
+                            var tail = item.Substring(head.Length);
                             // A name that already has the hyphen there (renamed by an earlier run)
                             // is left as it is. File.Move throws if the hyphenated name already
                             // exists, which stops the whole run.
-                            if (!a.EndsWith("-"))
+                            if (!head.EndsWith("-"))
                             {
-                                File.Move(itemDir + "\\" + item, itemDir + "\\" + a + "-" + b);
+                                File.Move(itemDir + "\\" + item, itemDir + "\\" + head + "-" + tail);
                             }
 
                             sw.Stop();
-                            var elapsed = sw.Elapsed;
                             Log.Info("Completed processing of file " + itemDir + "\\" + item + " in " + sw.Elapsed);
 
                         }

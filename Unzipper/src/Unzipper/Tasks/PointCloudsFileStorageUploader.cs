@@ -74,12 +74,12 @@ namespace Unzipper.Tasks
                         UploadFiles(potreeFolder, ztestpc);
 
                         // Upload libs into libs
-                        var uploadLibsReferece = ztestpc.GetDirectoryReference("libs");
-                        uploadLibsReferece.CreateIfNotExists();
+                        var uploadLibsReference = ztestpc.GetDirectoryReference("libs");
+                        uploadLibsReference.CreateIfNotExists();
                         // Loose files in libs go up one by one, then each subfolder is moved in
                         // bulk by UploadDirectory.
-                        UploadFiles(potreeFolder + @"\libs", uploadLibsReferece);
-                        UploadDirectory(potreeFolder + @"\libs", uploadLibsReferece);
+                        UploadFiles(potreeFolder + @"\libs", uploadLibsReference);
+                        UploadDirectory(potreeFolder + @"\libs", uploadLibsReference);
 
 
                         // upload potree files
@@ -87,11 +87,11 @@ namespace Unzipper.Tasks
                         var uploadPointClouds = ztestpc.GetDirectoryReference("pointclouds\\index");
                         UploadFiles(potreeFolder + "\\pointclouds\\index", uploadPointClouds);
 
-                        var uploadButt = ztestpc.GetDirectoryReference("pointclouds\\index\\data\\r");
+                        var uploadPointCloudsData = ztestpc.GetDirectoryReference("pointclouds\\index\\data\\r");
                         // potreeFolder already ends in a backslash, so no separator is added here,
                         // unlike in the libs and index paths above.
-                        UploadFiles(potreeFolder + @"pointclouds\index\data\r", uploadButt);
-                        UploadDirectory(potreeFolder + @"pointclouds\index\data\r", uploadButt);
+                        UploadFiles(potreeFolder + @"pointclouds\index\data\r", uploadPointCloudsData);
+                        UploadDirectory(potreeFolder + @"pointclouds\index\data\r", uploadPointCloudsData);
                     }
                 }
 
@@ -240,16 +240,16 @@ namespace Unzipper.Tasks
                 }
 
                 var moveGUID = ".~" + Guid.NewGuid().ToString().Substring(1, 6);
-                var fileName = Path.GetFileName(item) + moveGUID;
+                var sentFileName = Path.GetFileName(item) + moveGUID;
 
-                var newFileName = Path.GetFileName(item);
+                var cloudFileName = Path.GetFileName(item);
 
                 // The renamed file remains locally after the upload.
                 if (File.Exists(item))
                 {
-                    var cloudFile2 = directory.GetFileReference(newFileName);
-                    UploadFile(item, cloudFile2); // upload the file
-                    File.Move(item, potreeFolder + "\\" + fileName); // rename the files to have a .~ at the end, to show that the file has been sent.
+                    var cloudFile = directory.GetFileReference(cloudFileName);
+                    UploadFile(item, cloudFile); // upload the file
+                    File.Move(item, potreeFolder + "\\" + sentFileName); // rename the files to have a .~ at the end, to show that the file has been sent.
                 }
 
             }
@@ -279,13 +279,13 @@ namespace Unzipper.Tasks
             // Example: "a\\b\\c" creates "a\\", then "a\\b\\", then "a\\b\\c\\", so each parent
             // exists before its child is created.
             var dirs = folder.Split('\\');
-            var path2 = "";
+            var path = "";
             foreach (var dir in dirs)
             {
-                path2 = path2 + dir + "\\";
+                path = path + dir + "\\";
 
-                var file = root.GetDirectoryReference(path2);
-                file.CreateIfNotExists();
+                var directory = root.GetDirectoryReference(path);
+                directory.CreateIfNotExists();
             }
         }
 

@@ -37,7 +37,7 @@ namespace Unzipper.Tasks
             // The impersonation scope covers every share access below, so enumerating and moving
             // files on the UNC paths must stay inside this using block.
             using (new Impersonator("cloudstore01", "AZURE", "<password>",
-                 Tools.Network.LogonType.LOGON32_LOGON_NEW_CREDENTIALS, Tools.Network.LogonProvider.LOGON32_PROVIDER_WINNT50))
+                 LogonType.LOGON32_LOGON_NEW_CREDENTIALS, LogonProvider.LOGON32_PROVIDER_WINNT50))
             {
 
 
@@ -62,7 +62,7 @@ namespace Unzipper.Tasks
 
 
                 // Create Container string if not exists
-                string company = ConfigurationManager.AppSettings["Company"].ToString().ToLower();
+                string company = ConfigurationManager.AppSettings["Company"].ToLower();
                 // The container name is the lower-cased company setting plus "-pc", so blob
                 // container naming rules apply to that setting.
                 CloudBlobContainer container = blobClient.GetContainerReference(company + "-pc");
@@ -137,7 +137,7 @@ namespace Unzipper.Tasks
                     // on, the logged time stops growing.
                     stopWatch.Stop();
                     this.Log.Info("Total Time taken " + stopWatch.Elapsed.ToString());
-                };
+                }
 
                 this.Log.Info("Finished uploading of pointclouds");
             }
@@ -171,30 +171,30 @@ namespace Unzipper.Tasks
 
             if (Directory.Exists(potreeFolder))
             {
-                foreach (string file in Directory.EnumerateDirectories(potreeFolder))
+                foreach (string folder in Directory.EnumerateDirectories(potreeFolder))
                 {
                     // rename the folder to make sure the start of the folder has been uploaded
-                    string filename = file.Split('\\', '/').LastOrDefault();
+                    string folderName = folder.Split('\\', '/').LastOrDefault();
                     // Folders whose name already contains "~" were sent by an earlier pass and
                     // are skipped.
-                    if (!filename.Contains("~"))
+                    if (!folderName.Contains("~"))
                     {
-                        if (Directory.Exists(file))
+                        if (Directory.Exists(folder))
                         {
                             // Gives a suffix like "~1b2c3d": six characters taken after the first
                             // hex digit of a new GUID.
                             string extension = "~" + Guid.NewGuid().ToString().Substring(1, 6);
-                            string sourceFolder = file + extension;
-                            if (Directory.Exists(file))
+                            string sentFolder = folder + extension;
+                            if (Directory.Exists(folder))
                             {
                                 // The folder is uploaded under its own name and renamed only once
                                 // all of it was sent, so a failed or interrupted upload is sent again.
-                                if (Directory.Exists(file))
+                                if (Directory.Exists(folder))
                                 {
-                                    CloudBlobDirectory cloudDirectory = directory.GetDirectoryReference(filename);
-                                    if (Directory.Exists(file))
+                                    CloudBlobDirectory cloudDirectory = directory.GetDirectoryReference(folderName);
+                                    if (Directory.Exists(folder))
                                     {
-                                        Log.Info("Uploading folder " + file);
+                                        Log.Info("Uploading folder " + folder);
                                         // Upload folder to blob
                                         UploadDirectoryOptions options = new UploadDirectoryOptions() { Recursive = true };
                                         // This is a process-wide TransferManager setting, so it
@@ -207,16 +207,15 @@ namespace Unzipper.Tasks
                                         context.FileSkipped += FileSkippedCallback;
                                         context.ShouldOverwriteCallbackAsync += ShouldOverwriteCallback;
 
-                                        Task<TransferStatus> status = null;
-                                        status = TransferManager.UploadDirectoryAsync(file, cloudDirectory, options, context);
+                                        Task<TransferStatus> status = TransferManager.UploadDirectoryAsync(folder, cloudDirectory, options, context);
                                         status.Wait();
                                         // The local copy is renamed and deleted only when nothing
                                         // failed or was skipped; a "~" folder left by a delete that
                                         // failed is skipped by later passes.
                                         if (status.Result.NumberOfFilesFailed == 0 & status.Result.NumberOfFilesSkipped == 0)
                                         {
-                                            Directory.Move(file, sourceFolder);
-                                            Directory.Delete(sourceFolder, true);
+                                            Directory.Move(folder, sentFolder);
+                                            Directory.Delete(sentFolder, true);
                                         }
                                     }
                                 }
@@ -282,8 +281,7 @@ namespace Unzipper.Tasks
             context.FileSkipped += FileSkippedCallback;
             context.ShouldOverwriteCallbackAsync += ShouldOverwriteCallback;
 
-            Task status = null;
-            status = TransferManager.UploadAsync(file, cloudBlockBlob, new UploadOptions(), context);
+            Task status = TransferManager.UploadAsync(file, cloudBlockBlob, new UploadOptions(), context);
             status.Wait();
 
             // Cleanup - delete the uploaded file, keeping the marker file

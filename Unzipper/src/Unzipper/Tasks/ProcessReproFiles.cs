@@ -27,9 +27,9 @@ namespace Unzipper.Tasks
 
             using (new Impersonator("serviceuser", "AZURE", "<password>", LogonType.LOGON32_LOGON_NEW_CREDENTIALS, LogonProvider.LOGON32_PROVIDER_WINNT50))
             {
-                var potreeFolder = ConfigurationManager.AppSettings["UnzipPointClouds"];
+                var rootFolders = ConfigurationManager.AppSettings["UnzipPointClouds"];
 
-                var directories = potreeFolder.Split(',').SelectMany(x => Directory.EnumerateDirectories(x)).Where(x => x.Contains("-pc")).ToList();
+                var directories = rootFolders.Split(',').SelectMany(x => Directory.EnumerateDirectories(x)).Where(x => x.Contains("-pc")).ToList();
                 foreach (var itemDir in directories)
                 {
                     if (!File.Exists(itemDir + "\\~pause.txt"))
@@ -50,7 +50,6 @@ namespace Unzipper.Tasks
                             File.Move(itemDir + "\\" + item, itemDir + "\\" + Path.GetFileNameWithoutExtension(item.Split('~').First()) + ".zip");
 
                             sw.Stop();
-                            var elapsed = sw.Elapsed;
                             Log.Info("Completed processing of file " + itemDir + "\\" + item + " in " + sw.Elapsed);
 
                         }

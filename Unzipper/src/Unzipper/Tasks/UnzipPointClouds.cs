@@ -36,7 +36,7 @@ namespace Unzipper.Tasks
             this.Log.Info("Processing the unzipping of pointclouds");
 
             using (new Impersonator("cloudstore01", "AZURE", "<password>",
-                 Tools.Network.LogonType.LOGON32_LOGON_NEW_CREDENTIALS, Tools.Network.LogonProvider.LOGON32_PROVIDER_WINNT50))
+                 LogonType.LOGON32_LOGON_NEW_CREDENTIALS, LogonProvider.LOGON32_PROVIDER_WINNT50))
             {
 
                 // Process for azure only
@@ -126,10 +126,10 @@ namespace Unzipper.Tasks
                                         // Create the file client.
                                         CloudFileClient fileClient = storageAccount.CreateCloudFileClient();
 
-                                        // Remove the filepath from the folder to calculate the sharename etcc - target the cloud first
+                                        // Remove the filepath from the folder to calculate the sharename etc - target the cloud first
                                         // assumes the root and the store name are the same
                                         string shareFolder = folder.ToLower().Replace(ConfigurationManager.AppSettings["FileShareRoot"], "").Replace('/', '\\');
-                                        string shareName = shareFolder.Split('\\').FirstOrDefault().ToString();
+                                        string shareName = shareFolder.Split('\\').FirstOrDefault();
                                         // For example, "share1\proj-pc" gives the share "share1" and
                                         // the path "proj-pc\", and the upload goes to
                                         // proj-pc\<company>.
@@ -187,7 +187,6 @@ namespace Unzipper.Tasks
 
                                     // Debugging code
                                     stopWatch.Stop();
-                                    TimeSpan ts = stopWatch.Elapsed;
                                     this.Log.Info("Time taken " + stopWatch.Elapsed.ToString());
                                     this.Log.Info("Completed processing of file " + folder + "\\" + file);
                                 }
