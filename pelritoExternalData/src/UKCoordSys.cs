@@ -14,7 +14,7 @@ namespace pelrito
         /// One grid node's shifts as read from the correction file, plus its record index. Fields
         /// stay 0 when the node is not read, so an unread corner adds no shift.
         /// </summary>
-        private class sData
+        private class GridShift
         {
             public double shE;
             public double shN;
@@ -42,7 +42,7 @@ namespace pelrito
         /* convert a Lat, Lng, Alt to OSTN02 Transformation */
         private bool LatLngToOSTN02(double dLat, double dLng, double dAlt, out double dE, out double dN, out double dZ)
         {
-            double latrd, longrd, semiMinor, n, nuf, rhof, etaf, M;
+            double latrd, longrd, semiMinor, n, nuf, rhof, etaf;
             double I, II, III, IIIA, IV, V, VI;
             double Es, INs;
             double shEGRID = 0.0;
@@ -80,10 +80,10 @@ namespace pelrito
             int i;
             short iftrn, iftrn1, iftrn2;
             double hscale;
-            sData[] iout = new sData[4];
+            GridShift[] iout = new GridShift[4];
             for (i = 0; i < iout.Length; i++)
             {
-                iout[i] = new sData();
+                iout[i] = new GridShift();
             }
 
             FileStream m_ostn_fs = File.Open(_sCorrectionFile, FileMode.Open, FileAccess.Read);
@@ -165,11 +165,11 @@ namespace pelrito
 		/* convert a Lat, Lng to OSTN02 Transformation */
 		private bool OSTN02ToLatLng(double dE, double dN, out double dLat, out double dLng)
 		{
-			double shEGRID, shNGRID, latrd, rlatrd;
+			double shEGRID, shNGRID, latrd;
 			double semiMinor, n, nuf, rhof, etaf, M;
 			double Es, INs, xcoord, ycoord, tx, ty, hscale, dtemp;
 			double VII, VIII, IX, X, XI, XII, XIIA;
-			double acurc = 0.001;
+			double tolerance = 0.001;
 
 			shEGRID = 0.0;
 			shNGRID = 0.0;
@@ -177,11 +177,11 @@ namespace pelrito
 			Es = dE;
 			INs = dN;
 
-            sData[] iout = new sData[4];
+            GridShift[] iout = new GridShift[4];
 
             for (int j = 0; j < iout.Length; j++)
             {
-                iout[j] = new sData();
+                iout[j] = new GridShift();
             }
 
             long r1, r2;
@@ -257,9 +257,9 @@ namespace pelrito
             latrd = (INs - NGN) / (NGSM * NGSF) + NGLAT;
             M = calcM(n, latrd);
 
-            // The loop continues while the gap either way is at least acurc: south of the true
+            // The loop continues while the gap either way is at least tolerance: south of the true
             // origin the first estimate overshoots and the gap is negative.
-            while (Math.Abs(INs - NGN - M) >= acurc)
+            while (Math.Abs(INs - NGN - M) >= tolerance)
             {
                 latrd = (INs - NGN - M) / (NGSM * NGSF) + latrd;
                 M = calcM(n, latrd);
@@ -282,10 +282,8 @@ namespace pelrito
             // dtemp is the distance east of the false origin. The inverse series are in its even
             // powers for latitude and odd powers for longitude.
             dtemp = Es - NGE;
-            rlatrd = latrd - VII * Math.Pow(dtemp, 2) + VIII * Math.Pow(dtemp, 4) - IX * Math.Pow(dtemp, 6);
-            dLat = rlatrd;
-            rlatrd = NGLNG + X * dtemp - XI * Math.Pow(dtemp, 3) + XII * Math.Pow(dtemp, 5) - XIIA * Math.Pow(dtemp, 7);
-            dLng = rlatrd;
+            dLat = latrd - VII * Math.Pow(dtemp, 2) + VIII * Math.Pow(dtemp, 4) - IX * Math.Pow(dtemp, 6);
+            dLng = NGLNG + X * dtemp - XI * Math.Pow(dtemp, 3) + XII * Math.Pow(dtemp, 5) - XIIA * Math.Pow(dtemp, 7);
 
 			dLat = dLat * 180 / Math.PI;
 			dLng = dLng * 180 / Math.PI;
@@ -338,9 +336,9 @@ namespace pelrito
         private bool TMToLatLng(double dE, double dN, out double dLat, out double dLng)
         {
             double shEGRID, shNGRID;
-            double latrd, rlatrd, semiMinor, n, nuf, rhof, etaf, M;
+            double latrd, semiMinor, n, nuf, rhof, etaf, M;
             double VII, VIII, IX, X, XI, XII, XIIA;
-            double acurc = 0.001;
+            double tolerance = 0.001;
             double dtemp = 0.0;
 
             shEGRID = 0;
@@ -356,7 +354,7 @@ namespace pelrito
             latrd = (INs - NGN) / (NGSM * NGSF) + NGLAT;
             M = calcM(n, latrd);
 
-            while (Math.Abs(INs - NGN - M) >= acurc)
+            while (Math.Abs(INs - NGN - M) >= tolerance)
             {
                 latrd = (INs - NGN - M) / (NGSM * NGSF) + latrd;
                 M = calcM(n, latrd);
@@ -377,10 +375,8 @@ namespace pelrito
             XIIA = 1 / Math.Cos(latrd) / (5040 * Math.Pow(nuf, 7)) * (61 + 662 * Math.Pow(Math.Tan(latrd), 2) + 1320 * Math.Pow(Math.Tan(latrd), 4) + 720 * Math.Pow(Math.Tan(latrd), 6));
 
             dtemp = Es - NGE;
-            rlatrd = latrd - VII * Math.Pow(dtemp, 2) + VIII * Math.Pow(dtemp, 4) - IX * Math.Pow(dtemp, 6);
-            dLat = rlatrd;
-            rlatrd = NGLNG + X * dtemp - XI * Math.Pow(dtemp, 3) + XII * Math.Pow(dtemp, 5) - XIIA * Math.Pow(dtemp, 7);
-            dLng = rlatrd;
+            dLat = latrd - VII * Math.Pow(dtemp, 2) + VIII * Math.Pow(dtemp, 4) - IX * Math.Pow(dtemp, 6);
+            dLng = NGLNG + X * dtemp - XI * Math.Pow(dtemp, 3) + XII * Math.Pow(dtemp, 5) - XIIA * Math.Pow(dtemp, 7);
 
             dLat = dLat * 180 / Math.PI;
             dLng = dLng * 180 / Math.PI;
@@ -405,7 +401,7 @@ namespace pelrito
             else if (_iSystem == 2)
             {
                 bOk = LatLngToTM(dLat, dLng, out dE, out dN);
-                // reduce dN and dE due to scaling error proir to adding Irish corrections
+                // reduce dN and dE due to scaling error prior to adding Irish corrections
                 dE = dE + 49.209;        // shift back to add the required inverse nudge
                 dN = dN - 23.481;
             }
@@ -452,7 +448,7 @@ namespace pelrito
 			}
             else if (_iSystem == 2)
             {
-                // reduce dN and dE due to scaling error proir to adding Irish corrections
+                // reduce dN and dE due to scaling error prior to adding Irish corrections
                 dE = dE - 49.209;        // shift back to add the required inverse nudge
                 dN = dN + 23.481;
                 bOk = TMToLatLng(dE, dN, out dLat, out dLng);
