@@ -56,7 +56,7 @@ namespace BRIRERA.Tasks
                 File.Create(path).Close();
             } 
             
-            long fileCount = Directory.GetFiles(folderPath, extension).Where(f => new FileInfo(f).CreationTime.Date >= DateTime.Today.Date.AddDays(checkDays)).Count();
+            long fileCount = Directory.GetFiles(folderPath, extension).Where(f => new FileInfo(f).CreationTime.Date >= DateTime.Today.AddDays(checkDays)).Count();
 
             Log.Info("Found " + fileCount + " images.");
 
@@ -66,7 +66,7 @@ namespace BRIRERA.Tasks
 
             int x = 1;
 
-            foreach (string file in Directory.GetFiles(folderPath, extension).Where(f => new FileInfo(f).CreationTime.Date >= DateTime.Today.Date.AddDays(checkDays)))
+            foreach (string file in Directory.GetFiles(folderPath, extension).Where(f => new FileInfo(f).CreationTime.Date >= DateTime.Today.AddDays(checkDays)))
             {
                 if(file != "") { 
                     try
